@@ -1,0 +1,17 @@
+Public Class StartTests
+    ' START-1: a page opened without a session goes to the sign-in stand-in, which sends the
+    ' visitor back after signing in; the menu then lists the pages.
+    <Fact>
+    Public Sub SignInSendsBackAndListsMenu()
+        Dim B As New Browser()
+        B.Open("FrmCarryOver.aspx")
+        Assert.EndsWith("/Login.aspx", B.Url.AbsolutePath)
+        B.Fields("DDLUser") = "A001"
+        B.Click("BtnLogin")
+        Assert.EndsWith("/FrmCarryOver.aspx", B.Url.AbsolutePath)
+        B.Open("Login.aspx")
+        Assert.Contains("FrmBgtAdj.aspx?MenuID=", B.Html)
+        Assert.Contains("FrmBudget.aspx?MenuID=", B.Html)
+        Assert.Contains("frmCarryFun.aspx?MenuID=", B.Html)
+    End Sub
+End Class
