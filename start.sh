@@ -4,7 +4,7 @@
 # nginx. Run it to use the site (Ctrl-C stops everything); test.sh sources it for start_stack/stop_stack.
 set -euo pipefail
 ROOT=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
-RUN=$ROOT/.run
+RUN=${RUN:-/tmp/budget-run}
 PGBIN=/usr/lib/postgresql/15/bin
 export MONO_IOMAP=all
 
@@ -25,11 +25,12 @@ start_stack() {
   chown postgres "$RUN/pg"
   runuser -u postgres -- "$PGBIN/initdb" -D "$RUN/pg" -A trust -E UTF8 --locale=C.UTF-8 >"$RUN/initdb.log"
   runuser -u postgres -- "$PGBIN/pg_ctl" -D "$RUN/pg" -l "$RUN/pg.log" -w \
-    -o "-p 5433 -k /tmp -c listen_addresses=127.0.0.1" start >/dev/null
+    -o "-p 5433 -k $RUN -c listen_addresses=127.0.0.1" start >/dev/null
   dotnet "$ROOT/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" "$ROOT/db/schema.sql" "$ROOT/db/seed.sql" >"$RUN/sqlserver.log" 2>&1 &
   echo $! >"$RUN/sqlserver.pid"
   wait_for 60 grep -q "ready" "$RUN/sqlserver.log" || { cat "$RUN/sqlserver.log"; return 1; }
-  fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
+  mkdir -p "$RUN/tmp"
+  TMPDIR=$RUN/tmp fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
   echo $! >"$RUN/fastcgi.pid"
   cat >"$RUN/nginx/nginx.conf" <<CONF
 pid $RUN/nginx/nginx.pid;

@@ -145,10 +145,13 @@ CREATE TABLE bgtBudgetSet (
 GO
 
 -- ===== commitments (accounting) =====
+-- Years here are int (not smallint): the carry-over queries call IsNull on two year columns, and
+-- with PostgreSQL shim overloads isnull(int,int)/isnull(bigint,bigint)/isnull(numeric,numeric)
+-- a (smallint, smallint) call is ambiguous.
 -- Only actMain has acmWordNum among the tables the carry-over queries join (they use it unqualified).
 -- acmPassFlag '1' = approved; acmFinalKind NULL/'0' = open; acmBgtKind '1' = carried from acmBgtYear/acmBgtAcmNo
 CREATE TABLE actMain (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmWordNum varchar(20) NULL,
   acmTopWordNum varchar(20) NULL,
@@ -161,13 +164,13 @@ CREATE TABLE actMain (
   acmFinalKind varchar(2) NULL,
   acmPassFlag varchar(2) NULL,
   acmBgtKind varchar(2) NULL,
-  acmBgtYear smallint NULL,
+  acmBgtYear int NULL,
   acmBgtAcmNo int NULL,
   CONSTRAINT PK_actMain PRIMARY KEY (acmYear, acmNo)
 )
 GO
 CREATE TABLE actMain1 (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmNo1 int NOT NULL,
   acmMarkDate datetime NULL,
@@ -181,7 +184,7 @@ CREATE TABLE actMain1 (
 )
 GO
 CREATE TABLE actMain2 (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmNo1 int NOT NULL,
   acmNo2 int NOT NULL,
@@ -191,14 +194,14 @@ CREATE TABLE actMain2 (
 GO
 -- acvBgtKindSet: '1' 應付歲出款, '2' 保留數準備
 CREATE TABLE actVisa (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acvNo int NOT NULL,
   acvMoney money NULL,
   acvMemo nvarchar(200) NULL,
   acvPlanCode varchar(20) NULL,
   acvOutlayCode varchar(10) NULL,
-  acvOutlayYear smallint NULL,
+  acvOutlayYear int NULL,
   acvBgtSourceCode varchar(5) NULL,
   acvBizCode varchar(10) NULL,
   acvAccKind varchar(2) NULL,
@@ -207,7 +210,7 @@ CREATE TABLE actVisa (
 )
 GO
 CREATE TABLE actVisa1 (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmNo1 int NOT NULL,
   acmNoPrv int NULL,
@@ -217,7 +220,7 @@ CREATE TABLE actVisa1 (
   acvMemo nvarchar(200) NULL,
   acvPlanCode varchar(20) NULL,
   acvOutlayCode varchar(10) NULL,
-  acvOutlayYear smallint NULL,
+  acvOutlayYear int NULL,
   acvBgtSourceCode varchar(5) NULL,
   acvBizCode varchar(10) NULL,
   acvAccKind varchar(2) NULL,
@@ -226,7 +229,7 @@ CREATE TABLE actVisa1 (
 )
 GO
 CREATE TABLE actVisa2 (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmNo1 int NOT NULL,
   acmNo2 int NOT NULL,
@@ -238,7 +241,7 @@ CREATE TABLE actVisa2 (
   acvMemo nvarchar(200) NULL,
   acvPlanCode varchar(20) NULL,
   acvOutlayCode varchar(10) NULL,
-  acvOutlayYear smallint NULL,
+  acvOutlayYear int NULL,
   acvBgtSourceCode varchar(5) NULL,
   acvBizCode varchar(10) NULL,
   acvAccKind varchar(2) NULL,
@@ -248,14 +251,14 @@ CREATE TABLE actVisa2 (
 GO
 -- "More" visa tables (additional amounts on a visa line); same columns, no key
 CREATE TABLE actVisaMore (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acvNo int NOT NULL,
   acvMoney money NULL,
   acvMemo nvarchar(200) NULL,
   acvPlanCode varchar(20) NULL,
   acvOutlayCode varchar(10) NULL,
-  acvOutlayYear smallint NULL,
+  acvOutlayYear int NULL,
   acvBgtSourceCode varchar(5) NULL,
   acvBizCode varchar(10) NULL,
   acvAccKind varchar(2) NULL,
@@ -263,7 +266,7 @@ CREATE TABLE actVisaMore (
 )
 GO
 CREATE TABLE actVisa1More (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmNo1 int NOT NULL,
   acmNoPrv int NULL,
@@ -273,7 +276,7 @@ CREATE TABLE actVisa1More (
   acvMemo nvarchar(200) NULL,
   acvPlanCode varchar(20) NULL,
   acvOutlayCode varchar(10) NULL,
-  acvOutlayYear smallint NULL,
+  acvOutlayYear int NULL,
   acvBgtSourceCode varchar(5) NULL,
   acvBizCode varchar(10) NULL,
   acvAccKind varchar(2) NULL,
@@ -281,7 +284,7 @@ CREATE TABLE actVisa1More (
 )
 GO
 CREATE TABLE actVisa2More (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmNo1 int NOT NULL,
   acmNo2 int NOT NULL,
@@ -293,7 +296,7 @@ CREATE TABLE actVisa2More (
   acvMemo nvarchar(200) NULL,
   acvPlanCode varchar(20) NULL,
   acvOutlayCode varchar(10) NULL,
-  acvOutlayYear smallint NULL,
+  acvOutlayYear int NULL,
   acvBgtSourceCode varchar(5) NULL,
   acvBizCode varchar(10) NULL,
   acvAccKind varchar(2) NULL,
@@ -302,10 +305,10 @@ CREATE TABLE actVisa2More (
 GO
 -- payments; acpPayKind '1' payment, '2' reserve pay (結轉保留)
 CREATE TABLE actPay (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmNo1 int NOT NULL DEFAULT 0,
-  acpPayYear smallint NOT NULL,
+  acpPayYear int NOT NULL,
   acpPayNo int NOT NULL,
   acpPayKind varchar(2) NULL,
   acpPayDate datetime NULL,
@@ -324,7 +327,7 @@ GO
 -- payment lines; acvPrePayFlag '0'/NULL true payment, '1' temporary payment (暫付);
 -- acvSubNo 1 = normal, 2 = reserve line of a kind-2 pay
 CREATE TABLE actPayVisa (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmNo1 int NOT NULL DEFAULT 0,
   acmNo2 int NOT NULL DEFAULT 0,
@@ -332,14 +335,14 @@ CREATE TABLE actPayVisa (
   acvNo int NOT NULL,
   acvNo1 int NOT NULL DEFAULT 0,
   acvNo2 int NOT NULL DEFAULT 0,
-  acpPayYear smallint NOT NULL,
+  acpPayYear int NOT NULL,
   acpPayNo int NOT NULL,
   acvSubNo int NOT NULL DEFAULT 1,
   acvMoney money NULL,
   acvAdjustMoney money NULL,
   acvPrePayFlag varchar(2) NULL,
   acvPlanCode varchar(20) NULL,
-  acvOutlayYear smallint NULL,
+  acvOutlayYear int NULL,
   acvOutlayCode varchar(10) NULL,
   acvBgtSourceCode varchar(5) NULL,
   acvAccKind varchar(2) NULL,
@@ -350,14 +353,14 @@ CREATE TABLE actPayVisa (
 GO
 -- offsets of temporary payments (keys point at the actPayVisa line that is offset)
 CREATE TABLE actPayVisa1 (
-  acmYear smallint NOT NULL,
+  acmYear int NOT NULL,
   acmNo int NOT NULL,
   acmNo1 int NOT NULL DEFAULT 0,
   acmNo2 int NOT NULL DEFAULT 0,
   acvNo int NOT NULL,
   acvNo1 int NOT NULL DEFAULT 0,
   acvNo2 int NOT NULL DEFAULT 0,
-  acpPayYear smallint NOT NULL,
+  acpPayYear int NOT NULL,
   acpPayNo int NOT NULL,
   acvSubNo int NOT NULL DEFAULT 1,
   acvMoney money NULL,
@@ -366,7 +369,7 @@ CREATE TABLE actPayVisa1 (
 GO
 -- carry-over reasons (only these five columns: the carry-over queries use other names unqualified)
 CREATE TABLE actExtraDtl (
-  acmYear smallint NULL,
+  acmYear int NULL,
   acmNo int NULL,
   acmNo1 int NULL,
   acmWordNum varchar(20) NULL,

@@ -14,4 +14,13 @@ Public Class StartTests
         Assert.Contains("FrmBudget.aspx?MenuID=", B.Html)
         Assert.Contains("frmCarryFun.aspx?MenuID=", B.Html)
     End Sub
+
+    ' A menu entry that is not in the menu table shows the permission message and ends the page.
+    <Fact>
+    Public Sub UnknownMenuShowsOnlyThePermissionMessage()
+        Dim B As Browser = Browser.SignedIn()
+        B.Open("FrmBudget.aspx?MenuID=NONE")
+        Assert.Equal({"您沒有權限進入此單元。"}, B.Alerts)
+        Assert.DoesNotContain("<form", B.Html)
+    End Sub
 End Class
