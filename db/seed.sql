@@ -459,3 +459,38 @@ GO
 INSERT INTO actExtraDtl (acmYear, acmNo, acmNo1, acmWordNum, acmReason) VALUES
   (114, 4, 0, '114A0004', N'年底前未完成核銷')
 GO
+
+-- == frmCarryFun ==
+-- Own commitments of year 114 (unit 2100, user U001) so the frmCarryFun tests do not meet other pages' rows:
+--   114/11 '114CF011' 100,000 open (save reserve, then carry); 114/12 '114CF012' 50,000 open (save, then clear)
+--   114/13 '114CF013' carried to 115/11 (no payments: can be deleted)
+--   114/14 '114CF014' carried to 115/12, which has a payment of 10,000 (cannot be deleted)
+--   114/15..17 '114CF015'..'114CF017' 30,000 each (amount checks)
+INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmSourWordNum, acmMarkDate, acmWorkUserNo, acmWorkUnitNo, acmBgtUnitNo, acmMemo, acmFinalKind, acmPassFlag, acmBgtKind, acmBgtYear, acmBgtAcmNo) VALUES
+  (114, 11, '114CF011', NULL, NULL, '20251002', 'U001', '2100', '2100', N'圖書採購', NULL, '1', NULL, NULL, NULL),
+  (114, 12, '114CF012', NULL, NULL, '20251003', 'U001', '2100', '2100', N'實驗耗材', NULL, '1', NULL, NULL, NULL),
+  (114, 13, '114CF013', NULL, NULL, '20251004', 'U001', '2100', '2100', N'教室修繕', NULL, '1', NULL, NULL, NULL),
+  (114, 14, '114CF014', NULL, NULL, '20251005', 'U001', '2100', '2100', N'體育器材', NULL, '1', NULL, NULL, NULL),
+  (114, 15, '114CF015', NULL, NULL, '20251006', 'U001', '2100', '2100', N'講座鐘點', NULL, '1', NULL, NULL, NULL),
+  (114, 16, '114CF016', NULL, NULL, '20251007', 'U001', '2100', '2100', N'印刷費', NULL, '1', NULL, NULL, NULL),
+  (114, 17, '114CF017', NULL, NULL, '20251008', 'U001', '2100', '2100', N'郵電費', NULL, '1', NULL, NULL, NULL),
+  (115, 11, '114CF013', NULL, NULL, '20260105', 'U001', '2100', '2100', N'教室修繕', NULL, '1', '1', 114, 13),
+  (115, 12, '114CF014', NULL, NULL, '20260105', 'U001', '2100', '2100', N'體育器材', NULL, '1', '1', 114, 14)
+GO
+INSERT INTO actVisa (acmYear, acmNo, acvNo, acvMoney, acvMemo, acvPlanCode, acvOutlayCode, acvOutlayYear, acvBgtSourceCode, acvBizCode, acvAccKind, acvBgtKindSet) VALUES
+  (114, 11, 1, 100000, N'圖書', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (114, 12, 1, 50000, N'耗材', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (114, 13, 1, 60000, N'修繕', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (114, 14, 1, 40000, N'器材', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (114, 15, 1, 30000, N'鐘點費', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (114, 16, 1, 30000, N'印刷', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (114, 17, 1, 30000, N'郵電', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (115, 11, 1, 60000, N'修繕', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (115, 12, 1, 40000, N'器材', '5101', '0201', 114, '0', 'B2101', '1', '2')
+GO
+INSERT INTO actPay (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo, acpPayKind, acpPayDate, acpWorkUnitNo, acpTeaCode, acpMarkUnitNo, acpMarkUserNo, acpMoney, acpMemo, acpPassFlag, CreateDTime, CreateUser) VALUES
+  (115, 12, 0, 115, 1, '1', '20260210', '2100', '1', '1000', 'A001', 10000, N'器材第一期款', '1', '20260210', N'王會計')
+GO
+INSERT INTO actPayVisa (acmYear, acmNo, acmNo1, acmNo2, acmNoPrv, acvNo, acvNo1, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvMoney, acvAdjustMoney, acvPrePayFlag, acvPlanCode, acvOutlayYear, acvOutlayCode, acvBgtSourceCode, acvAccKind, acvBizCode, acvMemo) VALUES
+  (115, 12, 0, 0, NULL, 1, 0, 0, 115, 1, 1, 10000, 0, '0', '5101', 114, '0201', '0', '1', 'B2101', N'第一期款')
+GO

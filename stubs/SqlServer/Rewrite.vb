@@ -208,7 +208,10 @@ Public Module TSql
                             Case "126" : fmt = "YYYY-MM-DD""T""HH24:MI:SS"
                         End Select
                     End If
-                    If fmt IsNot Nothing AndAlso (t = "text" OrElse t.StartsWith("varchar") OrElse t.StartsWith("char")) Then
+                    If t = "integer" OrElse t = "smallint" OrElse t = "bigint" Then
+                        ' T-SQL truncates toward zero and reads '' as 0
+                        rep = "CAST(trunc(tsql_num((" & x & ")::text)) AS " & t & ")"
+                    ElseIf fmt IsNot Nothing AndAlso (t = "text" OrElse t.StartsWith("varchar") OrElse t.StartsWith("char")) Then
                         rep = "CAST(to_char((" & x & ")::timestamp, '" & fmt & "') AS " & t & ")"
                     Else
                         rep = "CAST(" & x & " AS " & t & ")"
