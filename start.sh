@@ -24,8 +24,8 @@ start_stack() {
   rm -rf "$RUN" && mkdir -p "$RUN/pg" "$RUN/nginx"
   chown postgres "$RUN/pg"
   runuser -u postgres -- "$PGBIN/initdb" -D "$RUN/pg" -A trust -E UTF8 --locale=C.UTF-8 >"$RUN/initdb.log"
-  runuser -u postgres -- "$PGBIN/pg_ctl" -D "$RUN/pg" -l "$RUN/pg.log" -w \
-    -o "-p 5433 -k $RUN -c listen_addresses=127.0.0.1" start >/dev/null
+  runuser -u postgres -- "$PGBIN/pg_ctl" -D "$RUN/pg" -l "$RUN/pg/pg.log" -w \
+    -o "-p 5433 -k $RUN/pg -c listen_addresses=127.0.0.1" start >/dev/null
   dotnet "$ROOT/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" "$ROOT/db/schema.sql" "$ROOT/db/seed.sql" >"$RUN/sqlserver.log" 2>&1 &
   echo $! >"$RUN/sqlserver.pid"
   wait_for 60 grep -q "ready" "$RUN/sqlserver.log" || { cat "$RUN/sqlserver.log"; return 1; }

@@ -459,6 +459,91 @@ GO
 INSERT INTO actExtraDtl (acmYear, acmNo, acmNo1, acmWordNum, acmReason) VALUES
   (114, 4, 0, '114A0004', N'年底前未完成核銷')
 GO
+-- FrmCarryOver's own rows of year 114 (units 2200 and 3100); acmTopWordNum groups rows so one word-number
+-- filter lists them together:
+--   'CO-LIST'  114/21 '114CO021' unpaid 120,000; 114/22 '114CO022' 80,000 paid 30,000;
+--              114/23 '114CO023' 60,000 temporarily paid 20,000, 5,000 offset;
+--              114/24 '114CO024' one visa line split into level-1 rows 24/1 50,000 and 24/2 40,000 (two rows, one word number);
+--              114/25 '114CO025' 70,000 already carried to 115/25 (with reason)
+--   'CO-CARRY' 114/31 '114CO031' 100,000 plus a "More" line of 5,000; 114/32 '114CO032' 50,000 paid 10,000
+--   114/41 '114CO041' 30,000 carried to 115/41 (no payments, with reason)
+--   114/51 '114CO051' visa line 1 split into level-1 rows 51/1 15,000 (paid 5,000) and 51/2 5,000, visa line 2 10,000
+--   114/61 '114CO061' 40,000 carried to 115/61, which has a payment of 10,000 in 115
+--   'CO-FAIL'  114/71 '114CO071' 25,000 plan 5102; 114/72 '114CO072' 35,000 plan 5202; 114/73 '114CO073' 15,000 plan 5201
+INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmSourWordNum, acmMarkDate, acmWorkUserNo, acmWorkUnitNo, acmBgtUnitNo, acmMemo, acmFinalKind, acmPassFlag, acmBgtKind, acmBgtYear, acmBgtAcmNo) VALUES
+  (114, 21, '114CO021', 'CO-LIST', NULL, '20251002', 'U002', '2200', '2200', N'輔導講座', NULL, '1', NULL, NULL, NULL),
+  (114, 22, '114CO022', 'CO-LIST', NULL, '20251003', 'A001', '3100', '3100', N'辦公用品', NULL, '1', NULL, NULL, NULL),
+  (114, 23, '114CO023', 'CO-LIST', NULL, '20251004', 'A001', '3100', '3100', N'出差暫付', NULL, '1', NULL, NULL, NULL),
+  (114, 24, '114CO024', 'CO-LIST', NULL, '20251005', 'U002', '2200', '2200', N'獎助學金分期', NULL, '1', NULL, NULL, NULL),
+  (114, 25, '114CO025', 'CO-LIST', NULL, '20251006', 'U002', '2200', '2200', N'跨年度輔導活動', NULL, '1', NULL, NULL, NULL),
+  (114, 31, '114CO031', 'CO-CARRY', NULL, '20251010', 'U002', '2200', '2200', N'社團活動', NULL, '1', NULL, NULL, NULL),
+  (114, 32, '114CO032', 'CO-CARRY', NULL, '20251011', 'A001', '3100', '3100', N'環境清潔', NULL, '1', NULL, NULL, NULL),
+  (114, 41, '114CO041', NULL, NULL, '20251012', 'U002', '2200', '2200', N'諮商服務', NULL, '1', NULL, NULL, NULL),
+  (114, 51, '114CO051', NULL, NULL, '20251013', 'U002', '2200', '2200', N'輔導研習', NULL, '1', NULL, NULL, NULL),
+  (114, 61, '114CO061', NULL, NULL, '20251014', 'U002', '2200', '2200', N'心理測驗', NULL, '1', NULL, NULL, NULL),
+  (114, 71, '114CO071', 'CO-FAIL', NULL, '20251015', 'U002', '2200', '2200', N'生活教育', NULL, '1', NULL, NULL, NULL),
+  (114, 72, '114CO072', 'CO-FAIL', NULL, '20251016', 'A001', '3100', '3100', N'校園維護', NULL, '1', NULL, NULL, NULL),
+  (114, 73, '114CO073', 'CO-FAIL', NULL, '20251017', 'A001', '3100', '3100', N'行政事務', NULL, '1', NULL, NULL, NULL),
+  (115, 25, '114CO025', 'CO-LIST', NULL, '20251006', 'U002', '2200', '2200', N'跨年度輔導活動', NULL, '1', '1', 114, 25),
+  (115, 41, '114CO041', NULL, NULL, '20251012', 'U002', '2200', '2200', N'諮商服務', NULL, '1', '1', 114, 41),
+  (115, 61, '114CO061', NULL, NULL, '20251014', 'U002', '2200', '2200', N'心理測驗', NULL, '1', '1', 114, 61)
+GO
+INSERT INTO actMain1 (acmYear, acmNo, acmNo1, acmMarkDate, acmWorkUserNo, acmWorkUnitNo, acmBgtUnitNo, acmMemo, acmFinalKind, acmPassFlag) VALUES
+  (114, 24, 1, '20251005', 'U002', '2200', '2200', N'上學期', NULL, '1'),
+  (114, 24, 2, '20251005', 'U002', '2200', '2200', N'下學期', NULL, '1'),
+  (114, 51, 1, '20251013', 'U002', '2200', '2200', N'第一梯', NULL, '1'),
+  (114, 51, 2, '20251013', 'U002', '2200', '2200', N'第二梯', NULL, '1')
+GO
+INSERT INTO actVisa (acmYear, acmNo, acvNo, acvMoney, acvMemo, acvPlanCode, acvOutlayCode, acvOutlayYear, acvBgtSourceCode, acvBizCode, acvAccKind, acvBgtKindSet) VALUES
+  (114, 21, 1, 120000, N'講座鐘點費', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (114, 22, 1, 80000, N'文具', '5202', '0201', 114, '0', 'B3102', '1', '1'),
+  (114, 23, 1, 60000, N'差旅', '5201', '0202', 114, '0', 'B3102', '1', '1'),
+  (114, 24, 1, 90000, N'獎助學金', '5102', '0401', 114, '0', 'B2201', '1', '1'),
+  (114, 25, 1, 70000, N'輔導活動費', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (114, 31, 1, 100000, N'社團活動費', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (114, 32, 1, 50000, N'清潔費', '5202', '0201', 114, '0', 'B3102', '1', '1'),
+  (114, 41, 1, 30000, N'諮商費', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (114, 51, 1, 20000, N'研習差旅', '5102', '0202', 114, '0', 'B2201', '1', '1'),
+  (114, 51, 2, 10000, N'研習講義', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (114, 61, 1, 40000, N'測驗費', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (114, 71, 1, 25000, N'生活教育費', '5102', '0201', 114, '0', 'B2202', '1', '1'),
+  (114, 72, 1, 35000, N'校園維護費', '5202', '0201', 114, '0', 'B3102', '1', '1'),
+  (114, 73, 1, 15000, N'行政事務費', '5201', '0201', 114, '0', 'B3102', '1', '1'),
+  (115, 25, 1, 70000, N'輔導活動費', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (115, 41, 1, 30000, N'諮商費', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (115, 61, 1, 40000, N'測驗費', '5102', '0201', 114, '0', 'B2201', '1', '1')
+GO
+INSERT INTO actVisa1 (acmYear, acmNo, acmNo1, acmNoPrv, acvNo, acvNo1, acvMoney, acvMemo, acvPlanCode, acvOutlayCode, acvOutlayYear, acvBgtSourceCode, acvBizCode, acvAccKind, acvBgtKindSet) VALUES
+  (114, 24, 1, NULL, 1, 1, 50000, N'上學期獎助學金', '5102', '0401', 114, '0', 'B2201', '1', '1'),
+  (114, 24, 2, NULL, 1, 1, 40000, N'下學期獎助學金', '5102', '0401', 114, '0', 'B2201', '1', '1'),
+  (114, 51, 1, NULL, 1, 1, 15000, N'第一梯差旅', '5102', '0202', 114, '0', 'B2201', '1', '1'),
+  (114, 51, 2, NULL, 1, 1, 5000, N'第二梯差旅', '5102', '0202', 114, '0', 'B2201', '1', '1')
+GO
+INSERT INTO actVisaMore (acmYear, acmNo, acvNo, acvMoney, acvMemo, acvPlanCode, acvOutlayCode, acvOutlayYear, acvBgtSourceCode, acvBizCode, acvAccKind, acvBgtKindSet) VALUES
+  (114, 31, 1, 5000, N'社團活動追加', '5102', '0201', 114, '0', 'B2201', '1', '1')
+GO
+INSERT INTO actPay (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo, acpPayKind, acpPayDate, acpWorkUnitNo, acpTeaCode, acpMarkUnitNo, acpMarkUserNo, acpMoney, acpMemo, acpPassFlag, CreateDTime, CreateUser) VALUES
+  (114, 22, 0, 114, 1, '1', '20251110', '3100', '1', '1000', 'A001', 30000, N'文具款', '1', '20251110', N'王會計'),
+  (114, 23, 0, 114, 1, '1', '20251111', '3100', '1', '1000', 'A001', 20000, N'差旅暫付款', '1', '20251111', N'王會計'),
+  (114, 32, 0, 114, 1, '1', '20251112', '3100', '1', '1000', 'A001', 10000, N'清潔費第一期', '1', '20251112', N'王會計'),
+  (114, 51, 1, 114, 1, '1', '20251113', '2200', '1', '1000', 'A001', 5000, N'第一梯差旅款', '1', '20251113', N'王會計'),
+  (115, 61, 0, 115, 1, '1', '20260210', '2200', '1', '1000', 'A001', 10000, N'測驗費第一期', '1', '20260210', N'王會計')
+GO
+INSERT INTO actPayVisa (acmYear, acmNo, acmNo1, acmNo2, acmNoPrv, acvNo, acvNo1, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvMoney, acvAdjustMoney, acvPrePayFlag, acvPlanCode, acvOutlayYear, acvOutlayCode, acvBgtSourceCode, acvAccKind, acvBizCode, acvMemo) VALUES
+  (114, 22, 0, 0, NULL, 1, 0, 0, 114, 1, 1, 30000, 0, '0', '5202', 114, '0201', '0', '1', 'B3102', N'文具款'),
+  (114, 23, 0, 0, NULL, 1, 0, 0, 114, 1, 1, 20000, 0, '1', '5201', 114, '0202', '0', '1', 'B3102', N'差旅暫付'),
+  (114, 32, 0, 0, NULL, 1, 0, 0, 114, 1, 1, 10000, 0, '0', '5202', 114, '0201', '0', '1', 'B3102', N'清潔費'),
+  (114, 51, 1, 0, NULL, 1, 1, 0, 114, 1, 1, 5000, 0, '0', '5102', 114, '0202', '0', '1', 'B2201', N'第一梯差旅'),
+  (115, 61, 0, 0, NULL, 1, 0, 0, 115, 1, 1, 10000, 0, '0', '5102', 114, '0201', '0', '1', 'B2201', N'測驗費')
+GO
+INSERT INTO actPayVisa1 (acmYear, acmNo, acmNo1, acmNo2, acvNo, acvNo1, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvMoney, acvAdjustMoney) VALUES
+  (114, 23, 0, 0, 1, 0, 0, 114, 1, 1, 5000, 0)
+GO
+INSERT INTO actExtraDtl (acmYear, acmNo, acmNo1, acmWordNum, acmReason) VALUES
+  (114, 25, 0, '114CO025', N'活動跨年度舉辦'),
+  (114, 41, 0, '114CO041', N'服務期程延長'),
+  (114, 61, 0, '114CO061', N'分期付款')
+GO
 
 -- == frmCarryFun ==
 -- Own commitments of year 114 (unit 2100, user U001) so the frmCarryFun tests do not meet other pages' rows:
@@ -493,4 +578,13 @@ INSERT INTO actPay (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo, acpPayKind, ac
 GO
 INSERT INTO actPayVisa (acmYear, acmNo, acmNo1, acmNo2, acmNoPrv, acvNo, acvNo1, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvMoney, acvAdjustMoney, acvPrePayFlag, acvPlanCode, acvOutlayYear, acvOutlayCode, acvBgtSourceCode, acvAccKind, acvBizCode, acvMemo) VALUES
   (115, 12, 0, 0, NULL, 1, 0, 0, 115, 1, 1, 10000, 0, '0', '5101', 114, '0201', '0', '1', 'B2101', N'第一期款')
+GO
+
+-- == FrmBgtAdj ==
+-- More adjustment sets of year 115 (no lines), so the set list runs to a second page.
+INSERT INTO bgtBudgetSet (bgsYear, bgsNo, bgsDate, bgsTeaCode, bgsMarkUnitNo, bgsMarkUserNo, bgsBgtSourceCode, bgsKind, bgsTotal, bgsMemo, bgsEditName, bgsEditDtime, bgsSubKind) VALUES
+  (115, 3, '20260505', '1', '1000', 'A001', '0', '4', 0, N'會計室流用(待填明細)', NULL, NULL, NULL),
+  (115, 4, '20260506', '1', '1000', 'A001', '0', '4', 0, N'總務處流用(待填明細)', NULL, NULL, NULL),
+  (115, 5, '20260507', '1', '1000', 'A001', '0', '4', 0, N'學務處流用(待填明細)', NULL, NULL, NULL),
+  (115, 6, '20260508', '1', '1000', 'A001', '10', '4', 0, N'自籌收入流用(待填明細)', NULL, NULL, NULL)
 GO
