@@ -588,3 +588,10 @@ INSERT INTO bgtBudgetSet (bgsYear, bgsNo, bgsDate, bgsTeaCode, bgsMarkUnitNo, bg
   (115, 5, '20260507', '1', '1000', 'A001', '0', '4', 0, N'學務處流用(待填明細)', NULL, NULL, NULL),
   (115, 6, '20260508', '1', '1000', 'A001', '10', '4', 0, N'自籌收入流用(待填明細)', NULL, NULL, NULL)
 GO
+
+-- == FrmBudget ==
+-- Unit-budget lines (bgtKind '3') of 2100 without month amounts, for the allocation mode (BUDGET3).
+INSERT INTO bgtBudget (bgtYear, bgtNo, bgsNo, bgtTeaCode, bgtMarkUnitNo, bgtMarkUserNo, bgtDepCode, bgtWorkUnitNo, bgtOutlayYear, bgtPlanCode, bgtOutlayCode, bgtBgtSourceCode, bgtAccKind, bgtBizCode, bgtKind, bgtIndepFlag, bgtMoney, bgtDate, bgtMemo, PassFlag, PassDTime, PassUser, CreateDTime, CreateUser, ModifyDTime, ModifyUser, bgtSubKind, bgtKindSet, bgtPlanCateCode, bgtBgtSourCnt) VALUES
+  (115, 801, NULL, '1', '2100', 'U001', '2100', NULL, 115, '5101', '0202', '0', '1', 'B2101', '3', '0', 1200000, '20260101', N'單位經費-教學差旅費', NULL, NULL, NULL, '20260101', N'李教務', NULL, NULL, NULL, NULL, NULL, NULL),
+  (115, 802, NULL, '1', '2100', 'U001', '2100', NULL, 115, '5101', '0102', '0', '1', 'B2101', '3', '0', 1200000, '20260101', N'單位經費-教學加班費', NULL, NULL, NULL, '20260101', N'李教務', NULL, NULL, NULL, NULL, NULL, NULL)
+GO

@@ -1,30 +1,29 @@
 Namespace DB.Base.BIZ
 
     Public Class CheckBudget
-        ' For one account key: "" when the money committed on it (actVisa lines of approved commitments of year
-        ' parYear) stays within its budget (bgtBudget lines of that year other than kinds 1-3, which only
-        ' spread the budget), else a message naming plan, outlay and both amounts. parOulCode is the outlay
-        ' code's first two characters. Runs on parConn and parTrans (rows of the same save count).
-        ' Work unit, date and the other positions (Nothing, -1, month, 0, False) change nothing.
+        ' For one account (year, plan, outlay year, outlay code's first two characters parOulCode, source, account
+        ' kind): "" when the money committed on it (actVisa lines of approved commitments of year parYear) stays
+        ' within its budget (bgtBudget lines of that year other than kinds 1-3, which only spread the budget),
+        ' else a message naming plan, outlay and both amounts. Runs on parConn and parTrans (rows of the same
+        ' save count). Work item, departments, date and the other positions (Nothing, -1, month, 0, False) do not
+        ' narrow the account: a line without a work item still draws on its plan's budget.
         Public Shared Function FrieActCheckOverVisaBudget(ByVal par1 As Object, ByVal parDate As String, ByVal par3 As Object, ByVal parMonth As Object, ByVal parYear As Integer, ByVal par6 As Object, ByVal parPlanCode As String, ByVal parOulYear As Integer, ByVal parOulCode As String, ByVal parBizCode As String, ByVal parSourceCode As String, ByVal parAccKind As String, ByVal parDepCode As String, ByVal parWorkUnitNo As String, ByVal par15 As Object, ByVal par16 As Object, ByVal par17 As Object, ByVal parConn As SqlConnection, ByVal par19 As Object, ByVal par20 As Object, ByVal par21 As Object, ByVal parTrans As SqlTransaction) As String
             Dim Params As New List(Of SqlParameter)
             Params.Add(New SqlParameter("@parYear", parYear))
             Params.Add(New SqlParameter("@parOulYear", parOulYear))
             Params.Add(New SqlParameter("@parPlanCode", parPlanCode & ""))
             Params.Add(New SqlParameter("@parOulCode", parOulCode & "%"))
-            Params.Add(New SqlParameter("@parBizCode", parBizCode & ""))
             Params.Add(New SqlParameter("@parSourceCode", parSourceCode & ""))
             Params.Add(New SqlParameter("@parAccKind", parAccKind & ""))
-            Params.Add(New SqlParameter("@parDepCode", parDepCode & ""))
             Dim DT As DataTable = ToolsFun.MsDbFun.GetDbTable( _
                 "Select (Select IsNull(Sum(bgtMoney),0) From bgtBudget Where bgtYear=@parYear And bgtOutlayYear=@parOulYear" & _
-                "   And IsNull(bgtPlanCode,'')=@parPlanCode And bgtOutlayCode Like @parOulCode And IsNull(bgtBizCode,'')=@parBizCode" & _
-                "   And IsNull(bgtBgtSourceCode,'')=@parSourceCode And IsNull(bgtAccKind,'')=@parAccKind And IsNull(bgtDepCode,'')=@parDepCode" & _
+                "   And IsNull(bgtPlanCode,'')=@parPlanCode And bgtOutlayCode Like @parOulCode" & _
+                "   And IsNull(bgtBgtSourceCode,'')=@parSourceCode And IsNull(bgtAccKind,'')=@parAccKind" & _
                 "   And IsNull(bgtKind,'0') Not In ('1','2','3')) As BudgetMoney," & _
                 " (Select IsNull(Sum(V.acvMoney),0) From actVisa V Join actMain M On M.acmYear=V.acmYear And M.acmNo=V.acmNo" & _
                 "   Where V.acmYear=@parYear And M.acmPassFlag='1' And V.acvOutlayYear=@parOulYear" & _
-                "   And IsNull(V.acvPlanCode,'')=@parPlanCode And V.acvOutlayCode Like @parOulCode And IsNull(V.acvBizCode,'')=@parBizCode" & _
-                "   And IsNull(V.acvBgtSourceCode,'')=@parSourceCode And IsNull(V.acvAccKind,'')=@parAccKind And IsNull(M.acmBgtUnitNo,'')=@parDepCode) As VisaMoney", _
+                "   And IsNull(V.acvPlanCode,'')=@parPlanCode And V.acvOutlayCode Like @parOulCode" & _
+                "   And IsNull(V.acvBgtSourceCode,'')=@parSourceCode And IsNull(V.acvAccKind,'')=@parAccKind) As VisaMoney", _
                 Params, parConn, parTrans)
             Dim BudgetMoney As Double = Val(DT.Rows(0)("BudgetMoney") & "")
             Dim VisaMoney As Double = Val(DT.Rows(0)("VisaMoney") & "")

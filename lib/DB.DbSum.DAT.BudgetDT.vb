@@ -43,8 +43,9 @@ Namespace DB.DbSum.DAT
         ' Makes the record of parNextYear (0 = the year after parAcmYear) for the approved, open record
         ' with word number parAcmWordNum (parAcmNo -1 = the first such record of the year), holding what
         ' is still open on each visa line, marked as carried (acmBgtKind = parBgtKind) from it.
-        ' parPlanCodes: the ticked "ver:plan" level-1 plans; only lines under them are carried ("" = all).
-        ' parPassFlag True marks the new record approved. Returns the new acmNo, or
+        ' parPlanCodes (the ticked "ver:plan" level-1 plans) and parPassFlag cannot be told from the callers; plainest
+        ' meaning taken: only lines under those plans are carried ("" = all), True marks the new record approved.
+        ' Returns the new acmNo, or
         ' -1 no such record, -2 the word number is already in the next year, -3 nothing open to carry.
         Public Shared Function ActNoToNextYearRestV1(ByVal parAcmWordNum As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parPassFlag As Boolean,
                                                      ByVal parConn As SqlConnection, ByVal parPlanCodes As String, ByVal parNextYear As Integer, ByVal parBgtKind As String,
@@ -171,7 +172,7 @@ Namespace DB.DbSum.DAT
             Params.Add(New SqlParameter("@parAcmYear", parAcmYear))
             Params.Add(New SqlParameter("@parAcmNo", parAcmNo))
             Dim DT As DataTable = MsDbFun.GetDbTable(" Select M.acmWordNum, IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo) As DepCode, M.acmWorkUnitNo, M.acmWorkUserNo, " &
-                    " L.acvOutlayYear, L.acvPlanCode, L.acvOutlayCode, L.acvBgtSourceCode, L.acvAccKind, L.acvBizCode, Sum(L.acvMoney) As Money " &
+                    " L.acvOutlayYear, L.acvPlanCode, L.acvOutlayCode, L.acvBgtSourceCode, L.acvAccKind, L.acvBizCode, Sum(L.acvMoney) As SumMoney " &
                     " From actMain M, (" & LeafSql() & ") L Where M.acmYear=@parAcmYear And M.acmNo=@parAcmNo " &
                     " Group By M.acmWordNum, IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo), M.acmWorkUnitNo, M.acmWorkUserNo, " &
                     " L.acvOutlayYear, L.acvPlanCode, L.acvOutlayCode, L.acvBgtSourceCode, L.acvAccKind, L.acvBizCode ", Params, parConn, parTrans)
@@ -190,7 +191,7 @@ Namespace DB.DbSum.DAT
                 Params.Add(New SqlParameter("@bgtAccKind", Row("acvAccKind")))
                 Params.Add(New SqlParameter("@bgtBizCode", Row("acvBizCode")))
                 Params.Add(New SqlParameter("@bgtKind", parBgtKind & ""))
-                Params.Add(New SqlParameter("@bgtMoney", Row("Money")))
+                Params.Add(New SqlParameter("@bgtMoney", Row("SumMoney")))
                 Params.Add(New SqlParameter("@bgtMemo", "結轉 " & Row("acmWordNum")))
                 ExecSql(" Insert Into bgtBudget (bgtYear, bgtNo, bgtTeaCode, bgtMarkUnitNo, bgtMarkUserNo, bgtDepCode, bgtOutlayYear, bgtPlanCode, bgtOutlayCode, " &
                         "   bgtBgtSourceCode, bgtAccKind, bgtBizCode, bgtKind, bgtIndepFlag, bgtMoney, bgtDate, bgtMemo, PassFlag, CreateDTime) " &

@@ -9,7 +9,8 @@ Partial Public Class FrmBgtAdj
     '以下取得主table BgtBudget 的下一個 bgtNo, 採List Name以取得中間value
     '   ---------------------------------------------------------------------
     Private Function GetbgtBudget_bgtNo() As String
-        Return GetDbTableYearInc("bgtBudget", "bgtYear", intDefYear, "bgtNo", 1, False, Nothing, Nothing)
+        ' Lines added but not saved yet already hold numbers: a new line takes the next one after them.
+        Return Math.Max(Val(GetDbTableYearInc("bgtBudget", "bgtYear", intDefYear, "bgtNo", 1, False, Nothing, Nothing)), Val(ViewState("BudgetDT").Compute("Max(bgtNo)", "") & "") + 1)
     End Function
 
     Private Sub BtnAddDetail_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnAddDetail.Click

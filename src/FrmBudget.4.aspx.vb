@@ -24,7 +24,7 @@ Partial Public Class FrmBudget
 
         '20081009設，人事費必需流出
         If DDLKind.SelectedValue = "4" Then
-            If Left(DDLOutlay.SelectedValue, 2) = "01" Then
+            If Left(Mid(DDLOutlay.SelectedValue, InStr(DDLOutlay.SelectedValue, ":") + 1), 2) = "01" Then
                 If CDbl(TBBudget.Text) > 0 Then
                     Return "人事費不可流入。"
                 End If

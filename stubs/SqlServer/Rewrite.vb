@@ -280,7 +280,7 @@ Public Module TSql
         End If
         c = TopRewrite(c)
         c = CallRewrites(c)
-        c = Regex.Replace(c, "\bAS\s+(n?varchar|n?char|money|smallmoney|smalldatetime|datetime2?|tinyint|bit|decimal|int)\b(\s*\(\s*[\w,\s]+\))?", Function(m) "AS " & PgType(m.Value.Substring(2)), RegexOptions.IgnoreCase)
+        c = Regex.Replace(c, "\bAS\s+(n?varchar|n?char|money|smallmoney|smalldatetime|datetime2?|tinyint|bit|decimal|int)\b(\s*\(\s*[\w,\s]+\))?(?=\s*\))", Function(m) "AS " & PgType(m.Value.Substring(2)), RegexOptions.IgnoreCase)
         If Regex.IsMatch(c, "^\s*(CREATE|ALTER)\s+TABLE\b", RX) Then c = DdlRewrite(c)
         Return Unmask(c, lits)
     End Function
