@@ -15,9 +15,9 @@ Public Class FrmBgtAdjTests
         Return Regex.Matches(B.Html, "name=""(DataGrid2\$ctl\d+\$)TBdgMoney""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList()
     End Function
 
-    ' The values of the inputs whose name ends with $id, disabled ones included.
+    ' The values of the inputs named id or ending with $id, disabled ones included.
     Private Shared Function Values(B As Browser, id As String) As List(Of String)
-        Return Regex.Matches(B.Html, "<input\b[^>]*name=""[^""]*\$" & id & """[^>]*>").Cast(Of Match).Select(Function(m) Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value).ToList()
+        Return Regex.Matches(B.Html, "<input\b[^>]*name=""(?:[^""]*\$)?" & id & """[^>]*>").Cast(Of Match).Select(Function(m) Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value).ToList()
     End Function
 
     ' The set rows of DataGrid1 (header and pager left out).
@@ -67,7 +67,7 @@ Public Class FrmBgtAdjTests
         Assert.Equal({"V", "115", "1", "115/03/10", "0", "教學研究辦公費流用至差旅費"}, Sets(B)(0))
         Assert.Equal({"", "115", "2"}, Sets(B)(1).Take(3))
         Assert.Equal("1", SetNo(B))
-        Assert.Equal("115/03/10", B.Fields("TBDate"))
+        Assert.Equal({"115/03/10"}, Values(B, "TBDate"))
         Assert.Equal({"-60,000", "60,000"}, Values(B, "TBdgMoney"))
         Assert.Contains("<option selected=""selected"" value=""115:0202"">0202 差旅費</option>", B.Html)
         Dim Months As List(Of String) = Values(B, "TBMonthMoney")
@@ -90,7 +90,7 @@ Public Class FrmBgtAdjTests
         Dim Link As String = Regex.Match(B.Html, "__doPostBack\(&#39;(DataGrid1\$[^&]*)&#39;,&#39;&#39;\)"">學生訓輔").Groups(1).Value
         B.PostBack(Link)
         Assert.Equal("2", SetNo(B))
-        Assert.Equal("115/04/15", B.Fields("TBDate"))
+        Assert.Equal({"115/04/15"}, Values(B, "TBDate"))
         Assert.Equal({"-30,000", "30,000"}, Values(B, "TBdgMoney"))
     End Sub
 

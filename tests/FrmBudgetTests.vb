@@ -99,9 +99,10 @@ Public Class FrmBudgetTests
         Assert.Equal(Third(1), B.Text("LBBgtNo"))
         Assert.Contains("value=""" & Third(8) & """ size=""60"" name=""TBMemo""", B.Html)
         Dim Page2 As String = Regex.Match(B.Html, "__doPostBack\(&#39;(DataGrid1\$ctl\d+\$ctl\d+)&#39;,&#39;&#39;\)"">2</a>").Groups(1).Value
+        Dim Page1 = DataRows(B).Select(Function(r) r(1)).ToList()
         B.PostBack(Page2)
-        Assert.Null(GridRow(B, Third(1)))
-        Assert.NotNull(GridRow(B, "1"))
+        Assert.NotEmpty(DataRows(B))
+        Assert.DoesNotContain(DataRows(B), Function(r) Page1.Contains(r(1)))
         Dim SortMoney As String = Regex.Match(B.Html, "__doPostBack\(&#39;(DataGrid1\$ctl01\$ctl\d+)&#39;,&#39;&#39;\)"">預算數").Groups(1).Value
         For Each Arrow In {"▲", "▼"}
             B.PostBack(SortMoney)
@@ -111,9 +112,9 @@ Public Class FrmBudgetTests
         Next
     End Sub
 
-    ' BGT-3 add with the cascading lists and 12 months; BGT-4 edit and save; BGT-5 delete.
+    ' BGT-3: add a line with the cascading lists and 12 months, saved.
     <Fact>
-    Public Sub AddsEditsAndDeletesALine()
+    Public Sub AddsALine()
         Dim B As Browser = Browser.SignedIn("U001")
         B.Open("FrmBudget.aspx?MenuID=BUDGET0")
         B.Click("BtnAdd")
@@ -125,7 +126,14 @@ Public Class FrmBudgetTests
         Assert.Equal({"推廣教育", "差旅費", "60,000", "5103", "115", "0202", "2100"}, {Row(4), Row(5), Row(6), Row(9), Row(10), Row(11), Row(12)})
         Assert.Equal(No, B.Text("LBBgtNo"))
         Assert.Equal(Enumerable.Repeat("5,000", 12), Months(B))
+    End Sub
 
+    ' BGT-4: edit a line and save it.
+    <Fact>
+    Public Sub EditsALine()
+        Dim B As Browser = Browser.SignedIn("U001")
+        B.Open("FrmBudget.aspx?MenuID=BUDGET0")
+        Dim No As String = AddLine(B, "115:5103", "115:0202", 5000)
         B.Click("BtnEdit")
         B.Fields("DDLPlan") = "115:5103" : B.PostBack("DDLPlan")
         B.Fields("DDLOutlay") = "115:0201" : B.Fields("DDLAccKind") = "1" : B.Fields("TBBudget") = "120000"
@@ -133,8 +141,15 @@ Public Class FrmBudgetTests
         B.Click("BtnSave")
         Assert.Equal({"存檔成功!"}, B.Alerts)
         Assert.Equal({"辦公費", "120,000"}, {GridRow(B, No)(5), GridRow(B, No)(6)})
+        Assert.Equal(Enumerable.Repeat("10,000", 12), Months(B))
+    End Sub
 
-        SelectRow(B, No)
+    ' BGT-5: delete the selected line.
+    <Fact>
+    Public Sub DeletesALine()
+        Dim B As Browser = Browser.SignedIn("U001")
+        B.Open("FrmBudget.aspx?MenuID=BUDGET0")
+        Dim No As String = AddLine(B, "115:5103", "115:0202", 5000)
         B.Click("BtnDelete")
         Assert.Null(GridRow(B, No))
     End Sub
@@ -181,10 +196,9 @@ Public Class FrmBudgetTests
         Assert.True(IsDisabled(B, "CBAccount"))
     End Sub
 
-    ' BGT-7 and SORT-1: the dialog's lists cascade and carry the plans of earlier code years; its where
-    ' fragment (as Button1 builds it) in TBFindSql lists only the matching lines.
+    ' SORT-1: the dialog's lists cascade and carry the plans of earlier code years.
     <Fact>
-    Public Sub SearchesThroughTheDialog()
+    Public Sub DialogCascadesAndCarriesPlans()
         Dim D As Browser = Browser.SignedIn("A001")
         D.Open("FrmSortBudget.aspx?ShowType=0&mod=2")
         Assert.StartsWith("<option selected=""selected"" value="""">不區分", Regex.Match(D.Html, "<option[^>]*>[^<]*", RegexOptions.Singleline).Value)
@@ -200,7 +214,11 @@ Public Class FrmBudgetTests
         Assert.DoesNotContain("115:", Outlays)
         D.Open("FrmSortBudget.aspx?ShowType=2&mod=1")
         Assert.Contains("<tr style=""display:none""><td>用途別", D.Html)
+    End Sub
 
+    ' BGT-7: the dialog's where fragment (as Button1 builds it) in TBFindSql lists only the matching lines.
+    <Fact>
+    Public Sub SearchesThroughTheDialog()
         Dim B As Browser = Browser.SignedIn("U001")
         B.Open("FrmBudget.aspx?MenuID=BUDGET0")
         B.Fields("TBFindSql") = " and bgtDepCode='2100' and bgtOutlayYear=115 and bgtPlanCode like '5102%'"
