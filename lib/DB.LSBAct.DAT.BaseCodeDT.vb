@@ -5,15 +5,7 @@ Namespace DB.LSBAct.DAT
         ' department parDepCode when given. Work items carry no dates, so parDate (yyyy/MM/dd) changes nothing,
         ' nor do positions 1 and 3 (always omitted or Nothing).
         Public Shared Function GetDepBizDT(Optional ByVal par1 As Object = Nothing, Optional ByVal parYear As Object = Nothing, Optional ByVal par3 As Object = Nothing, Optional ByVal parDepCode As String = Nothing, Optional ByVal parDate As String = Nothing) As DataTable
-            Dim strSql As String = "Select LTRIM(STR(codCodeVer))+':'+bizCode As Code, bizName As Name From codBizCode Where codCodeVer=@parYear"
-            Dim Params As New List(Of SqlParameter)
-            Params.Add(New SqlParameter("@parYear", CInt(Val(parYear & ""))))
-            If parDepCode & "" <> "" Then
-                strSql &= " And dptCode=@parDepCode"
-                Params.Add(New SqlParameter("@parDepCode", parDepCode))
-            End If
-            strSql &= " Order By bizCode"
-            Return ToolsFun.MsDbFun.GetDbTable(strSql, Params)
+            Return DB.BasicData.DAT.BasicDataDT.GetBizNameDT(parDepCode, parYear)
         End Function
 
         ' Plans as a list: Code "codeYear<parJoin>planCode", Name "planCode name"; parDate (yyyy/MM/dd) gives the
