@@ -33,8 +33,8 @@ Namespace DB.Budget.DAT
 
         ' Budget lines (bgtBudget B) with the names the read-only grid shows: bgtDepName, dptName (using unit),
         ' BizName, accKindName, plnPlanName, oulOutlayName. Each filter applies only when given; parWhereTxt is
-        ' a two-column array of (column, value) pairs, each an equality on B. Ordered by bgtNo unless parOrderTxt.
-        ' The command position is always Nothing: the query runs on a connection of its own.
+        ' a two-column array of (column, value) pairs, each an equality on B. Ordered by bgtNo.
+        ' Callers give only the year, set number and pairs: the other positions are always Nothing or 0 and change nothing.
         Public Shared Function GetbgtBudgetDT(Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parYear As Integer = 0, Optional ByVal parBgtNo As String = Nothing, Optional ByVal parBgsNo As String = Nothing, Optional ByVal parDepCode As String = Nothing, Optional ByVal parBgtDepCode As String = Nothing, Optional ByVal parPlanCode As String = Nothing, Optional ByVal parOulYear As Integer = 0, Optional ByVal parOulCode As String = Nothing, Optional ByVal parWhereTxt As Array = Nothing, Optional ByVal parOrderTxt As String = Nothing) As DataTable
             Dim strSql As String
             Dim Params As New List(Of SqlParameter)
@@ -51,33 +51,9 @@ Namespace DB.Budget.DAT
                 strSql &= " And B.bgtYear=@parYear"
                 Params.Add(New SqlParameter("@parYear", parYear))
             End If
-            If parBgtNo & "" <> "" Then
-                strSql &= " And B.bgtNo=@parBgtNo"
-                Params.Add(New SqlParameter("@parBgtNo", CInt(Val(parBgtNo))))
-            End If
             If parBgsNo & "" <> "" Then
                 strSql &= " And B.bgsNo=@parBgsNo"
                 Params.Add(New SqlParameter("@parBgsNo", CInt(Val(parBgsNo))))
-            End If
-            If parDepCode & "" <> "" Then
-                strSql &= " And B.bgtWorkUnitNo=@parDepCode"
-                Params.Add(New SqlParameter("@parDepCode", parDepCode))
-            End If
-            If parBgtDepCode & "" <> "" Then
-                strSql &= " And B.bgtDepCode=@parBgtDepCode"
-                Params.Add(New SqlParameter("@parBgtDepCode", parBgtDepCode))
-            End If
-            If parPlanCode & "" <> "" Then
-                strSql &= " And B.bgtPlanCode=@parPlanCode"
-                Params.Add(New SqlParameter("@parPlanCode", parPlanCode))
-            End If
-            If parOulYear <> 0 Then
-                strSql &= " And B.bgtOutlayYear=@parOulYear"
-                Params.Add(New SqlParameter("@parOulYear", parOulYear))
-            End If
-            If parOulCode & "" <> "" Then
-                strSql &= " And B.bgtOutlayCode=@parOulCode"
-                Params.Add(New SqlParameter("@parOulCode", parOulCode))
             End If
             If parWhereTxt IsNot Nothing Then
                 For i As Integer = 0 To parWhereTxt.GetUpperBound(0)
@@ -85,11 +61,7 @@ Namespace DB.Budget.DAT
                     Params.Add(New SqlParameter("@parWhere" & i, parWhereTxt.GetValue(i, 1)))
                 Next
             End If
-            If parOrderTxt & "" <> "" Then
-                strSql &= parOrderTxt
-            Else
-                strSql &= " Order By B.bgtYear, B.bgtNo"
-            End If
+            strSql &= " Order By B.bgtYear, B.bgtNo"
             Return ToolsFun.MsDbFun.GetDbTable(strSql, Params)
         End Function
 
