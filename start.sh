@@ -42,6 +42,7 @@ http {
   fastcgi_temp_path $RUN/nginx;
   server {
     listen 127.0.0.1:8080;
+    charset utf-8;
     root $ROOT/src;
     location / {
       include /etc/nginx/fastcgi_params;

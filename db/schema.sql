@@ -1,7 +1,5 @@
 -- Schema of the budget application (T-SQL; loaded by the SQL Server stand-in at each start).
 -- Column names are written in the exact case the code uses.
--- bgtBudget and bgtMonth have no primary key on purpose: a budget-adjustment set can add two
--- new lines with the same bgtNo before saving (see shared/gaps.md, GetbgtBudgetDT).
 
 -- ===== system / reference tables =====
 CREATE TABLE sysMenu (

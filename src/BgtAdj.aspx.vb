@@ -10,7 +10,7 @@ Partial Public Class FrmBgtAdj
     Public strShowPath As String
 
 
-    Dim intUnitDol As Integer                   '單位：元/千元/萬元
+    Protected intUnitDol As Integer                   '單位：元/千元/萬元
     Dim strModFlag As String                    '顯示模式
     Dim intDefYear As Integer                   '預設年
     Dim intDefMonth As Integer                  '預設月

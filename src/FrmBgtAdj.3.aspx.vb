@@ -66,7 +66,7 @@ Partial Public Class FrmBgtAdj
                 ViewState("BudgetDT").Rows(intJ).Item("bgtKind") = DDLKind.SelectedValue
 
                 '新台幣 --------
-                ViewState("BudgetDT").Rows(intJ).Item("bgtMoney") = IIf(Replace(DirectCast(DataGrid2.Items(intJ).FindControl("TBdgMoney"), TextBox).Text, ",", "") = "", System.DBNull.Value, Replace(DirectCast(DataGrid2.Items(intJ).FindControl("TBdgMoney"), TextBox).Text, ",", ""))
+                ViewState("BudgetDT").Rows(intJ).Item("bgtMoney") = IIf(Replace(DirectCast(DataGrid2.Items(intJ).FindControl("TBdgMoney"), TextBox).Text, ",", "") = "", System.DBNull.Value, Val(Replace(DirectCast(DataGrid2.Items(intJ).FindControl("TBdgMoney"), TextBox).Text, ",", "")) * intUnitDol)
                 ViewState("BudgetDT").Rows(intJ).Item("bgtMemo") = DirectCast(DataGrid2.Items(intJ).FindControl("TBdgMemo"), TextBox).Text
 
                 Call GetAcmWorkDate(intDefYear, TBDate.Text, Num1, Num2, StrDate)

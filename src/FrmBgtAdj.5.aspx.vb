@@ -215,13 +215,13 @@ Partial Public Class FrmBgtAdj
         Else
             Return "請輸入明細資料。"
         End If
+        If Not IsNumeric(Replace(TBBudget.Text, ",", "")) Then
+            Return "預算總額格式錯誤。"
+        End If
         ' Passes only when the detail total is zero or negative and equals the budget box. For
         ' example, +500 and -500 with budget 0 pass; +500 and -300 fail.
         If total > 0 OrElse Not total = FormatNumber(TBBudget.Text, 0) Then
             Return " 明細金額總數需為零，或是明細金額總數與總預算金額不符合。"
-        End If
-        If Not IsNumeric(Replace(TBBudget.Text, ",", "")) Then
-            Return "預算總額格式錯誤。"
         End If
         If Trim(TBDate.Text) <> "" Then
             Dim tmpstr As String

@@ -34,7 +34,7 @@
     <asp:Button ID="BtnSearch" runat="server" Text="查詢" />
     <asp:Button ID="BtnPrint" runat="server" Text="列印" OnClientClick="window.print();" />
     <asp:Button ID="BtnImportGBA" runat="server" Text="匯入" />
-    <asp:Button ID="BtnExit" runat="server" Text="離開" />
+    <asp:Button ID="BtnExit" runat="server" Text="離開" OnClientClick="location.href='Login.aspx'; return false;" />
     <asp:Label ID="LBUnitName" runat="server" />
   </div>
   <asp:DataGrid ID="DataGrid1" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="5">
@@ -79,7 +79,7 @@
         <ItemTemplate>
           <asp:Button ID="BtnMonthly" runat="server" Text="月分配" CssClass='<%# Container.ItemIndex %>' OnClick="BtnMonthly_Click" />
           <asp:DataList ID="DataList1" runat="server" RepeatColumns="6" RepeatDirection="Horizontal" OnItemDataBound="DataList1_ItemDataBound">
-            <ItemTemplate><%# Eval("bgtmMonth") %>月 <asp:TextBox ID="TBMonthMoney" runat="server" Columns="7" Text='<%# Eval("bgtmMoney", "{0:0}") %>' /></ItemTemplate>
+            <ItemTemplate><%# Eval("bgtmMonth") %>月 <asp:TextBox ID="TBMonthMoney" runat="server" Columns="7" Text='<%# string.Format("{0:0}", Convert.ToDecimal(Eval("bgtmMoney")) / intUnitDol) %>' /></ItemTemplate>
           </asp:DataList>
         </ItemTemplate>
       </asp:TemplateColumn>

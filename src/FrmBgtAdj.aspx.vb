@@ -123,7 +123,7 @@ Partial Public Class FrmBgtAdj
 
                 '以目前所在的位置顯示資料
                 If Me.strAddNo <> Nothing Then
-                    MoveToCurrentData(parYear:=Replace(Me.DataGrid1.Items(Me.DataGrid1.SelectedIndex).Cells(1).Text, "&nbsp;", ""), parBgsNo:=Replace(Me.DataGrid1.Items(Me.DataGrid1.SelectedIndex).Cells(2).Text, "&nbsp;", ""), parBgtKind:=1, parWhereTxt:=TBFindSql.Value)
+                    MoveToCurrentData(parYear:=Replace(Me.DataGrid1.Items(Me.DataGrid1.SelectedIndex).Cells(1).Text, "&nbsp;", ""), parBgsNo:=Replace(Me.DataGrid1.Items(Me.DataGrid1.SelectedIndex).Cells(2).Text, "&nbsp;", ""), parBgtKind:=4, parWhereTxt:=TBFindSql.Value)
                     Me.strAddNo = Nothing
                 Else
                     GetCurrentData(parYear:=Replace(Me.DataGrid1.Items(Me.DataGrid1.SelectedIndex).Cells(1).Text, "&nbsp;", ""), parBgsNo:=Replace(Me.DataGrid1.Items(Me.DataGrid1.SelectedIndex).Cells(2).Text, "&nbsp;", ""), parWhereTxt:=TBFindSql.Value)

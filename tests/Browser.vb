@@ -11,6 +11,7 @@ Public Class Browser
     Private ReadOnly Client As HttpClient
     Public Property Url As Uri
     Public Property Html As String = ""
+    Public Property CharSet As String
     Public ReadOnly Fields As New Dictionary(Of String, String)
 
     Public Sub New()
@@ -55,6 +56,7 @@ Public Class Browser
     Private Function Load(response As HttpResponseMessage) As String
         Url = response.RequestMessage.RequestUri
         Html = response.Content.ReadAsStringAsync().Result
+        CharSet = response.Content.Headers.ContentType?.CharSet
         If response.StatusCode <> HttpStatusCode.OK Then Throw New Exception($"HTTP {CInt(response.StatusCode)} for {Url}:{vbLf}{Html}")
         ReadForm()
         Return Html

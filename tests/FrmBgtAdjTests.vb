@@ -133,6 +133,52 @@ Public Class FrmBgtAdjTests
         Assert.Equal(3, Regex.Matches(B.Html, "LBdgAcvNo[^""]*"" title=""(\d+)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct().Count())
     End Sub
 
+    ' ADJ-3 in thousands (BGTADJ2): line and month amounts are typed in thousands and stored in yuan,
+    ' and an edit of the memo alone then saves.
+    <Fact>
+    Public Sub Adj3_ThousandsAreStoredInYuan()
+        Dim B As Browser = Page("BGTADJ2")
+        B.Click("BtnAdd")
+        Dim No As String = SetNo(B), L As List(Of String) = Lines(B)
+        FillLine(B, L(0), "5101", "0201", "1", "-12")
+        FillLine(B, L(1), "5101", "0202", "1", "12")
+        B.Click(L(0) & "BtnMonthly")
+        Assert.Equal({"-12", "12"}, Values(B, "TBdgMoney"))
+        B.Fields(L(0) & "DataList1$ctl00$TBMonthMoney") = "-12"
+        B.Fields("TBBudget") = "0" : B.Fields("TBMemo") = "ADJ-3 thousands"
+        B.Click("BtnSave")
+        Assert.Empty(B.Alerts)
+        Find(B, " And S.bgsNo=" & No)
+        B.Click("BtnEdit")
+        B.Fields("TBMemo") = "ADJ-3 thousands edited"
+        B.Click("BtnSave")
+        Assert.Empty(B.Alerts)
+        B = Page()
+        Find(B, " And S.bgsNo=" & No)
+        Assert.Equal("ADJ-3 thousands edited", Sets(B)(0)(5))
+        Assert.Equal({"-12,000", "12,000"}, Values(B, "TBdgMoney"))
+        Assert.Equal("-12000", Values(B, "TBMonthMoney")(0))
+    End Sub
+
+    ' After a new set is saved, the header, the V row and the lines are those of the selected set,
+    ' and 刪除 removes exactly that set.
+    <Fact>
+    Public Sub Adj3Adj5_AfterAddTheSelectedSetIsShownAndDeleted()
+        Dim B As Browser = Page()
+        Dim Kept As String = AddSet(B, "ADJ-3 kept", 300)
+        Find(B, " And S.bgsNo=" & Kept)
+        Dim Added As String = AddSet(B, "ADJ-3 added", 400)
+        Assert.Equal({"V", "115", Kept}, Sets(B)(0).Take(3))
+        Assert.Equal(Kept, SetNo(B))
+        Assert.Equal({"-300", "300"}, Values(B, "TBdgMoney"))
+        B.Click("BtnDelete")
+        Find(B, " And S.bgsNo=" & Kept)
+        Assert.Empty(Sets(B))
+        Find(B, " And S.bgsNo=" & Added)
+        Assert.Equal(Added, SetNo(B))
+        Assert.Equal({"-400", "400"}, Values(B, "TBdgMoney"))
+    End Sub
+
     ' ADJ-4: edit a set's lines, months and memo and save.
     <Fact>
     Public Sub Adj4_EditsAndSaves()
@@ -252,7 +298,7 @@ Public Class FrmBgtAdjTests
         Assert.Equal("不同工作計畫間不得流用。" & vbCrLf, TrySave({"5101", "0201", "1", "-1000"}, {"5102", "0202", "1", "1000"}))
     End Sub
 
-    ' The totals, month and date rules.
+    ' The totals, month and date rules; an empty total is refused as a bad total.
     <Fact>
     Public Sub Rules_RefuseBadTotalsMonthsAndDates()
         Const Total As String = " 明細金額總數需為零，或是明細金額總數與總預算金額不符合。"
@@ -261,6 +307,7 @@ Public Class FrmBgtAdjTests
         Assert.Equal(Total, TrySave({"5101", "0201", "1", "-1000"}, {"5101", "0202", "1", "1000"}, "-5"))
         Assert.Equal(" 序號第 1 號，月分配數總數為 0" & vbCrLf & "與金額不符合。", TrySave({"5101", "0201", "1", "-1000"}, {"5101", "0202", "1", "1000"}, months:=True))
         Assert.Equal("核定日期格式錯誤。", TrySave({"5101", "0201", "1", "-1000"}, {"5101", "0202", "1", "1000"}, dateText:="115/02/30"))
+        Assert.Equal("預算總額格式錯誤。", TrySave({"5101", "0201", "1", "-1000"}, {"5101", "0202", "1", "1000"}, ""))
     End Sub
 
     ' CheckOverBudgetAfterSave: a net inflow above 20 % of the original budget (plan 5101 has none for

@@ -15,12 +15,14 @@ Public Class StartTests
         Assert.Contains("frmCarryFun.aspx?MenuID=", B.Html)
     End Sub
 
-    ' A menu entry that is not in the menu table shows the permission message and ends the page.
+    ' A menu entry that is not in the menu table shows the permission message and ends the page;
+    ' the response declares utf-8, so the browser reads the message that comes before any markup.
     <Fact>
     Public Sub UnknownMenuShowsOnlyThePermissionMessage()
         Dim B As Browser = Browser.SignedIn()
         B.Open("FrmBudget.aspx?MenuID=NONE")
         Assert.Equal({"您沒有權限進入此單元。"}, B.Alerts)
         Assert.DoesNotContain("<form", B.Html)
+        Assert.Equal("utf-8", B.CharSet)
     End Sub
 End Class
