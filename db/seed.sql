@@ -551,6 +551,7 @@ GO
 --   114/13 '114CF013' carried to 115/11 (no payments: can be deleted)
 --   114/14 '114CF014' carried to 115/12, which has a payment of 10,000 (cannot be deleted)
 --   114/15..17 '114CF015'..'114CF017' 30,000 each (amount checks)
+--   'CF-TOP'  114/18 '114CF018' 20,000 and 114/19 '114CF019' 10,000, listed under their top word number
 INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmSourWordNum, acmMarkDate, acmWorkUserNo, acmWorkUnitNo, acmBgtUnitNo, acmMemo, acmFinalKind, acmPassFlag, acmBgtKind, acmBgtYear, acmBgtAcmNo) VALUES
   (114, 11, '114CF011', NULL, NULL, '20251002', 'U001', '2100', '2100', N'圖書採購', NULL, '1', NULL, NULL, NULL),
   (114, 12, '114CF012', NULL, NULL, '20251003', 'U001', '2100', '2100', N'實驗耗材', NULL, '1', NULL, NULL, NULL),
@@ -559,6 +560,8 @@ INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmSourWordNum, 
   (114, 15, '114CF015', NULL, NULL, '20251006', 'U001', '2100', '2100', N'講座鐘點', NULL, '1', NULL, NULL, NULL),
   (114, 16, '114CF016', NULL, NULL, '20251007', 'U001', '2100', '2100', N'印刷費', NULL, '1', NULL, NULL, NULL),
   (114, 17, '114CF017', NULL, NULL, '20251008', 'U001', '2100', '2100', N'郵電費', NULL, '1', NULL, NULL, NULL),
+  (114, 18, '114CF018', 'CF-TOP', NULL, '20251009', 'U001', '2100', '2100', N'水電費', NULL, '1', NULL, NULL, NULL),
+  (114, 19, '114CF019', 'CF-TOP', NULL, '20251009', 'U001', '2100', '2100', N'電話費', NULL, '1', NULL, NULL, NULL),
   (115, 11, '114CF013', NULL, NULL, '20260105', 'U001', '2100', '2100', N'教室修繕', NULL, '1', '1', 114, 13),
   (115, 12, '114CF014', NULL, NULL, '20260105', 'U001', '2100', '2100', N'體育器材', NULL, '1', '1', 114, 14)
 GO
@@ -570,6 +573,8 @@ INSERT INTO actVisa (acmYear, acmNo, acvNo, acvMoney, acvMemo, acvPlanCode, acvO
   (114, 15, 1, 30000, N'鐘點費', '5101', '0201', 114, '0', 'B2101', '1', '2'),
   (114, 16, 1, 30000, N'印刷', '5101', '0201', 114, '0', 'B2101', '1', '2'),
   (114, 17, 1, 30000, N'郵電', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (114, 18, 1, 20000, N'水電', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (114, 19, 1, 10000, N'電話', '5101', '0201', 114, '0', 'B2101', '1', '2'),
   (115, 11, 1, 60000, N'修繕', '5101', '0201', 114, '0', 'B2101', '1', '2'),
   (115, 12, 1, 40000, N'器材', '5101', '0201', 114, '0', 'B2101', '1', '2')
 GO

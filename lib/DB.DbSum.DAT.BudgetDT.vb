@@ -41,12 +41,13 @@ Namespace DB.DbSum.DAT
         End Function
 
         ' Makes the record of parNextYear (0 = the year after parAcmYear) for the approved, open record
-        ' with word number parAcmWordNum (parAcmNo -1 = the first such record of the year), holding what
+        ' with word number parAcmWordNum, its own or the one the pages list (top, else source, else own)
+        ' (parAcmNo -1 = the first such record of the year not yet in the next year), holding what
         ' is still open on each visa line, marked as carried (acmBgtKind = parBgtKind) from it.
         ' parPlanCodes (the ticked "ver:plan" level-1 plans) and parPassFlag cannot be told from the callers; plainest
         ' meaning taken: only lines under those plans are carried ("" = all), True marks the new record approved.
         ' Returns the new acmNo, or
-        ' -1 no such record, -2 the word number is already in the next year, -3 nothing open to carry.
+        ' -1 no such record, -2 every such record is already in the next year, -3 nothing open to carry.
         Public Shared Function ActNoToNextYearRestV1(ByVal parAcmWordNum As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parPassFlag As Boolean,
                                                      ByVal parConn As SqlConnection, ByVal parPlanCodes As String, ByVal parNextYear As Integer, ByVal parBgtKind As String,
                                                      ByVal parTrans As SqlTransaction) As Integer
@@ -55,18 +56,17 @@ Namespace DB.DbSum.DAT
             Params.Add(New SqlParameter("@parAcmYear", parAcmYear))
             Params.Add(New SqlParameter("@parAcmWordNum", parAcmWordNum & ""))
             Params.Add(New SqlParameter("@parNextYear", intNextYear))
-            Dim strSql As String = " Select acmNo From actMain Where acmYear=@parAcmYear And acmWordNum=@parAcmWordNum " &
-                                   " And IsNull(acmPassFlag,'')='1' And IsNull(acmFinalKind,'0')='0' "
+            Dim strSql As String = " Select M.acmNo, (Select Count(*) From actMain N Where N.acmYear=@parNextYear And N.acmWordNum=M.acmWordNum) As Carried " &
+                                   " From actMain M Where M.acmYear=@parAcmYear And @parAcmWordNum In (M.acmWordNum, IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum)) " &
+                                   " And IsNull(M.acmPassFlag,'')='1' And IsNull(M.acmFinalKind,'0')='0' "
             If parAcmNo > 0 Then
-                strSql &= " And acmNo=@parAcmNo "
+                strSql &= " And M.acmNo=@parAcmNo "
                 Params.Add(New SqlParameter("@parAcmNo", parAcmNo))
             End If
-            Dim DT As DataTable = MsDbFun.GetDbTable(strSql & " Order By acmNo ", Params, parConn, parTrans)
+            Dim DT As DataTable = MsDbFun.GetDbTable(strSql & " Order By 2, M.acmNo ", Params, parConn, parTrans)
             If DT.Rows.Count = 0 Then Return -1
+            If DT.Rows(0)("Carried") > 0 Then Return -2
             Dim intSrcNo As Integer = DT.Rows(0)("acmNo")
-
-            DT = MsDbFun.GetDbTable(" Select Count(*) From actMain Where acmYear=@parNextYear And acmWordNum=@parAcmWordNum ", Params, parConn, parTrans)
-            If DT.Rows(0)(0) > 0 Then Return -2
 
             Dim intNewNo As Integer = MsDbFun.GetDbTableYearInc("actMain", "acmYear", intNextYear, "acmNo", 1, False, parConn, parTrans)
             Params.Clear()
@@ -200,8 +200,8 @@ Namespace DB.DbSum.DAT
             Next
         End Sub
 
-        ' Removes the carried records (acmBgtKind '1') of year parAcmYear with word number parAcmWordNum
-        ' (parAcmNo -1 = all of them) with their levels and "More" lines; parBgtFlag True also removes the
+        ' Removes the carried records (acmBgtKind '1') of year parAcmYear with word number parAcmWordNum,
+        ' its own or the one the pages list (parAcmNo -1 = all of them) with their levels and "More" lines; parBgtFlag True also removes the
         ' budget lines UpdateCarrayOverBgtData made for them. parTrans Nothing = in a transaction of its own.
         ' Returns the number of records removed, or -1 none found, -2 one of them has payments (nothing removed).
         Public Shared Function DelActNoData(ByVal parAcmWordNum As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parBgtFlag As Boolean,
@@ -221,9 +221,9 @@ Namespace DB.DbSum.DAT
                 Params.Add(New SqlParameter("@parAcmYear", parAcmYear))
                 Params.Add(New SqlParameter("@parAcmWordNum", parAcmWordNum & ""))
                 Params.Add(New SqlParameter("@parAcmNo", parAcmNo))
-                Dim DT As DataTable = MsDbFun.GetDbTable(" Select M.acmNo, (Select Count(*) From actPayVisa P Where P.acmYear=M.acmYear And P.acmNo=M.acmNo) " &
+                Dim DT As DataTable = MsDbFun.GetDbTable(" Select M.acmNo, M.acmWordNum, (Select Count(*) From actPayVisa P Where P.acmYear=M.acmYear And P.acmNo=M.acmNo) " &
                         " + (Select Count(*) From actPay P Where P.acmYear=M.acmYear And P.acmNo=M.acmNo) As PayCnt " &
-                        " From actMain M Where M.acmYear=@parAcmYear And M.acmWordNum=@parAcmWordNum And IsNull(M.acmBgtKind,'')='1' " &
+                        " From actMain M Where M.acmYear=@parAcmYear And @parAcmWordNum In (M.acmWordNum, IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum)) And IsNull(M.acmBgtKind,'')='1' " &
                         " And (@parAcmNo<=0 Or M.acmNo=@parAcmNo) ", Params, conn, trans)
                 If DT.Rows.Count = 0 Then
                     intResult = -1
@@ -237,13 +237,13 @@ Namespace DB.DbSum.DAT
                         For Each strTable As String In New String() {"actVisa2More", "actVisa1More", "actVisaMore", "actVisa2", "actVisa1", "actVisa", "actMain2", "actMain1", "actMain"}
                             ExecSql(" Delete From " & strTable & " Where acmYear=@parAcmYear And acmNo=@parAcmNo ", Params, conn, trans)
                         Next
+                        If parBgtFlag Then
+                            Params.Clear()
+                            Params.Add(New SqlParameter("@bgtYear", parAcmYear))
+                            Params.Add(New SqlParameter("@bgtMemo", "結轉 " & Row("acmWordNum")))
+                            ExecSql(" Delete From bgtBudget Where bgtYear=@bgtYear And bgtMemo=@bgtMemo ", Params, conn, trans)
+                        End If
                     Next
-                    If parBgtFlag Then
-                        Params.Clear()
-                        Params.Add(New SqlParameter("@bgtYear", parAcmYear))
-                        Params.Add(New SqlParameter("@bgtMemo", "結轉 " & parAcmWordNum))
-                        ExecSql(" Delete From bgtBudget Where bgtYear=@bgtYear And bgtMemo=@bgtMemo ", Params, conn, trans)
-                    End If
                     intResult = DT.Rows.Count
                 End If
                 If parTrans Is Nothing Then trans.Commit()

@@ -310,7 +310,7 @@ Public Class FrmCarryFun
         strSql &= "                   , IsNull(IsNull(V2.acvNo1, V1.acvNo1), 0) as acvNo1  " & vbCrLf
         strSql &= "                   , IsNull(V2.acvNo2,0) As acvNo2  " & vbCrLf
         strSql &= "                   , IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) As acmWordNum, D.dptName As WorkDepName  " & vbCrLf
-        strSql &= "                   , IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo)) As AcmBgtUnitNo " & vbCrLf
+        strSql &= "                   , IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)) As AcmBgtUnitNo " & vbCrLf
         strSql &= "                   , IsNull(M1.acmMarkDate, M.acmMarkDate) as acmMarkDate  " & vbCrLf
         strSql &= "                   , ISNULL(M1.acmWorkUserNo, M.acmWorkUserNo) AS acmWorkUserNo " & vbCrLf
         strSql &= "                   , IsNull(IsNull(V2.acvBgtSourceCode,  V1.acvBgtSourceCode), V.acvBgtSourceCode) As acvBgtSourceCode" & vbCrLf

@@ -32,6 +32,14 @@ Public Class FrmCarryFunTests
         Return Regex.IsMatch(RowHtml(B, grid, wordNum), "<input[^>]*name=""[^""]*\$" & id & """[^>]*disabled")
     End Function
 
+    ' What the database (the stand-in's PostgreSQL) holds, where no page shows it.
+    Private Shared Function Stored(sql As String) As String
+        Using Conn As New Npgsql.NpgsqlConnection("Host=127.0.0.1;Port=5433;Username=postgres;Database=postgres")
+            Conn.Open()
+            Return New Npgsql.NpgsqlCommand(sql, Conn).ExecuteScalar() & ""
+        End Using
+    End Function
+
     ' Saves amounts for the word numbers' rows: (word number, normal amount, reserve amount).
     Private Shared Sub Tick(B As Browser, wordNum As String, normal As String, reserve As String)
         B.Fields(Name(B, "DataGrid1", wordNum, "CBdgSelect")) = "on"
@@ -58,7 +66,8 @@ Public Class FrmCarryFunTests
     End Sub
 
     ' CF-2: mode 1 saves a normal and a reserve amount as a kind-2 pay, read back in the grid; the
-    ' rest of the open amount is the 保留調整數. Mode 0 then carries the row into the next year.
+    ' rest of the open amount is the 保留調整數; the pay carries the commitment's unit. Mode 0 then
+    ' carries the row into the next year.
     <Fact>
     Public Sub SavesReserveThenCarries()
         Dim B As Browser = List("CARRY1", "114CF011")
@@ -71,6 +80,7 @@ Public Class FrmCarryFunTests
         Assert.Equal("工程延宕", B.Fields(Name(B, "DataGrid1", "114CF011", "TBReason")))
         Assert.Contains(">10,000<", RowHtml(B, "DataGrid1", "114CF011"))
         Assert.Contains(">100,000<", RowHtml(B, "DataGrid1", "114CF011"))
+        Assert.Equal("2100", Stored("Select acpWorkUnitNo From actPay Where acmYear=114 And acmNo=11 And acpPayKind='2'"))
 
         B = List("CARRY0", "114CF011")
         B.Fields(Name(B, "DataGrid1", "114CF011", "CBdgSelect")) = "on"
@@ -78,6 +88,19 @@ Public Class FrmCarryFunTests
         Assert.Equal({"更新成功。"}, B.Alerts)
         Assert.NotNull(RowHtml(B, "DataGrid2", "114CF011"))
         Assert.True(IsDisabled(B, "DataGrid1", "114CF011", "CBdgSelect"))
+    End Sub
+
+    ' A row listed under its top word number is carried, and its carried row deleted.
+    <Fact>
+    Public Sub CarriesAndDeletesUnderTopWordNumber()
+        Dim B As Browser = List("CARRY2", "CF-TOP")
+        B.Fields(Name(B, "DataGrid1", "CF-TOP", "CBdgSelect")) = "on"
+        B.Click("BtnCarryNext")
+        Assert.Equal({"更新成功。"}, B.Alerts)
+        Assert.NotNull(RowHtml(B, "DataGrid2", "CF-TOP"))
+        B.Fields(Name(B, "DataGrid2", "CF-TOP", "CBdgSelect2")) = "on"
+        B.Click("BtnDelete")
+        Assert.Null(RowHtml(B, "DataGrid2", "CF-TOP"))
     End Sub
 
     ' CF-3: CBDel removes a saved reserve; BtnDelete removes a carried row of the next year.
