@@ -50,14 +50,17 @@ Namespace ToolsFun
     End Class
 
     Public Class WebDDListFun
-        ' Fills the list from a Code/Name table, after an optional first item.
+        ' Fills the list from a Code/Name table, after an optional first item; the selected value stays
+        ' selected when the new items still hold it.
         ' The last two flags are always False / True or False: their meaning cannot be told from the callers, so they change nothing.
         Public Shared Sub SetItems(ByVal parDDL As ListControl, ByVal parDT As DataTable, Optional ByVal parFirstText As String = Nothing, Optional ByVal parFirstValue As String = Nothing, Optional ByVal parFlag1 As Boolean = False, Optional ByVal parFlag2 As Boolean = False)
+            Dim strValue As String = parDDL.SelectedValue
             parDDL.Items.Clear()
             If parFirstText IsNot Nothing Then parDDL.Items.Add(New ListItem(parFirstText, parFirstValue & ""))
             For Each Row As DataRow In parDT.Rows
                 AddItem(parDDL.Items, Row("Code"), Row("Name"))
             Next
+            FindIdx(parDDL.Items, strValue)
         End Sub
 
         ' Selects the item whose value is parValue and gives its index, or -1. The flag is always False.
@@ -103,9 +106,10 @@ Namespace ToolsFun
             Return If(D Is Nothing, "Null", "'" & CDate(D).ToString("yyyy/MM/dd", CultureInfo.InvariantCulture) & "'")
         End Function
 
-        ' The ROC year of the date text, or of today.
+        ' The ROC year of the date text; without one, the signed-in working year, or today's.
         Public Shared Function GetWorkCYear(Optional ByVal parText As String = Nothing) As Integer
             Dim D As Object = StrToDate(parText)
+            If parText = "" AndAlso Val(HttpContext.Current?.Session?("Default_Year") & "") > 0 Then Return Val(HttpContext.Current.Session("Default_Year") & "")
             Return If(D Is Nothing, Date.Today, CDate(D)).Year - 1911
         End Function
     End Class

@@ -173,7 +173,6 @@ Partial Public Class FrmBudget
         ' An empty string enumerates no items, so binding it clears the month rows.
         DataList1.DataSource = "" 'Clear
         DataList1.DataBind()
-        If strFunType = "0" And strShowType = "3" Then Exit Sub
         Dim vStopYYYMM As String '結帳日期中年月
         ' Appending "" turns a missing session value into an empty string, which Val reads as 0
         ' instead of failing.

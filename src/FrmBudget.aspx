@@ -9,7 +9,7 @@
 function fnCallSearchDialog() {
   window.open('FrmSortBudget.aspx?ShowType=<%= strShowType %>&mod=<%= strModFlag %>', 'SortBudget', 'width=640,height=260,resizable=yes');
 }
-function fnMonthBoxes() { return document.querySelectorAll('input[id$="TBMonthMoney"]'); }
+function fnMonthBoxes() { return document.querySelectorAll('input[id*="TBMonthMoney"]'); }
 function fnNum(s) { var n = parseFloat(String(s).replace(/,/g, '')); return isNaN(n) ? 0 : n; }
 // Spreads the budget box over the months in equal parts, each part put on the first month of its period
 // (1 part: the whole year, 2: half-years, 4: seasons, 12: every month); the remainder goes to the last part.
@@ -27,6 +27,11 @@ function fnTotalUp() {
   document.getElementById('TBTotal').value = sum;
   var bgt = document.getElementById('TBBudget');
   if (!bgt.disabled) bgt.value = sum;
+}
+// Phrase entry for memo boxes: the phrase list belongs to another application, so the phrase is typed in.
+function fnCallPhraseDialog(id) {
+  var t = prompt('片語', '');
+  if (t) document.getElementById(id).value += t;
 }
 </script>
 </head>
@@ -83,7 +88,7 @@ function fnTotalUp() {
       <td><asp:CheckBox ID="CBUP" runat="server" Text="獨立編列" /></td>
     </tr>
     <tr>
-      <td>說明</td><td colspan="4"><asp:TextBox ID="TBMemo" runat="server" Columns="60" /> <input type="button" id="BtnPhrase" runat="server" value="片語" /></td>
+      <td>說明</td><td colspan="4"><asp:TextBox ID="TBMemo" runat="server" Columns="60" /> <input type="button" id="BtnPhrase" runat="server" value="片語" onclick="fnCallPhraseDialog('TBMemo');" /></td>
     </tr>
   </table>
   <div>

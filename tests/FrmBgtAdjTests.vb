@@ -231,8 +231,9 @@ Public Class FrmBgtAdjTests
         Assert.Empty(Sets(B))
     End Sub
 
-    ' ADJ-7 and SRCH-1: the dialog fills its lists, reloads the outlays when the plan changes, and its OK
-    ' hands the opener a where fragment (the one fnOK builds), which lists only matching sets.
+    ' ADJ-7 and SRCH-1: the dialog fills its lists, reloads the outlays when the plan changes (the chosen
+    ' one stays chosen), and its OK hands the opener a where fragment (the one fnOK builds), which lists
+    ' only matching sets.
     <Fact>
     Public Sub Adj7Srch1_SearchesThroughTheDialog()
         Dim B As Browser = Page()
@@ -249,8 +250,8 @@ Public Class FrmBgtAdjTests
         D.Fields("DDLOul") = "115:0401" : D.Fields("DDLPlan") = "115:5102"
         D.PostBack("DDLPlan")
         Assert.Equal("115:5102", D.Fields("DDLPlan"))
-        Assert.Equal("", D.Fields("DDLOul"))
-        Assert.Contains("<option value=""115:0401"">0401 獎助學金</option>", D.Html)
+        Assert.Equal("115:0401", D.Fields("DDLOul"))
+        Assert.Contains("value=""115:0401"">0401 獎助學金</option>", D.Html)
         Find(B, " And Exists (Select * From bgtBudget B Where B.bgtYear=S.bgsYear And B.bgsNo=S.bgsNo And B.bgtOutlayCode='0401')")
         Assert.Equal({"2"}, Sets(B).Select(Function(r) r(2)))
         Assert.Equal("2", SetNo(B))

@@ -128,19 +128,37 @@ Public Class FrmBudgetTests
         Assert.Equal(Enumerable.Repeat("5,000", 12), Months(B))
     End Sub
 
-    ' BGT-4: edit a line and save it.
+    ' BGT-3 in the signed-in year: a line added while signed in for 114 is saved in 114, and the 115
+    ' lines stay as they were.
+    <Fact>
+    Public Sub AddsInTheSignedInYear()
+        Dim B As Browser = Browser.SignedIn("U001")
+        B.Open("FrmBudget.aspx?MenuID=BUDGET0")
+        Dim Lines115 = DataRows(B).Where(Function(r) r(2) = "115").ToList(), Months115 = Months(B)
+        B = Browser.SignedIn("U001", 114)
+        B.Open("FrmBudget.aspx?MenuID=BUDGET1")
+        Dim No As String = AddLine(B, "114:5103", "114:0202", 1000)
+        Assert.Equal("114", GridRow(B, No)(2))
+        B = Browser.SignedIn("U001")
+        B.Open("FrmBudget.aspx?MenuID=BUDGET0")
+        Assert.Equal(Lines115, DataRows(B).Where(Function(r) r(2) = "115").ToList())
+        Assert.Equal(Months115, Months(B))
+    End Sub
+
+    ' BGT-4: edit a line's amount, months and memo and save it; the line keeps its other choices.
     <Fact>
     Public Sub EditsALine()
         Dim B As Browser = Browser.SignedIn("U001")
         B.Open("FrmBudget.aspx?MenuID=BUDGET0")
         Dim No As String = AddLine(B, "115:5103", "115:0202", 5000)
         B.Click("BtnEdit")
-        B.Fields("DDLPlan") = "115:5103" : B.PostBack("DDLPlan")
-        B.Fields("DDLOutlay") = "115:0201" : B.Fields("DDLAccKind") = "1" : B.Fields("TBBudget") = "120000"
+        B.Fields("TBBudget") = "120000" : B.Fields("TBMemo") = "BGT-4 edited"
         SetMonths(B, 10000)
         B.Click("BtnSave")
         Assert.Equal({"存檔成功!"}, B.Alerts)
-        Assert.Equal({"辦公費", "120,000"}, {GridRow(B, No)(5), GridRow(B, No)(6)})
+        Dim Row = GridRow(B, No)
+        Assert.Equal({"120,000", "BGT-4 edited", "5103", "115", "0202"}, {Row(6), Row(8), Row(9), Row(10), Row(11)})
+        Assert.Equal({"1", "115:B2101"}, {B.Fields("DDLAccKind"), B.Fields("DDLBiz")})
         Assert.Equal(Enumerable.Repeat("10,000", 12), Months(B))
     End Sub
 
