@@ -10,6 +10,9 @@ Namespace DB.DbSum.DAT
         ' Columns every visa table has besides its keys.
         Private Const VisaCols As String = "acvMoney, acvMemo, acvPlanCode, acvOutlayCode, acvOutlayYear, acvBgtSourceCode, acvBizCode, acvAccKind, acvBgtKindSet"
 
+        ' Record M has word number @parAcmWordNum: its own, or the one the pages list (top, else source, else own).
+        Private Const WordNumSql As String = " @parAcmWordNum In (M.acmWordNum, IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum)) "
+
         Private Shared Function ExecSql(ByVal parSql As String, ByVal parParams As List(Of SqlParameter), ByVal parConn As SqlConnection, ByVal parTrans As SqlTransaction) As Integer
             Dim cmd As New SqlCommand(parSql, parConn, parTrans)
             For Each P As SqlParameter In parParams
@@ -41,8 +44,8 @@ Namespace DB.DbSum.DAT
         End Function
 
         ' Makes the record of parNextYear (0 = the year after parAcmYear) for the approved, open record
-        ' with word number parAcmWordNum, its own or the one the pages list (top, else source, else own)
-        ' (parAcmNo -1 = the first such record of the year not yet in the next year), holding what
+        ' with word number parAcmWordNum (WordNumSql; parAcmNo -1 = the first such record of the year not
+        ' yet in the next year), holding what
         ' is still open on each visa line, marked as carried (acmBgtKind = parBgtKind) from it.
         ' parPlanCodes (the ticked "ver:plan" level-1 plans) and parPassFlag cannot be told from the callers; plainest
         ' meaning taken: only lines under those plans are carried ("" = all), True marks the new record approved.
@@ -57,7 +60,7 @@ Namespace DB.DbSum.DAT
             Params.Add(New SqlParameter("@parAcmWordNum", parAcmWordNum & ""))
             Params.Add(New SqlParameter("@parNextYear", intNextYear))
             Dim strSql As String = " Select M.acmNo, (Select Count(*) From actMain N Where N.acmYear=@parNextYear And N.acmWordNum=M.acmWordNum) As Carried " &
-                                   " From actMain M Where M.acmYear=@parAcmYear And @parAcmWordNum In (M.acmWordNum, IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum)) " &
+                                   " From actMain M Where M.acmYear=@parAcmYear And " & WordNumSql &
                                    " And IsNull(M.acmPassFlag,'')='1' And IsNull(M.acmFinalKind,'0')='0' "
             If parAcmNo > 0 Then
                 strSql &= " And M.acmNo=@parAcmNo "
@@ -200,8 +203,8 @@ Namespace DB.DbSum.DAT
             Next
         End Sub
 
-        ' Removes the carried records (acmBgtKind '1') of year parAcmYear with word number parAcmWordNum,
-        ' its own or the one the pages list (parAcmNo -1 = all of them) with their levels and "More" lines; parBgtFlag True also removes the
+        ' Removes the carried records (acmBgtKind '1') of year parAcmYear with word number parAcmWordNum
+        ' (WordNumSql; parAcmNo -1 = all of them) with their levels and "More" lines; parBgtFlag True also removes the
         ' budget lines UpdateCarrayOverBgtData made for them. parTrans Nothing = in a transaction of its own.
         ' Returns the number of records removed, or -1 none found, -2 one of them has payments (nothing removed).
         Public Shared Function DelActNoData(ByVal parAcmWordNum As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parBgtFlag As Boolean,
@@ -223,7 +226,7 @@ Namespace DB.DbSum.DAT
                 Params.Add(New SqlParameter("@parAcmNo", parAcmNo))
                 Dim DT As DataTable = MsDbFun.GetDbTable(" Select M.acmNo, M.acmWordNum, (Select Count(*) From actPayVisa P Where P.acmYear=M.acmYear And P.acmNo=M.acmNo) " &
                         " + (Select Count(*) From actPay P Where P.acmYear=M.acmYear And P.acmNo=M.acmNo) As PayCnt " &
-                        " From actMain M Where M.acmYear=@parAcmYear And @parAcmWordNum In (M.acmWordNum, IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum)) And IsNull(M.acmBgtKind,'')='1' " &
+                        " From actMain M Where M.acmYear=@parAcmYear And " & WordNumSql & " And IsNull(M.acmBgtKind,'')='1' " &
                         " And (@parAcmNo<=0 Or M.acmNo=@parAcmNo) ", Params, conn, trans)
                 If DT.Rows.Count = 0 Then
                     intResult = -1

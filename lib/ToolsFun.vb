@@ -109,7 +109,8 @@ Namespace ToolsFun
         ' The ROC year of the date text; without one, the signed-in working year, or today's.
         Public Shared Function GetWorkCYear(Optional ByVal parText As String = Nothing) As Integer
             Dim D As Object = StrToDate(parText)
-            If parText = "" AndAlso Val(HttpContext.Current?.Session?("Default_Year") & "") > 0 Then Return Val(HttpContext.Current.Session("Default_Year") & "")
+            Dim intYear As Integer = Val(HttpContext.Current?.Session?("Default_Year") & "")
+            If parText = "" AndAlso intYear > 0 Then Return intYear
             Return If(D Is Nothing, Date.Today, CDate(D)).Year - 1911
         End Function
     End Class
