@@ -335,6 +335,7 @@ Partial Class FrmBgtAdj
         BtnAddStatus()
         LoadDDLData()
         TxtClear("0")
+        If CBAccPassFlag.Enabled = False Then CBAccPassFlag.Checked = False
         If strModFlag = "2" Then
             CBAccPassFlag.Checked = True
         End If

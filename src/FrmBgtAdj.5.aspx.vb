@@ -209,7 +209,7 @@ Partial Public Class FrmBgtAdj
                         Return " 序號第 " & i + 1 & " 號，月分配數總數為 " & t1 & vbCrLf & "與金額不符合。"
                     End If
                 End If
-                total = total + FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0)
+                If Not CType(DataGrid2.Items(i).FindControl("CBdgDel"), CheckBox).Checked Then total = total + FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0)
             Next i
             MsDbFun.CloseConn(MyConn)
         Else
@@ -452,7 +452,8 @@ Partial Public Class FrmBgtAdj
                 '新增
                 UpdateDeletegbgtMonth(MyCmd, 0, Nothing)
                 UpdateAddgbgtMonth(MyCmd, 0, Nothing)
-                UpdatebgtBudget(MyCmd)
+                UpdateDeletegbgtBudget(MyCmd, 0, Nothing, 0)
+                UpdateAddgbgtBudget(MyCmd)
                 newDt = CollectData(oldDt)
                 CheckOverBudgetAfterSave(newDt, MyConn, MyTrans)
                 MyTrans.Commit()

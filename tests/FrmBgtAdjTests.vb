@@ -134,7 +134,7 @@ Public Class FrmBgtAdjTests
     End Sub
 
     ' ADJ-3 in thousands (BGTADJ2): line and month amounts are typed in thousands and stored in yuan,
-    ' and an edit of the memo alone then saves.
+    ' and an edit of the memo alone then saves; the set is confirmed, and one added in BGTADJ1 is not.
     <Fact>
     Public Sub Adj3_ThousandsAreStoredInYuan()
         Dim B As Browser = Page("BGTADJ2")
@@ -158,6 +158,13 @@ Public Class FrmBgtAdjTests
         Assert.Equal("ADJ-3 thousands edited", Sets(B)(0)(5))
         Assert.Equal({"-12,000", "12,000"}, Values(B, "TBdgMoney"))
         Assert.Equal("-12000", Values(B, "TBMonthMoney")(0))
+        ' In BGTADJ1 a set added while that confirmed set is shown starts unconfirmed.
+        Const Confirmed As String = " And Exists (Select * From bgtBudget B Where B.bgtYear=115 And B.bgsNo=S.bgsNo And B.PassFlag='1') And S.bgsNo="
+        Find(B, Confirmed & No)
+        Assert.Equal(No, Assert.Single(Sets(B))(2))
+        Dim Added As String = AddSet(B, "ADJ-3 unconfirmed", 100)
+        Find(B, Confirmed & Added)
+        Assert.Empty(Sets(B))
     End Sub
 
     ' After a new set is saved, the header, the V row and the lines are those of the selected set,
@@ -179,7 +186,7 @@ Public Class FrmBgtAdjTests
         Assert.Equal({"-400", "400"}, Values(B, "TBdgMoney"))
     End Sub
 
-    ' ADJ-4: edit a set's lines, months and memo and save.
+    ' ADJ-4: edit a set's lines, months and memo and save; then add a line and remove one.
     <Fact>
     Public Sub Adj4_EditsAndSaves()
         Dim B As Browser = Page()
@@ -195,6 +202,26 @@ Public Class FrmBgtAdjTests
         Assert.Empty(B.Alerts)
         Find(B, " And S.bgsNo=" & No)
         Assert.Equal("ADJ-4 edited", Sets(B)(0)(5))
+        Assert.Equal({"-1,500", "1,500"}, Values(B, "TBdgMoney"))
+        Assert.Equal("1500", Values(B, "TBMonthMoney").Last())
+        ' A line added in 修改 is stored with its months; a line ticked 刪除 goes with its months.
+        B.Click("BtnEdit")
+        B.Click("BtnAddDetail")
+        L = Lines(B)
+        FillLine(B, L(2), "5101", "0202", "1", "1500")
+        B.Click(L(2) & "BtnMonthly")
+        B.Fields(L(2) & "DataList1$ctl11$TBMonthMoney") = "1500"
+        B.Fields(L(1) & "CBdgDel") = "on"
+        Dim Numbers As List(Of String) = Regex.Matches(B.Html, "LBdgAcvNo[^""]*"" title=""(\d+)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList()
+        B.Click("BtnSave")
+        Assert.Empty(B.Alerts)
+        For Each T As String In {"bgtBudget", "bgtMonth"}
+            Find(B, " And S.bgsNo=" & No & " And Exists (Select * From " & T & " X Where X.bgtYear=115 And X.bgtNo=" & Numbers(2) & ")")
+            Assert.Equal(No, Assert.Single(Sets(B))(2))
+            Find(B, " And S.bgsNo=" & No & " And Exists (Select * From " & T & " X Where X.bgtYear=115 And X.bgtNo=" & Numbers(1) & ")")
+            Assert.Empty(Sets(B))
+        Next
+        Find(B, " And S.bgsNo=" & No)
         Assert.Equal({"-1,500", "1,500"}, Values(B, "TBdgMoney"))
         Assert.Equal("1500", Values(B, "TBMonthMoney").Last())
     End Sub
@@ -272,12 +299,15 @@ Public Class FrmBgtAdjTests
     End Sub
 
     ' Tries to save a new set of two lines (plan, outlay, kind, money each) and gives the messages shown.
-    Private Shared Function TrySave(line1 As String(), line2 As String(), Optional budget As String = "0", Optional dateText As String = Nothing, Optional months As Boolean = False) As String
+    ' A third line, when given, is ticked 刪除.
+    Private Shared Function TrySave(line1 As String(), line2 As String(), Optional budget As String = "0", Optional dateText As String = Nothing, Optional months As Boolean = False, Optional deleted As String() = Nothing) As String
         Dim B As Browser = Page()
         B.Click("BtnAdd")
+        If deleted IsNot Nothing Then B.Click("BtnAddDetail")
         Dim L As List(Of String) = Lines(B)
         FillLine(B, L(0), line1(0), line1(1), line1(2), line1(3))
         FillLine(B, L(1), line2(0), line2(1), line2(2), line2(3))
+        If deleted IsNot Nothing Then FillLine(B, L(2), deleted(0), deleted(1), deleted(2), deleted(3)) : B.Fields(L(2) & "CBdgDel") = "on"
         If months Then B.Click(L(0) & "BtnMonthly")
         B.Fields("TBBudget") = budget
         If dateText IsNot Nothing Then B.Fields("TBDate") = dateText
@@ -299,7 +329,8 @@ Public Class FrmBgtAdjTests
         Assert.Equal("不同工作計畫間不得流用。" & vbCrLf, TrySave({"5101", "0201", "1", "-1000"}, {"5102", "0202", "1", "1000"}))
     End Sub
 
-    ' The totals, month and date rules; an empty total is refused as a bad total.
+    ' The totals, month and date rules; an empty total is refused as a bad total; a line ticked 刪除 does
+    ' not count in the total.
     <Fact>
     Public Sub Rules_RefuseBadTotalsMonthsAndDates()
         Const Total As String = " 明細金額總數需為零，或是明細金額總數與總預算金額不符合。"
@@ -309,6 +340,7 @@ Public Class FrmBgtAdjTests
         Assert.Equal(" 序號第 1 號，月分配數總數為 0" & vbCrLf & "與金額不符合。", TrySave({"5101", "0201", "1", "-1000"}, {"5101", "0202", "1", "1000"}, months:=True))
         Assert.Equal("核定日期格式錯誤。", TrySave({"5101", "0201", "1", "-1000"}, {"5101", "0202", "1", "1000"}, dateText:="115/02/30"))
         Assert.Equal("預算總額格式錯誤。", TrySave({"5101", "0201", "1", "-1000"}, {"5101", "0202", "1", "1000"}, ""))
+        Assert.Equal(Total, TrySave({"5101", "0201", "1", "-5000"}, {"5101", "0202", "1", "3000"}, deleted:={"5101", "0202", "1", "2000"}))
     End Sub
 
     ' CheckOverBudgetAfterSave: a net inflow above 20 % of the original budget (plan 5101 has none for
