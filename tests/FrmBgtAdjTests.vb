@@ -15,6 +15,11 @@ Public Class FrmBgtAdjTests
         Return Regex.Matches(B.Html, "name=""(DataGrid2\$ctl\d+\$)TBdgMoney""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList()
     End Function
 
+    ' The numbers of the DataGrid2 lines (each line label's tooltip), in order.
+    Private Shared Function LineNumbers(B As Browser) As List(Of String)
+        Return Regex.Matches(B.Html, "LBdgAcvNo[^""]*"" title=""(\d+)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList()
+    End Function
+
     ' The values of the inputs named id or ending with $id, disabled ones included.
     Private Shared Function Values(B As Browser, id As String) As List(Of String)
         Return Regex.Matches(B.Html, "<input\b[^>]*name=""(?:[^""]*\$)?" & id & """[^>]*>").Cast(Of Match).Select(Function(m) Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value).ToList()
@@ -129,8 +134,8 @@ Public Class FrmBgtAdjTests
         Dim Months As List(Of String) = Values(B, "TBMonthMoney")
         Assert.Equal(12, Months.Count)
         Assert.Equal({"-2000", "0", "0", "0", "0", "-3000"}, Months.Take(6))
-        ' Each line has a number of its own (the label's tooltip).
-        Assert.Equal(3, Regex.Matches(B.Html, "LBdgAcvNo[^""]*"" title=""(\d+)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct().Count())
+        ' Each line has a number of its own.
+        Assert.Equal(3, LineNumbers(B).Distinct().Count())
     End Sub
 
     ' ADJ-3 in thousands (BGTADJ2): line and month amounts are typed in thousands and stored in yuan,
@@ -212,7 +217,7 @@ Public Class FrmBgtAdjTests
         B.Click(L(2) & "BtnMonthly")
         B.Fields(L(2) & "DataList1$ctl11$TBMonthMoney") = "1500"
         B.Fields(L(1) & "CBdgDel") = "on"
-        Dim Numbers As List(Of String) = Regex.Matches(B.Html, "LBdgAcvNo[^""]*"" title=""(\d+)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList()
+        Dim Numbers As List(Of String) = LineNumbers(B)
         B.Click("BtnSave")
         Assert.Empty(B.Alerts)
         For Each T As String In {"bgtBudget", "bgtMonth"}
