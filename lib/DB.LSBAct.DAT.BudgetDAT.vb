@@ -3,9 +3,9 @@ Namespace DB.LSBAct.DAT
     Partial Public Class BudgetDAT
         ' parKind 1: budget lines (bgtBudget A) with the names the budget page shows, newest first unless
         ' parOrderTxt (" Order By ...") is given; parKind 2: their month amounts, ordered by month.
-        ' parWhereTxt (" and ...") is appended as given after the function's own conditions.
+        ' parWhereTxt (" and ...") is appended as given after the function's own conditions, with its parameters parParams.
         ' parPlanValue is "codeYear:planCode"; bgtNo and year filter only when given.
-        Public Shared Function GetBudgetDT(ByVal parKind As Integer, Optional ByVal parBgtNo As Object = Nothing, Optional ByVal parYear As Object = Nothing, Optional ByVal parPlanValue As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing) As DataTable
+        Public Shared Function GetBudgetDT(ByVal parKind As Integer, Optional ByVal parBgtNo As Object = Nothing, Optional ByVal parYear As Object = Nothing, Optional ByVal parPlanValue As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parParams As List(Of SqlParameter) = Nothing) As DataTable
             Dim strSql As String
             Dim Params As New List(Of SqlParameter)
             If parKind = 1 Then
@@ -39,6 +39,7 @@ Namespace DB.LSBAct.DAT
                 Params.Add(New SqlParameter("@parPlanCode", parPlanValue.Substring(parPlanValue.IndexOf(":"c) + 1)))
             End If
             strSql &= parWhereTxt
+            If parParams IsNot Nothing Then Params.AddRange(parParams)
             If parOrderTxt & "" <> "" Then
                 strSql &= parOrderTxt
             ElseIf parKind = 1 Then

@@ -224,14 +224,24 @@ Partial Class FrmBudget
         ElseIf strShowType = "3" Then
             strRtn = " and ( bgtKind='3') "
         End If
-        If TBFindSql.Value.IndexOf("bgtDepCode") <= 0 Then
-            If strModFlag <> 2 Then
-                strRtn &= " and bgtDepCode='" & Session.Item("default_unitno") & "' "
-            End If
+        If strModFlag <> 2 Then
+            strRtn &= " and bgtDepCode='" & Session.Item("default_unitno") & "' "
         End If
-        strRtn &= Defense_XSS_Net20.XSSHtmlEncode_20(TBFindSql.Value, 99)
+        ' The search dialog hands its choices over as name=value pairs (FrmSortBudget.aspx); each
+        ' goes into the query as a parameter, kept in FindParams for GetBudgetDT.
+        Dim Find As Specialized.NameValueCollection = HttpUtility.ParseQueryString(TBFindSql.Value)
+        FindParams = New List(Of SqlParameter)
+        If Find("dep") <> "" Then strRtn &= " and bgtDepCode=@FindDep" : FindParams.Add(New SqlParameter("@FindDep", Find("dep")))
+        If Find("plan") Like "*:*" Then
+            strRtn &= " and bgtOutlayYear=@FindOulYear and bgtPlanCode like @FindPlan+'%'"
+            FindParams.Add(New SqlParameter("@FindOulYear", CInt(Val(Find("plan"))))) : FindParams.Add(New SqlParameter("@FindPlan", Find("plan").Split(":")(1)))
+        End If
+        If Find("oul") Like "*:*" Then strRtn &= " and bgtOutlayCode like @FindOutlay+'%'" : FindParams.Add(New SqlParameter("@FindOutlay", Find("oul").Split(":")(1)))
+        If Find("name") <> "" Then strRtn &= " and bgtPlanCode in (select plnPlanCode from codPlanCode where plnPlanName like '%'+@FindName+'%')" : FindParams.Add(New SqlParameter("@FindName", Find("name")))
         Return strRtn
     End Function
+
+    Private FindParams As New List(Of SqlParameter)
 
     Private Function LoadDataSet() As DataTable
         Dim DT As New DataTable
@@ -242,7 +252,9 @@ Partial Class FrmBudget
             strPlanCode &= " And A.bgtPlanCateCode ='" & strPlanCateCode & "'"
         End If
 
-        DT = DB.LSBAct.DAT.BudgetDAT.GetBudgetDT(1, , , , GetDataKind() & strPlanCode, Defense_XSS_Net20.XSSHtmlEncode_20(TBOrderTxt.Value, 99))
+        ' The order text comes back from the page, so only what DataGrid1_SortCommand writes is used.
+        If Not Text.RegularExpressions.Regex.IsMatch(TBOrderTxt.Value, "^ Order By (bgtNo|bgtYear|DepName|PlanName|OulName|bgtMoney|bgtDate|bgtMemo) (ASC|DESC)$") Then TBOrderTxt.Value = ""
+        DT = DB.LSBAct.DAT.BudgetDAT.GetBudgetDT(1, , , , GetDataKind() & strPlanCode, Defense_XSS_Net20.XSSHtmlEncode_20(TBOrderTxt.Value, 99), FindParams)
         DataGrid1.DataSource = DT
         Me.ViewState("BindData") = True
         Return DT
@@ -280,7 +292,7 @@ Partial Class FrmBudget
                 For Loop1 = 0 To intLoopMax
                     Dim Row As DataRow
                     Row = DTDetail.NewRow
-                    Row.Item("bgtYear") = 94
+                    Row.Item("bgtYear") = tb_year.Text
                     Row.Item("bgtNo") = LBBgtNo.Text
                     Row.Item("bgtmMonth") = Loop1 + 1
                     Row.Item("bgtmMoney") = 0
@@ -343,6 +355,7 @@ Partial Class FrmBudget
                 Itm.Value = Session.Item("default_Year")
                 Itm.Text = Session.Item("default_Year")
                 DDLOulYear.Items.Add(Itm)
+                DDLOulYear.SelectedIndex = loop1 + 1
             End If
         Next
 

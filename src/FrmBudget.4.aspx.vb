@@ -36,7 +36,7 @@ Partial Public Class FrmBudget
                 '預算數
                 Dim amount As Double = dbsum.BudgetVal.GetBudgetVal(2, Session("default_Year"), l_date, Nothing, _
                                         3, Nothing, _
-                                        DDLPlan.SelectedValue.Split(":")(1), DDLOutlay.SelectedValue.Split(":")(1), DDLOutlay.SelectedValue.Split(":")(0), _
+                                        Mid(DDLPlan.SelectedValue, InStr(DDLPlan.SelectedValue, ":") + 1), Mid(DDLOutlay.SelectedValue, InStr(DDLOutlay.SelectedValue, ":") + 1), DDLOutlay.SelectedValue.Split(":")(0), _
                                         0, 0, ":", Nothing, False)
 
                 If Val(Replace(TBBudget.Text, ",", "")) > 0 Then
@@ -89,15 +89,15 @@ Partial Public Class FrmBudget
                 Dim str As String
                 str = ""
                 ' Only the first three rows are checked, so at least three rows are expected here.
-                ' The reported month is the zero-based row index.
+                ' The reported month is the row's month number.
                 For i = 0 To 2
                     ' ToolTip holds the provisional amount for the row. For example, 500 allocated
                     ' against 800 provisional gives a negative difference, and the row is listed.
                     If FormatNumber(CType(DataList1.Items(i).FindControl("TBMonthMoney"), TextBox).Text, 0, , , TriState.False) - Val(CType(DataList1.Items(i).FindControl("TBMonthMoney"), TextBox).ToolTip) < 0 Then
                         If str = "" Then
-                            str = str & i
+                            str = str & (i + 1)
                         Else
-                            str = str & "、" & i
+                            str = str & "、" & (i + 1)
                         End If
                     End If
                 Next
@@ -202,6 +202,7 @@ Partial Public Class FrmBudget
         Dim SqlTrans As SqlTransaction = SqlConn.BeginTransaction
         CmdA.Connection = SqlConn
         CmdA.Transaction = SqlTrans
+        Try
 
         strSQL = " insert into bgtBudget ( "
         strSQL = strSQL & _
@@ -254,7 +255,6 @@ Partial Public Class FrmBudget
 
         strSQL = strSQL & ")"
 
-        Try
             CmdA.CommandText = strSQL
             With CmdA
                 .Parameters.Clear()

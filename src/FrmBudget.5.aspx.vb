@@ -16,6 +16,7 @@ Partial Public Class FrmBudget
             Dim objTrans As SqlTransaction = info_conn.BeginTransaction()
             info_comm.Connection = info_conn
             info_comm.Transaction = objTrans
+            Try
 
             Dim strOutlayYear As String = ""
             Dim strOutlayCode As String = ""
@@ -76,7 +77,6 @@ Partial Public Class FrmBudget
             strSql &= " , ModifyDTime= '" & Format(Now, "yyyy/MM/dd HH:mm") & "', ModifyUser='" & Session("login_UserName") & "'"
 
             strSql &= " Where bgtNo =" & Trim(XSSHtmlEncode_20(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(1).Text, 0)) & " And bgtYear=" & Trim(XSSHtmlEncode_20(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text, 0))
-            Try
                 info_comm.CommandText = strSql
                 With info_comm
                     .Parameters.Clear()
@@ -118,14 +118,14 @@ Partial Public Class FrmBudget
                 strPlanCode = "Null"
             Else
                 strOutlayYear = DDLPlan.SelectedValue.Split(Chr(58))(0)
-                strPlanCode = "'" & DDLPlan.SelectedValue.Split(Chr(58))(1) & "'"
+                strPlanCode = DDLPlan.SelectedValue.Split(Chr(58))(1)
             End If
 
             If UBound(DDLBiz.SelectedValue.Split(Chr(58))) <> 1 Then
                 strBizCode = "Null"
             Else
                 strOutlayYear = DDLBiz.SelectedValue.Split(Chr(58))(0)
-                strBizCode = "'" & DDLBiz.SelectedValue.Split(Chr(58))(1) & "'"
+                strBizCode = DDLBiz.SelectedValue.Split(Chr(58))(1)
             End If
 
 
@@ -136,6 +136,7 @@ Partial Public Class FrmBudget
             Dim objTrans As SqlTransaction = info_conn.BeginTransaction()
             info_comm.Connection = info_conn
             info_comm.Transaction = objTrans
+            Try
 
 
             '新增BGTBUDGET
@@ -153,29 +154,19 @@ Partial Public Class FrmBudget
             strSql &= " , bgtBgtSourCnt "
 
             strSql &= " ) Values ( "
-            strSql &= " @bgtYear, " & Trim(LBBgtNo.Text) & ", " _
-                    & IIf(DDLDep.SelectedValue <> "", "'" & Trim(DDLDep.SelectedValue) & "'", "Null") _
-                    & " ,  " & IIf(Trim(strPlanCode) = "", "Null", Trim(strPlanCode)) _
-                    & "   ,  " & strOutlayYear _
+            strSql &= " @bgtYear, " & Trim(LBBgtNo.Text) & ", @bgtDepCode, @bgtPlanCode, @bgtOutlayYear" _
                     & " ,  " & strOutlayCode _
                     & " "
-            strSql &= ", " & IIf(DDLKind.SelectedValue = "", "Null", "'" & DDLKind.SelectedValue & "'")
-            strSql &= "," & IIf(Session("Default_TeamNo") & "" = "", "Null", "'" & Session("Default_TeamNo") & "'") _
-             & " , '" & Session("login_UnitNo") & "' , '" & Session("login_UserNo") & "' "
-            strSql &= ",   " & IIf(DDLWorkDep.SelectedValue = "", "Null", "'" & DDLWorkDep.SelectedValue & "'") & " "
-
-
-            strSql &= ",  " & IIf(DDLBgtSource.SelectedValue = "", "Null", "'" & DDLBgtSource.SelectedValue & "'") _
-                & " , " & IIf(DDLAccKind.SelectedValue = "", "Null", "'" & DDLAccKind.SelectedValue & "'") _
-                & ",   " & strBizCode
+            strSql &= ", @bgtKind, @bgtTeaCode, @bgtMarkUnitNo, @bgtMarkUserNo, @bgtWorkUnitNo"
+            strSql &= ", @bgtBgtSourceCode, @bgtAccKind, @tmpBizCode"
             strSql &= ",   '2'  , " & FormatNumber(TBBudget.Text, 0, , , TriState.False) * intUnitDol _
                     & " , " & WebDateFun.StrToDateSQL(TBDate.Text, 0) _
                     & ", @bgtMemo  "
             If strShowType = "0" Or CBAccount.Checked Then
-                strSql &= " ,  '" & Trim(IIf(CBAccount.Checked, 1, 0)) & "' ,  '" & Format(Now, "yyyy/MM/dd HH:mm") & "'  , '" & Session("login_UserName") & "' "
+                strSql &= " ,  '" & Trim(IIf(CBAccount.Checked, 1, 0)) & "' ,  '" & Format(Now, "yyyy/MM/dd HH:mm") & "'  , @CreateUser "
             End If
 
-            strSql &= " ,  '" & Format(Now, "yyyy/MM/dd HH:mm") & "', '" & Session("login_UserName") & "', " & IIf(DDLBgtKindSet.SelectedValue = "", "Null", "'" & DDLBgtKindSet.SelectedValue & "'")
+            strSql &= " ,  '" & Format(Now, "yyyy/MM/dd HH:mm") & "', @CreateUser, @bgtKindSet"
             strSql &= ", " & IIf(strPlanCateCode & "" = "", "Null", strPlanCateCode) & vbCrLf
             strSql &= " ," & IIf(Val(Replace(TBBgtSourCnt.Text, ",", "")) = 0, "Null", Val(Replace(TBBgtSourCnt.Text, ",", "")))
             strSql &= ")"
@@ -186,7 +177,21 @@ Partial Public Class FrmBudget
             End If
             info_comm.Parameters.AddWithValue("@bgtYear", tb_year.Text)
             info_comm.Parameters.AddWithValue("@bgtMemo", Trim(TBMemo.Text))
-            Try
+            With info_comm.Parameters
+                .AddWithValue("@bgtDepCode", IIf(DDLDep.SelectedValue <> "", Trim(DDLDep.SelectedValue), DBNull.Value))
+                .AddWithValue("@bgtPlanCode", IIf(Trim(strPlanCode) = "Null", DBNull.Value, Trim(strPlanCode)))
+                .AddWithValue("@bgtOutlayYear", IIf(strOutlayYear = "Null", DBNull.Value, strOutlayYear))
+                .AddWithValue("@bgtKind", IIf(DDLKind.SelectedValue = "", DBNull.Value, DDLKind.SelectedValue))
+                .AddWithValue("@bgtTeaCode", IIf(Session("Default_TeamNo") & "" = "", DBNull.Value, Session("Default_TeamNo") & ""))
+                .AddWithValue("@bgtMarkUnitNo", Session("login_UnitNo") & "")
+                .AddWithValue("@bgtMarkUserNo", Session("login_UserNo") & "")
+                .AddWithValue("@bgtWorkUnitNo", IIf(DDLWorkDep.SelectedValue = "", DBNull.Value, DDLWorkDep.SelectedValue))
+                .AddWithValue("@bgtBgtSourceCode", IIf(DDLBgtSource.SelectedValue = "", DBNull.Value, DDLBgtSource.SelectedValue))
+                .AddWithValue("@bgtAccKind", IIf(DDLAccKind.SelectedValue = "", DBNull.Value, DDLAccKind.SelectedValue))
+                .AddWithValue("@tmpBizCode", IIf(strBizCode = "Null", DBNull.Value, strBizCode))
+                .AddWithValue("@CreateUser", Session("login_UserName") & "")
+                .AddWithValue("@bgtKindSet", IIf(DDLBgtKindSet.SelectedValue = "", DBNull.Value, DDLBgtKindSet.SelectedValue))
+            End With
                 info_comm.CommandText = strSql
                 info_comm.ExecuteNonQuery()
 

@@ -21,6 +21,7 @@ Partial Public Class FrmBudget
         Dim tran As SqlTransaction = sqlconnection1.BeginTransaction
         command.Connection = sqlconnection1
         command.Transaction = tran
+        Try
 
         Dim tmpSituation As String
         Dim tmpOulCode_Real As String
@@ -100,7 +101,6 @@ Partial Public Class FrmBudget
         End With
         command.Parameters.AddWithValue("@bgtMemo", Trim(TBMemo.Text))
 
-        Try
             command.CommandText = sql_CmdStr
             command.ExecuteNonQuery()
 

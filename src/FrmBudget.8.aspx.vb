@@ -20,7 +20,7 @@ Partial Public Class FrmBudget
 
     Private Sub DataGrid1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles DataGrid1.SelectedIndexChanged
         Dim dt As DataTable = New DataTable
-        dt = DB.LSBAct.DAT.BudgetDAT.GetBudgetDT(1, Nothing, Nothing, Nothing, GetDataKind(), Nothing)
+        dt = DB.LSBAct.DAT.BudgetDAT.GetBudgetDT(1, Nothing, Nothing, Nothing, GetDataKind(), Nothing, FindParams)
         '顯示詳細資料時不更新DataGrid,當刪除時再更新DataGrid
         '顯示詳細資料時要顯示被點選的該筆資料
         '改採清除表單輸入欄的資料

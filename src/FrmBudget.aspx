@@ -5,7 +5,7 @@
 <head><meta charset="utf-8" /><title>預算編列</title>
 <style>.hid { display: none; }</style>
 <script type="text/javascript">
-// The search dialog puts its where fragment into TBFindSql and runs the search (FrmSortBudget.aspx).
+// The search dialog puts its choices into TBFindSql and runs the search (FrmSortBudget.aspx).
 function fnCallSearchDialog() {
   window.open('FrmSortBudget.aspx?ShowType=<%= strShowType %>&mod=<%= strModFlag %>', 'SortBudget', 'width=640,height=260,resizable=yes');
 }

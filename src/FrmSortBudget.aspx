@@ -3,17 +3,11 @@
 <html>
 <head><meta charset="utf-8" /><title>預算查詢</title>
 <script type="text/javascript">
-// Builds the where fragment of the chosen conditions into the opener's TBFindSql and runs its search.
+// Hands the chosen conditions to the opener's TBFindSql as name=value pairs and runs its search;
+// the opener puts each value into its query as a parameter.
 function fnOK() {
-  var q = function (s) { return "'" + String(s).replace(/'/g, "''") + "'"; };
-  var dep = document.getElementById('DDLDep').value, plan = document.getElementById('DDLPlan').value;
-  var oul = document.getElementById('DDLOutlay').value, name = document.getElementById('TBPlanName').value;
-  var sql = '';
-  if (dep != '') sql += " and bgtDepCode=" + q(dep);
-  if (plan.indexOf(':') > 0) sql += " and bgtOutlayYear=" + parseInt(plan, 10) + " and bgtPlanCode like " + q(plan.split(':')[1] + '%');
-  if (oul.indexOf(':') > 0) sql += " and bgtOutlayCode like " + q(oul.split(':')[1] + '%');
-  if (name != '') sql += " and bgtPlanCode in (select plnPlanCode from codPlanCode where plnPlanName like " + q('%' + name + '%') + ")";
-  window.opener.document.getElementById('TBFindSql').value = sql;
+  var v = function (id) { return encodeURIComponent(document.getElementById(id).value); };
+  window.opener.document.getElementById('TBFindSql').value = 'dep=' + v('DDLDep') + '&plan=' + v('DDLPlan') + '&oul=' + v('DDLOutlay') + '&name=' + v('TBPlanName');
   window.opener.__doPostBack('BtnSearch', '');
   window.close();
 }

@@ -46,7 +46,7 @@ Partial Public Class FrmSortBudget
 
     Private Sub DDLDep_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles DDLDep.SelectedIndexChanged
         WebDDListFun.SetItems(Me.DDLPlan, GetAccPlanCodeDT(Me.DDLDep.SelectedValue, , , 1, , 0, , , , 2, , ":"), "......")
-        WebDDListFun.SetItems(DDLOutlay, GetAccOutlayCodeDT(Session("default_UnitNo"),
+        WebDDListFun.SetItems(DDLOutlay, GetAccOutlayCodeDT(Me.DDLDep.SelectedValue,
                                                            Session("Default_TeamNo"),
                                                            Me.DDLPlan.SelectedValue, 3, ,
                                                            0, , , , 2, , ":"), "不區分")
@@ -69,9 +69,9 @@ Partial Public Class FrmSortBudget
         Dim SQLstr As String
         Dim i As Integer
         Dim oDT As DataTable
-        ' Uses the current working year and GetFlag 2, so child codes of carried-over plans count
-        ' too.
-        SQLstr = GetLastPlanCodeSQL(0, Nothing, , , , , 0, , , , 2)
+        ' Uses the current working year, the chosen department and GetFlag 2, so child codes of
+        ' carried-over plans count too.
+        SQLstr = GetLastPlanCodeSQL(0, Me.DDLDep.SelectedValue, , , , , 0, , , , 2)
         oDT = GetDbTable(SQLstr, Nothing)
         For i = 0 To oDT.Rows.Count - 1
             AddItem(DDLPlan.Items, oDT.Rows(i).Item(0), oDT.Rows(i).Item(1))
@@ -151,6 +151,8 @@ Partial Public Class FrmSortBudget
         ' always present.
         If WorkYear = 0 Then WorkYear = GetWorkCYear(DateStr)
         strWhere = " W.bgtYear=" & WorkYear & ""
+        ' An outlay year (given, or taken from a version:code value) keeps only that code version.
+        If oulYear <> 0 Then strWhere &= " AND A.codCodeVer=" & oulYear
         If DateStr <> Nothing Then
             Dim DateSt As String
             Dim DateEd As String
@@ -164,7 +166,7 @@ Partial Public Class FrmSortBudget
                 DateSt = StrToDate(DateStr)
                 DateEd = StrToDate(DateStr, 31)
             End If
-            strWhere &= "  AND (ISNULL( A.plnCreateDate,'')<='" & DateEd & "' AND ( ISNULL(A.plnStopFlag,'')<>'Y' OR A.plnStopDate>'" & DateSt & "') "
+            strWhere &= "  AND (ISNULL( A.plnCreateDate,'')<='" & DateEd & "' AND ( ISNULL( A.plnStopFlag,'')<>'Y' OR A.plnStopDate>'" & DateSt & "')) "
         End If
         If Code <> Nothing Then
             If JoinCodeFlag <> Nothing AndAlso Code <> Nothing AndAlso Code.IndexOf(JoinCodeFlag) >= 0 Then

@@ -185,7 +185,7 @@ Public Class FrmBudgetTests
         B.Click("BtnAddDetail")
         SetMonths(B, 200000, 0, 100000)
         B.Click("BtnSave")
-        Assert.Equal({"1 月份的分配數比暫列數少，請重新分配。"}, B.Alerts)
+        Assert.Equal({"2 月份的分配數比暫列數少，請重新分配。"}, B.Alerts)
         SetMonths(B, 100000)
         B.Click("BtnSave")
         Assert.Equal({"存檔成功!"}, B.Alerts)
@@ -214,7 +214,7 @@ Public Class FrmBudgetTests
         Assert.True(IsDisabled(B, "CBAccount"))
     End Sub
 
-    ' SORT-1: the dialog's lists cascade and carry the plans of earlier code years.
+    ' SORT-1: the dialog's lists cascade and carry the plans of earlier code years, of the chosen unit only.
     <Fact>
     Public Sub DialogCascadesAndCarriesPlans()
         Dim D As Browser = Browser.SignedIn("A001")
@@ -225,7 +225,7 @@ Public Class FrmBudgetTests
         Dim Plans As String = Regex.Match(D.Html, "<select name=""DDLPlan"".*?</select>", RegexOptions.Singleline).Value
         Assert.Contains("value=""115:5201""", Plans)
         Assert.DoesNotContain("value=""115:5101""", Plans)
-        Assert.Contains("value=""114:5101""", Plans)
+        Assert.DoesNotContain("value=""114:5101""", Plans)
         D.Fields("DDLPlan") = "114:5201" : D.PostBack("DDLPlan")
         Dim Outlays As String = Regex.Match(D.Html, "<select name=""DDLOutlay"".*?</select>", RegexOptions.Singleline).Value
         Assert.Contains("value=""114:0201""", Outlays)
@@ -234,17 +234,21 @@ Public Class FrmBudgetTests
         Assert.Contains("<tr style=""display:none""><td>用途別", D.Html)
     End Sub
 
-    ' BGT-7: the dialog's where fragment (as Button1 builds it) in TBFindSql lists only the matching lines.
+    ' BGT-7: the dialog's choices (as Button1 hands them over) in TBFindSql list only the matching lines,
+    ' and outside mod 2 only those of the own unit.
     <Fact>
     Public Sub SearchesThroughTheDialog()
         Dim B As Browser = Browser.SignedIn("U001")
         B.Open("FrmBudget.aspx?MenuID=BUDGET0")
-        B.Fields("TBFindSql") = " and bgtDepCode='2100' and bgtOutlayYear=115 and bgtPlanCode like '5102%'"
+        B.Fields("TBFindSql") = "dep=2100&plan=115%3A5102&oul=&name=%E8%A8%93"
         B.Click("BtnSearch")
         Dim Rows = DataRows(B)
         Assert.Contains(Rows, Function(r) r(1) = "6")
         Assert.All(Rows, Sub(r) Assert.Equal("5102", r(9)))
         Assert.Equal(Rows(0)(1), B.Text("LBBgtNo"))
+        B.Fields("TBFindSql") = "dep=2200&plan=&oul=&name="
+        B.Click("BtnSearch")
+        Assert.Empty(DataRows(B))
     End Sub
 
     ' BGT-8: print and show-budget write their window.open script with the report's URL.
@@ -277,6 +281,11 @@ Public Class FrmBudgetTests
             B.Click("BtnSave")
             Assert.Equal({Expect(Amount)}, B.Alerts)
         Next
+        ' Without a plan there is no budget that a personnel outflow could stay within.
+        B.Fields("DDLPlan") = "" : B.PostBack("DDLPlan")
+        B.Fields("DDLOutlay") = "115:0101" : B.Fields("TBBudget") = "-100"
+        B.Click("BtnSave")
+        Assert.Equal({"流出金額不得大於20%"""}, B.Alerts)
         B.Fields("DDLKind") = "0" : B.Fields("TBBudget") = "abc"
         B.Click("BtnSave")
         Assert.Equal({"預算數需為數字"}, B.Alerts)
