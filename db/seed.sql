@@ -6,12 +6,14 @@ INSERT INTO codDepartName (dptCode, dptName, dptRankNo, dptTeamNo, dptStopDate) 
   ('1000', N'會計室', '1', '1', NULL),
   ('2100', N'教務處', '2', '1', NULL),
   ('2200', N'學務處', '2', '1', NULL),
-  ('3100', N'總務處', '2', '1', NULL)
+  ('3100', N'總務處', '2', '1', NULL),
+  ('0500', N'研發處', '2', '1', NULL)
 GO
 INSERT INTO sysUser (usrNo, usrName, usrUnitNo, usrLevel) VALUES
   ('A001', N'王會計', '1000', '1'),
   ('U001', N'李教務', '2100', '2'),
-  ('U002', N'陳學務', '2200', '2')
+  ('U002', N'陳學務', '2200', '2'),
+  ('U003', N'張研發', '0500', '2')
 GO
 -- ===== menu: one row per page mode; page opened as mnuUrl?MenuID=PK_MnuNo =====
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode) VALUES
@@ -469,6 +471,7 @@ GO
 --   114/41 '114CO041' 30,000 carried to 115/41 (no payments, with reason)
 --   114/51 '114CO051' visa line 1 split into level-1 rows 51/1 15,000 (paid 5,000) and 51/2 5,000, visa line 2 10,000
 --   114/61 '114CO061' 40,000 carried to 115/61, which has a payment of 10,000 in 115
+--   114/62 '114CO062' lines 30,000 and 20,000 carried to 115/62 (with reason), whose first line is paid in full in 115
 --   'CO-FAIL'  114/71 '114CO071' 25,000 plan 5102; 114/72 '114CO072' 35,000 plan 5202; 114/73 '114CO073' 15,000 plan 5201
 INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmSourWordNum, acmMarkDate, acmWorkUserNo, acmWorkUnitNo, acmBgtUnitNo, acmMemo, acmFinalKind, acmPassFlag, acmBgtKind, acmBgtYear, acmBgtAcmNo) VALUES
   (114, 21, '114CO021', 'CO-LIST', NULL, '20251002', 'U002', '2200', '2200', N'輔導講座', NULL, '1', NULL, NULL, NULL),
@@ -484,6 +487,8 @@ INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmSourWordNum, 
   (114, 71, '114CO071', 'CO-FAIL', NULL, '20251015', 'U002', '2200', '2200', N'生活教育', NULL, '1', NULL, NULL, NULL),
   (114, 72, '114CO072', 'CO-FAIL', NULL, '20251016', 'A001', '3100', '3100', N'校園維護', NULL, '1', NULL, NULL, NULL),
   (114, 73, '114CO073', 'CO-FAIL', NULL, '20251017', 'A001', '3100', '3100', N'行政事務', NULL, '1', NULL, NULL, NULL),
+  (114, 62, '114CO062', NULL, NULL, '20251014', 'U002', '2200', '2200', N'教材設備', NULL, '1', NULL, NULL, NULL),
+  (115, 62, '114CO062', NULL, NULL, '20251014', 'U002', '2200', '2200', N'教材設備', NULL, '1', '1', 114, 62),
   (115, 25, '114CO025', 'CO-LIST', NULL, '20251006', 'U002', '2200', '2200', N'跨年度輔導活動', NULL, '1', '1', 114, 25),
   (115, 41, '114CO041', NULL, NULL, '20251012', 'U002', '2200', '2200', N'諮商服務', NULL, '1', '1', 114, 41),
   (115, 61, '114CO061', NULL, NULL, '20251014', 'U002', '2200', '2200', N'心理測驗', NULL, '1', '1', 114, 61)
@@ -509,6 +514,10 @@ INSERT INTO actVisa (acmYear, acmNo, acvNo, acvMoney, acvMemo, acvPlanCode, acvO
   (114, 71, 1, 25000, N'生活教育費', '5102', '0201', 114, '0', 'B2202', '1', '1'),
   (114, 72, 1, 35000, N'校園維護費', '5202', '0201', 114, '0', 'B3102', '1', '1'),
   (114, 73, 1, 15000, N'行政事務費', '5201', '0201', 114, '0', 'B3102', '1', '1'),
+  (114, 62, 1, 30000, N'設備', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (114, 62, 2, 20000, N'教材', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (115, 62, 1, 30000, N'設備', '5102', '0201', 114, '0', 'B2201', '1', '1'),
+  (115, 62, 2, 20000, N'教材', '5102', '0201', 114, '0', 'B2201', '1', '1'),
   (115, 25, 1, 70000, N'輔導活動費', '5102', '0201', 114, '0', 'B2201', '1', '1'),
   (115, 41, 1, 30000, N'諮商費', '5102', '0201', 114, '0', 'B2201', '1', '1'),
   (115, 61, 1, 40000, N'測驗費', '5102', '0201', 114, '0', 'B2201', '1', '1')
@@ -527,14 +536,16 @@ INSERT INTO actPay (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo, acpPayKind, ac
   (114, 23, 0, 114, 1, '1', '20251111', '3100', '1', '1000', 'A001', 20000, N'差旅暫付款', '1', '20251111', N'王會計'),
   (114, 32, 0, 114, 1, '1', '20251112', '3100', '1', '1000', 'A001', 10000, N'清潔費第一期', '1', '20251112', N'王會計'),
   (114, 51, 1, 114, 1, '1', '20251113', '2200', '1', '1000', 'A001', 5000, N'第一梯差旅款', '1', '20251113', N'王會計'),
-  (115, 61, 0, 115, 1, '1', '20260210', '2200', '1', '1000', 'A001', 10000, N'測驗費第一期', '1', '20260210', N'王會計')
+  (115, 61, 0, 115, 1, '1', '20260210', '2200', '1', '1000', 'A001', 10000, N'測驗費第一期', '1', '20260210', N'王會計'),
+  (115, 62, 0, 115, 1, '1', '20260211', '2200', '1', '1000', 'A001', 30000, N'設備款', '1', '20260211', N'王會計')
 GO
 INSERT INTO actPayVisa (acmYear, acmNo, acmNo1, acmNo2, acmNoPrv, acvNo, acvNo1, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvMoney, acvAdjustMoney, acvPrePayFlag, acvPlanCode, acvOutlayYear, acvOutlayCode, acvBgtSourceCode, acvAccKind, acvBizCode, acvMemo) VALUES
   (114, 22, 0, 0, NULL, 1, 0, 0, 114, 1, 1, 30000, 0, '0', '5202', 114, '0201', '0', '1', 'B3102', N'文具款'),
   (114, 23, 0, 0, NULL, 1, 0, 0, 114, 1, 1, 20000, 0, '1', '5201', 114, '0202', '0', '1', 'B3102', N'差旅暫付'),
   (114, 32, 0, 0, NULL, 1, 0, 0, 114, 1, 1, 10000, 0, '0', '5202', 114, '0201', '0', '1', 'B3102', N'清潔費'),
   (114, 51, 1, 0, NULL, 1, 1, 0, 114, 1, 1, 5000, 0, '0', '5102', 114, '0202', '0', '1', 'B2201', N'第一梯差旅'),
-  (115, 61, 0, 0, NULL, 1, 0, 0, 115, 1, 1, 10000, 0, '0', '5102', 114, '0201', '0', '1', 'B2201', N'測驗費')
+  (115, 61, 0, 0, NULL, 1, 0, 0, 115, 1, 1, 10000, 0, '0', '5102', 114, '0201', '0', '1', 'B2201', N'測驗費'),
+  (115, 62, 0, 0, NULL, 1, 0, 0, 115, 1, 1, 30000, 0, '0', '5102', 114, '0201', '0', '1', 'B2201', N'設備款')
 GO
 INSERT INTO actPayVisa1 (acmYear, acmNo, acmNo1, acmNo2, acvNo, acvNo1, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvMoney, acvAdjustMoney) VALUES
   (114, 23, 0, 0, 1, 0, 0, 114, 1, 1, 5000, 0)
@@ -542,16 +553,18 @@ GO
 INSERT INTO actExtraDtl (acmYear, acmNo, acmNo1, acmWordNum, acmReason) VALUES
   (114, 25, 0, '114CO025', N'活動跨年度舉辦'),
   (114, 41, 0, '114CO041', N'服務期程延長'),
-  (114, 61, 0, '114CO061', N'分期付款')
+  (114, 61, 0, '114CO061', N'分期付款'),
+  (114, 62, 0, '114CO062', N'分批驗收')
 GO
 
 -- == frmCarryFun ==
--- Own commitments of year 114 (unit 2100, user U001) so the frmCarryFun tests do not meet other pages' rows:
+-- Own commitments of year 114 (unit 2100, user U001, but 114CF020) so the frmCarryFun tests do not meet other pages' rows:
 --   114/11 '114CF011' 100,000 open (save reserve, then carry); 114/12 '114CF012' 50,000 open (save, then clear)
 --   114/13 '114CF013' carried to 115/11 (no payments: can be deleted)
 --   114/14 '114CF014' carried to 115/12, which has a payment of 10,000 (cannot be deleted)
 --   114/15..17 '114CF015'..'114CF017' 30,000 each (amount checks)
 --   'CF-TOP'  114/18 '114CF018' 20,000 and 114/19 '114CF019' 10,000, listed under their top word number
+--   114/20 '114CF020' 20,000 of unit 0500 (user U003), a unit code with a leading zero
 INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmSourWordNum, acmMarkDate, acmWorkUserNo, acmWorkUnitNo, acmBgtUnitNo, acmMemo, acmFinalKind, acmPassFlag, acmBgtKind, acmBgtYear, acmBgtAcmNo) VALUES
   (114, 11, '114CF011', NULL, NULL, '20251002', 'U001', '2100', '2100', N'圖書採購', NULL, '1', NULL, NULL, NULL),
   (114, 12, '114CF012', NULL, NULL, '20251003', 'U001', '2100', '2100', N'實驗耗材', NULL, '1', NULL, NULL, NULL),
@@ -562,6 +575,7 @@ INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmSourWordNum, 
   (114, 17, '114CF017', NULL, NULL, '20251008', 'U001', '2100', '2100', N'郵電費', NULL, '1', NULL, NULL, NULL),
   (114, 18, '114CF018', 'CF-TOP', NULL, '20251009', 'U001', '2100', '2100', N'水電費', NULL, '1', NULL, NULL, NULL),
   (114, 19, '114CF019', 'CF-TOP', NULL, '20251009', 'U001', '2100', '2100', N'電話費', NULL, '1', NULL, NULL, NULL),
+  (114, 20, '114CF020', NULL, NULL, '20251010', 'U003', '0500', '0500', N'研究耗材', NULL, '1', NULL, NULL, NULL),
   (115, 11, '114CF013', NULL, NULL, '20260105', 'U001', '2100', '2100', N'教室修繕', NULL, '1', '1', 114, 13),
   (115, 12, '114CF014', NULL, NULL, '20260105', 'U001', '2100', '2100', N'體育器材', NULL, '1', '1', 114, 14)
 GO
@@ -575,6 +589,7 @@ INSERT INTO actVisa (acmYear, acmNo, acvNo, acvMoney, acvMemo, acvPlanCode, acvO
   (114, 17, 1, 30000, N'郵電', '5101', '0201', 114, '0', 'B2101', '1', '2'),
   (114, 18, 1, 20000, N'水電', '5101', '0201', 114, '0', 'B2101', '1', '2'),
   (114, 19, 1, 10000, N'電話', '5101', '0201', 114, '0', 'B2101', '1', '2'),
+  (114, 20, 1, 20000, N'耗材', '5101', '0201', 114, '0', 'B2101', '1', '2'),
   (115, 11, 1, 60000, N'修繕', '5101', '0201', 114, '0', 'B2101', '1', '2'),
   (115, 12, 1, 40000, N'器材', '5101', '0201', 114, '0', 'B2101', '1', '2')
 GO

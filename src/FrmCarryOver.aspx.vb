@@ -1010,17 +1010,22 @@ Public Class FrmCarryOver
             If (CType(dgi.FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Checked) And (CType(dgi.FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Enabled) Then
                 Dim intResult As Integer
                 ' DelActNoData takes the word number from Cells(4) and the year from Cells(3). A
-                ' negative result is appended to ItemSn. DeleteCarryOverReason still runs for the
-                ' row.
+                ' negative result is appended to ItemSn, shown once the loop ends, and the row,
+                ' still there, keeps its reason.
                 intResult = DB.DbSum.DAT.BudgetDT.DelActNoData(dgi.Cells(4).Text, dgi.Cells(3).Text, -1, True, Nothing)
                 If intResult < 0 Then
-                    ItemSn &= intResult & vbCrLf
+                    ItemSn &= "動支編號：" & dgi.Cells(4).Text & "刪除失敗。(原因：" & intResult & ")" & vbCrLf
+                Else
+                    ' DataGrid2 rows belong to the following year, while the reason was stored under
+                    ' the source year, hence year - 1. Cells(19) must hold the source record's acmNo.
+                    DeleteCarryOverReason(dgi.Cells(4).Text, (Val(dgi.Cells(3).Text) - 1), Val(dgi.Cells(19).Text))
                 End If
-                ' DataGrid2 rows belong to the following year, while the reason was stored under
-                ' the source year, hence year - 1. Cells(19) must hold the source record's acmNo.
-                DeleteCarryOverReason(dgi.Cells(4).Text, (Val(dgi.Cells(3).Text) - 1), Val(dgi.Cells(19).Text))
             End If
         Next
+
+        If ItemSn <> "" Then
+            WebMsgFun.Show(ItemSn)
+        End If
         LoadDataSet()
 
         '載入下一年度原始預算分類帳碼結轉資料

@@ -885,7 +885,7 @@ Public Class FrmCarryFun
                     ' i3 is the row's ResPayNo. 0 means no kind-2 pay exists yet.
                     If lb IsNot Nothing Then i3 = Val(lb.Text)
                     lb = myDataGridItem.FindControl("LBdgBgtDepCode")
-                    If lb IsNot Nothing Then strWorkUnitNo = Val(lb.Text)
+                    If lb IsNot Nothing Then strWorkUnitNo = Replace(lb.Text, "&nbsp;", "")
 
                     If myCBDel.Checked Then  'checkbox控制未保留結轉
                         ' Without an existing reserve pay there is nothing to delete, and the row
@@ -965,7 +965,7 @@ Public Class FrmCarryFun
                                         DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(YYY, AcmNo, intDefYear, i4, AcvNo, AcmNo1, AcvNo1, AcmNo2, AcvNo2, 2, AcmNoPrv, strPlanCode, strOutlayYear, strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, ReserveMoney * (-1), Nothing, "保留數準備結轉", Nothing, Nothing, ReserveMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, vCmd, vTran, WebCon, Nothing, Nothing, Nothing, Nothing, Nothing)
                                     End If
                                     '更新轉入原因
-                                    UpdateCarryOverReason(myDataGridItem.Cells(6).Text, YYY, AcmNo, AcmNo1, Trim(CType(myDataGridItem.FindControl("TBReason"), TextBox).Text))
+                                    UpdateCarryOverReason(myDataGridItem.Cells(6).Text, YYY, AcmNo, AcmNo1, Trim(CType(myDataGridItem.FindControl("TBReason"), TextBox).Text), vTran)
                                 End If
                             End If
                             ' Every mode except "1" carries the row into the year typed in
@@ -997,7 +997,8 @@ Public Class FrmCarryFun
             LoadDataSetNextYear()
             ToolsFun.WebMsgFun.Show(ErrMsg)
         Catch ex As Exception
-            vTran.Rollback()
+            ' After the commit (a failed reload) there is nothing left to roll back.
+            If vTran.Connection IsNot Nothing Then vTran.Rollback()
             Throw ex
         Finally
             WebCon.Close()
@@ -1042,14 +1043,13 @@ Public Class FrmCarryFun
 
     '更新結轉原因EXTRADTL
     Private Sub UpdateCarryOverReason(ByVal parAcmWordNum As String, ByVal parAcmYear As Integer,
-                                                ByVal parAcmNo As Integer, ByVal parAcmNo1 As Integer, ByVal parReason As String)
+                                                ByVal parAcmNo As Integer, ByVal parAcmNo1 As Integer, ByVal parReason As String, ByVal parTrans As SqlClient.SqlTransaction)
         ' Delete and insert run as one batch, keeping one reason row per year, number, acmNo1 and
-        ' word number; a second call replaces the reason. Uses its own connection and closes it
-        ' even when the batch fails.
+        ' word number; a second call replaces the reason. Runs in the caller's transaction, so a
+        ' rollback of the save takes the reason back too.
         Dim strSql As String
         Dim vCmd As New SqlCommand
-        Dim WebCon As SqlClient.SqlConnection = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
-        WebCon.Open()
+        Dim WebCon As SqlClient.SqlConnection = parTrans.Connection
         strSql = " Delete  From actExtraDtl" &
                 " Where acmYear =@parAcmYear  And acmNo=@parAcmNo  And AcmNo1=@parAcmNo1" &
                   " And acmWordNum=@parAcmWordNum   "
@@ -1058,6 +1058,7 @@ Public Class FrmCarryFun
         With vCmd
             .CommandText = strSql
             .Connection = WebCon
+            .Transaction = parTrans
             .CommandType = CommandType.Text
             With .Parameters
                 .Add(New SqlParameter("@parAcmYear", parAcmYear))
@@ -1071,7 +1072,6 @@ Public Class FrmCarryFun
             Catch ex As Exception
                 Throw ex
             Finally
-                ToolsFun.MsDbFun.CloseConn(WebCon)
                 vCmd.Dispose()
             End Try
         End With
@@ -1157,15 +1157,20 @@ Public Class FrmCarryFun
                 strAcmWordNum = CType(myDataGridItem.FindControl("LBdgAcmWordNum"), Label).Text
                 intAcmYear = CType(myDataGridItem.FindControl("LBdgAcmYear"), Label).Text
                 intAcmNo = CType(myDataGridItem.FindControl("LBdgAcmWordNum"), Label).ToolTip
-                ' The reason sits under the year the row was carried from, so the year is lowered
-                ' by one (101 becomes 100). The number comes from the label's ToolTip.
-                DeleteCarryOverReason(strAcmWordNum, Val(intAcmYear) - 1, Val(intAcmNo), 0)
                 Dim intResult As Integer = DB.DbSum.DAT.BudgetDT.DelActNoData(strAcmWordNum, Val(intAcmYear), -1, True, Nothing)
-                If intResult < 0 Then tmpStr &= intResult & vbCrLf
+                ' The reason sits under the year the row was carried from, so the year is lowered
+                ' by one (101 becomes 100). The number comes from the label's ToolTip. A row the
+                ' delete refused (negative result) keeps its reason and is named in the message.
+                If intResult < 0 Then
+                    tmpStr &= "動支編號：" & strAcmWordNum & "刪除失敗。(原因：" & intResult & ")" & vbCrLf
+                Else
+                    DeleteCarryOverReason(strAcmWordNum, Val(intAcmYear) - 1, Val(intAcmNo), 0)
+                End If
             End If
         Next
         Call LoadDataSet()
         Call LoadDataSetNextYear()
+        If tmpStr <> "" Then ToolsFun.WebMsgFun.Show(tmpStr)
 
     End Sub
 

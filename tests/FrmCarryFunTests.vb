@@ -2,12 +2,12 @@ Imports System.Text.RegularExpressions
 
 ' frmCarryFun (menu CARRY0 = FunFlag 0 save and carry, CARRY1 = 1 save only, CARRY2 = 2 carry
 ' read-only). Each test works on its own commitments of year 114 (db/seed.sql, section
-' "-- == frmCarryFun ==", unit 2100 of user U001), carried into 115.
+' "-- == frmCarryFun ==", unit 2100 of user U001, 114CF020 of unit 0500 of U003), carried into 115.
 Public Class FrmCarryFunTests
 
-    ' Signed in as U001, the page of the menu entry listed for year 114, optionally one word number.
-    Private Shared Function List(menu As String, Optional wordNum As String = "") As Browser
-        Dim B As Browser = Browser.SignedIn("U001")
+    ' Signed in as U001 (or user), the page of the menu entry listed for year 114, optionally one word number.
+    Private Shared Function List(menu As String, Optional wordNum As String = "", Optional user As String = "U001") As Browser
+        Dim B As Browser = Browser.SignedIn(user)
         B.Open("frmCarryFun.aspx?MenuID=" & menu)
         B.Fields("TBYear") = "114"
         B.Fields("TBNextYear") = "115"
@@ -88,6 +88,16 @@ Public Class FrmCarryFunTests
         Assert.Equal({"更新成功。"}, B.Alerts)
         Assert.NotNull(RowHtml(B, "DataGrid2", "114CF011"))
         Assert.True(IsDisabled(B, "DataGrid1", "114CF011", "CBdgSelect"))
+    End Sub
+
+    ' CF-2: the reserve pay keeps a unit code with a leading zero as it is.
+    <Fact>
+    Public Sub SavesReserveWithUnitCodeAsGiven()
+        Dim B As Browser = List("CARRY1", "114CF020", "U003")
+        Tick(B, "114CF020", "0", "5000")
+        B.Click("BtnCarryNext")
+        Assert.Equal({"更新成功。"}, B.Alerts)
+        Assert.Equal("0500", Stored("Select acpWorkUnitNo From actPay Where acmYear=114 And acmNo=20 And acpPayKind='2'"))
     End Sub
 
     ' A row listed under its top word number is carried, and its carried row deleted.

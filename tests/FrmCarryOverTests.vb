@@ -165,6 +165,19 @@ Public Class FrmCarryOverTests
         Assert.Equal("40,000", B.Text("LBCarryTotal"))
     End Sub
 
+    ' A carried row whose other line is paid (so its box is enabled) is refused by the delete: the
+    ' refusal is shown and the row keeps its reason.
+    <Fact>
+    Public Sub RefusedDeleteIsShownAndKeepsReason()
+        Dim B As Browser = Listed("114CO062")
+        Dim Row = Grid(B, "DataGrid2").Single()
+        Assert.True(Row.BoxEnabled)
+        B.Fields(Row.Box) = "on"
+        B.Click("BtnDelete")
+        Assert.Contains("114CO062刪除失敗。(原因：-2)", B.Alerts.Single())
+        Assert.Equal("分批驗收", Grid(B, "DataGrid2").Single().Cells(1))
+    End Sub
+
     ' With plan 52 ticked: 114CO071 (plan 5102) has nothing to carry and 114CO072 fails on a reason
     ' too long to store; each rolls back alone and 114CO073 is carried.
     <Fact>
