@@ -309,9 +309,10 @@ Partial Public Class FrmBgtAdj
                         CType(.Items(lintCount).FindControl("BtnMonthly"), Button).Enabled = False
                     End If
 
-                    ' PassFlag "1" checks the approval box, and any other value clears it.
-                    ' With no grid rows the box keeps its previous state.
-                    CBAccPassFlag.Checked = IIf(ViewState("BudgetDT").Rows(.Items(lintCount).ItemIndex).Item("PassFlag") & "" = "1", True, False)
+                    ' The first row's PassFlag "1" checks the approval box and any other value
+                    ' clears it; a later row with "1" checks it, so it shows whether any row is
+                    ' approved. With no grid rows the box keeps its previous state.
+                    If lintCount = 0 Then CBAccPassFlag.Checked = IIf(ViewState("BudgetDT").Rows(.Items(lintCount).ItemIndex).Item("PassFlag") & "" = "1", True, False)
                     If lintCount > 0 Then
                         If CBAccPassFlag.Checked = False Then
                             CBAccPassFlag.Checked = IIf(ViewState("BudgetDT").Rows(.Items(lintCount).ItemIndex).Item("PassFlag") & "" = "1", True, False)

@@ -25,8 +25,9 @@ Partial Public Class FrmBgtAdj
         Dim StrDate As String
 
         ' Grid item intJ must match table row intJ, and the grid must hold at least as many items
-        ' as the table has rows.
-        For intJ = 0 To CType(ViewState("BudgetDT").Rows.Count - 1, Integer)
+        ' as the table has rows. The loop runs backwards because Delete drops a row added since
+        ' the last save at once, which shifts only the rows after it.
+        For intJ = CType(ViewState("BudgetDT").Rows.Count - 1, Integer) To 0 Step -1
             If DirectCast(DataGrid2.Items(intJ).FindControl("CBdgDel"), CheckBox).Checked = False Then
 
                 '---註記最新修改日期、人員 -------

@@ -195,6 +195,7 @@ Partial Public Class FrmBgtAdj
             For i = 0 To DataGrid2.Items.Count - 1
                 If CType(DataGrid2.Items(i).FindControl("DDLdgOulName"), DropDownList).SelectedValue <> "" Then
                     If CType(DataGrid2.Items(i).FindControl("DDLdgKind"), DropDownList).SelectedValue <> "2" And Left(CType(DataGrid2.Items(i).FindControl("DDLdgOulName"), DropDownList).SelectedValue.Split(":")(1), 2) = "03" Then
+                        MsDbFun.CloseConn(MyConn)
                         Return "用途別選03設備及投資，則門別要選資本門。"
                     End If
                 End If
@@ -206,6 +207,7 @@ Partial Public Class FrmBgtAdj
                         t1 = t1 + FormatNumber(CType(CType(DataGrid2.Items(i).FindControl("DataList1"), DataList).Items(j).FindControl("TBMonthMoney"), TextBox).Text, 0)
                     Next
                     If Not t1 = FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0) Then
+                        MsDbFun.CloseConn(MyConn)
                         Return " 序號第 " & i + 1 & " 號，月分配數總數為 " & t1 & vbCrLf & "與金額不符合。"
                     End If
                 End If
@@ -309,13 +311,13 @@ Partial Public Class FrmBgtAdj
         End If
 
 
+        If Not IsNumeric(Replace(TBBudget.Text, ",", "")) Then
+            Return "預算總額格式錯誤。"
+        End If
         ' Unlike CheckAllInputData, this version has no sign rule: the detail total only has to
         ' equal the budget box.
         If Not t2 = FormatNumber(TBBudget.Text, 0) Then
             Return " 明細金額總數與總預算金額不符合。"
-        End If
-        If Not IsNumeric(Replace(TBBudget.Text, ",", "")) Then
-            Return "預算總額格式錯誤。"
         End If
         If Trim(TBDate.Text) <> "" Then
 
@@ -349,9 +351,6 @@ Partial Public Class FrmBgtAdj
             End With
         End With
 
-        ' Existing rows are read inside the transaction before anything is deleted, so the
-        ' after-save check still sees them.
-        oldDt = GetOldData(MyConn, MyTrans)
         With MyCmd
             ' The header is deleted first, then the monthly rows, then the budget lines, then the
             ' re-check runs. Any exception rolls back all of it.
@@ -363,6 +362,9 @@ Partial Public Class FrmBgtAdj
                 .Add(New SqlParameter("@parbgsNo", DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text))
             End With
             Try
+                ' Existing rows are read inside the transaction before anything is deleted, so the
+                ' after-save check still sees them.
+                oldDt = GetOldData(MyConn, MyTrans)
                 .ExecuteNonQuery()
                 UpdateDeletegbgtMonth(MyCmd, 0, Nothing)
                 UpdateDeletegbgtBudget(MyCmd, 0, Nothing, 0)
@@ -408,9 +410,6 @@ Partial Public Class FrmBgtAdj
             End With
         End With
 
-        ' Old rows are read before the header update, within the same transaction.
-        oldDt = GetOldData(MyConn, MyTrans)
-
         With MyCmd
             .CommandText = " Update bgtBudgetSet Set " & _
             " bgsDate=@parbgsDate " & _
@@ -429,9 +428,9 @@ Partial Public Class FrmBgtAdj
                 Dim intMonth As Integer
                 Dim strDate As String
                 DB.BaseSql.DAT.BaseFun.GetAcmWorkDate(intDefYear, TBDate.Text, intYear, intMonth, strDate)
-                strDate = (intDefYear + 1911) & "/" & intYear & "/" & intMonth
 
-                If strDate Is Nothing Then
+                ' Without a date strDate is "", which VB treats as equal to Nothing, so NULL is stored.
+                If strDate = Nothing Then
                     .Add(New SqlParameter("@parbgsDate", DBNull.Value))
                 Else
                     .Add(New SqlParameter("@parbgsDate", strDate))
@@ -448,6 +447,8 @@ Partial Public Class FrmBgtAdj
                 .Add(New SqlParameter("@parBgsSubKind", IIf(strBgtSubKind & "" = "", DBNull.Value, strBgtSubKind)))
             End With
             Try
+                ' Old rows are read before the header update, within the same transaction.
+                oldDt = GetOldData(MyConn, MyTrans)
                 .ExecuteNonQuery()
                 '新增
                 UpdateDeletegbgtMonth(MyCmd, 0, Nothing)

@@ -33,10 +33,6 @@ Partial Public Class FrmBgtAdj
             End With
         End With
 
-        ' Read before the insert and inside the same transaction, so CollectData can compare the
-        ' state before this entry with the state after it.
-        Dim dtOldData As DataTable = GetOldData(mySqlconnect, mySqltransaction) '舊資料
-
         With mySqlcommand
             .CommandText = " Insert Into bgtBudgetSet " _
                          & " (  bgsYear, bgsNo, bgsDate  " _
@@ -54,9 +50,8 @@ Partial Public Class FrmBgtAdj
 
                 BaseFun.GetAcmWorkDate(intDefYear, TBDate.Text, vsMonth, vsYear, vsDate)
 
-                vsDate = CStr(intDefYear + 1911) & "/" & CStr(vsMonth) & "/" & CStr(vsYear)
-
-                If vsDate Is Nothing Then
+                ' Without a date vsDate is "", which VB treats as equal to Nothing, so NULL is stored.
+                If vsDate = Nothing Then
                     .Add(New SqlClient.SqlParameter("@parbgsDate", DBNull.Value))
                 Else
                     .Add(New SqlClient.SqlParameter("@parbgsDate", vsDate))
@@ -80,6 +75,9 @@ Partial Public Class FrmBgtAdj
             End With
 
             Try
+                ' Read before the insert and inside the same transaction, so CollectData can compare the
+                ' state before this entry with the state after it.
+                Dim dtOldData As DataTable = GetOldData(mySqlconnect, mySqltransaction) '舊資料
                 .ExecuteNonQuery()
 
                 '新增月份(抓出本支程式的資料 比對資料庫 '就執行新增/刪除)

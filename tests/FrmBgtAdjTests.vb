@@ -39,13 +39,14 @@ Public Class FrmBgtAdjTests
         B.Fields(line & "DDLdgOulName") = "115:" & oul : B.Fields(line & "DDLdgKind") = kind : B.Fields(line & "TBdgMoney") = money
     End Sub
 
-    ' Adds a set of two lines (5101 0201 -money, 5101 0202 +money) and gives its number.
-    Private Shared Function AddSet(B As Browser, memo As String, money As Integer) As String
+    ' Adds a set of two lines (5101 0201 -money, 5101 0202 +money), with the date when given, and gives its number.
+    Private Shared Function AddSet(B As Browser, memo As String, money As Integer, Optional dateText As String = Nothing) As String
         B.Click("BtnAdd")
         Dim No As String = SetNo(B), L As List(Of String) = Lines(B)
         FillLine(B, L(0), "5101", "0201", "1", (-money).ToString())
         FillLine(B, L(1), "5101", "0202", "1", money.ToString())
         B.Fields("TBBudget") = "0" : B.Fields("TBMemo") = memo
+        If dateText IsNot Nothing Then B.Fields("TBDate") = dateText
         B.Click("BtnSave")
         Assert.Empty(B.Alerts)
         Return No
@@ -172,6 +173,25 @@ Public Class FrmBgtAdjTests
         Assert.Empty(Sets(B))
     End Sub
 
+    ' ADJ-3: the first new line ticked 刪除 goes at the next postback, and the line after it keeps its amount.
+    <Fact>
+    Public Sub Adj3_TickedNewLineGoesAndTheNextKeepsItsData()
+        Dim B As Browser = Page()
+        B.Click("BtnAdd")
+        Dim No As String = SetNo(B), L As List(Of String) = Lines(B)
+        B.Fields(L(0) & "CBdgDel") = "on" : B.Fields(L(1) & "TBdgMoney") = "-800"
+        B.Click("BtnAddDetail")
+        Assert.Equal({"-800", "0"}, Values(B, "TBdgMoney"))
+        L = Lines(B)
+        FillLine(B, L(0), "5101", "0201", "1", "-800")
+        FillLine(B, L(1), "5101", "0202", "1", "800")
+        B.Fields("TBBudget") = "0"
+        B.Click("BtnSave")
+        Assert.Empty(B.Alerts)
+        Find(B, " And S.bgsNo=" & No)
+        Assert.Equal({"-800", "800"}, Values(B, "TBdgMoney"))
+    End Sub
+
     ' After a new set is saved, the header, the V row and the lines are those of the selected set,
     ' and 刪除 removes exactly that set.
     <Fact>
@@ -229,6 +249,24 @@ Public Class FrmBgtAdjTests
         Find(B, " And S.bgsNo=" & No)
         Assert.Equal({"-1,500", "1,500"}, Values(B, "TBdgMoney"))
         Assert.Equal("1500", Values(B, "TBMonthMoney").Last())
+    End Sub
+
+    ' ADJ-4 and ADJ-3: an edit stores the date typed, or none when the box is cleared; a set is added without a date.
+    <Fact>
+    Public Sub Adj4Adj3_SaveTheDateOrNone()
+        Dim B As Browser = Page()
+        Dim No As String = AddSet(B, "ADJ-4 date", 200)
+        For Each D As String In {"115/05/20", ""}
+            Find(B, " And S.bgsNo=" & No)
+            B.Click("BtnEdit")
+            B.Fields("TBDate") = D
+            B.Click("BtnSave")
+            Assert.Empty(B.Alerts)
+            Find(B, " And S.bgsNo=" & No)
+            Assert.Equal({D}, Values(B, "TBDate"))
+        Next
+        Find(B, " And S.bgsNo=" & AddSet(B, "ADJ-3 no date", 200, ""))
+        Assert.Equal({""}, Values(B, "TBDate"))
     End Sub
 
     ' ADJ-5: delete the selected set with its lines.
