@@ -794,7 +794,7 @@ Public Class FrmCarryOver
     Private Sub BtnCarryNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnCarryNext.Click
         Dim i As Integer
         Dim dgi As DataGridItem
-        Dim text1 As String
+        Dim strErrMsg As String
         For i = 0 To DataGrid1.Items.Count - 1
             dgi = DataGrid1.Items(i)
             '勾選是否要做收回
@@ -850,8 +850,8 @@ Public Class FrmCarryOver
                 Catch ex As Exception
                     ' Messages from failed rows are collected and shown together once the loop
                     ' ends.
-                    If text1 <> "" Then text1 &= vbCrLf
-                    text1 &= ex.Message
+                    If strErrMsg <> "" Then strErrMsg &= vbCrLf
+                    strErrMsg &= ex.Message
                     trans.Rollback()
                 Finally
                     cmd.Dispose()
@@ -862,8 +862,8 @@ Public Class FrmCarryOver
             End If
         Next
 
-        If text1 <> "" Then
-            WebMsgFun.Show(text1)
+        If strErrMsg <> "" Then
+            WebMsgFun.Show(strErrMsg)
         End If
 
         ' Both grids are rebound, so carried rows move from the chosen year's totals to the
@@ -982,19 +982,19 @@ Public Class FrmCarryOver
     ''' </summary>
     Private Sub HideCBdgSelect()
         Dim i As Integer
-        Dim strYear As String = ""
+        Dim strAcmWordNum As String = ""
 
 
         With DataGrid1
             For i = 0 To .Items.Count - 1
-                If strYear = .Items(i).Cells(4).Text Then
+                If strAcmWordNum = .Items(i).Cells(4).Text Then
 
                     CType(.Items(i).FindControl("CBdgSelect"), System.Web.UI.WebControls.CheckBox).Visible = False
                     CType(.Items(i).FindControl("TBReason"), System.Web.UI.WebControls.TextBox).Visible = False
                 Else
                     CType(.Items(i).FindControl("CBdgSelect"), System.Web.UI.WebControls.CheckBox).Visible = True
                     CType(.Items(i).FindControl("TBReason"), System.Web.UI.WebControls.TextBox).Visible = True
-                    strYear = .Items(i).Cells(4).Text
+                    strAcmWordNum = .Items(i).Cells(4).Text
                 End If
             Next
         End With
@@ -1003,18 +1003,18 @@ Public Class FrmCarryOver
     Private Sub BtnDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnDelete.Click
         Dim i As Integer
         Dim dgi As DataGridItem
-        Dim ItemSn As String
+        Dim strErrMsg As String
         For i = 0 To DataGrid2.Items.Count - 1
             dgi = DataGrid2.Items(i)
             '勾選是否要做收回
             If (CType(dgi.FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Checked) And (CType(dgi.FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Enabled) Then
                 Dim intResult As Integer
                 ' DelActNoData takes the word number from Cells(4) and the year from Cells(3). A
-                ' negative result is appended to ItemSn, shown once the loop ends, and the row,
+                ' negative result is appended to strErrMsg, shown once the loop ends, and the row,
                 ' still there, keeps its reason.
                 intResult = DB.DbSum.DAT.BudgetDT.DelActNoData(dgi.Cells(4).Text, dgi.Cells(3).Text, -1, True, Nothing)
                 If intResult < 0 Then
-                    ItemSn &= "動支編號：" & dgi.Cells(4).Text & "刪除失敗。(原因：" & intResult & ")" & vbCrLf
+                    strErrMsg &= "動支編號：" & dgi.Cells(4).Text & "刪除失敗。(原因：" & intResult & ")" & vbCrLf
                 Else
                     ' DataGrid2 rows belong to the following year, while the reason was stored under
                     ' the source year, hence year - 1. Cells(19) must hold the source record's acmNo.
@@ -1023,8 +1023,8 @@ Public Class FrmCarryOver
             End If
         Next
 
-        If ItemSn <> "" Then
-            WebMsgFun.Show(ItemSn)
+        If strErrMsg <> "" Then
+            WebMsgFun.Show(strErrMsg)
         End If
         LoadDataSet()
 
@@ -1049,28 +1049,28 @@ Public Class FrmCarryOver
     ''' </summary>
     Private Sub HideCBdgSelect2()
         Dim i As Integer
-        Dim strYear As String = ""
+        Dim strAcmWordNum As String = ""
         Dim blnOrignalDataCount As Boolean = False
-        Dim intAddDateKey As Integer = -1
+        Dim intFirstRow As Integer = -1
         With DataGrid2
             For i = 0 To .Items.Count - 1
 
-                If strYear = .Items(i).Cells(4).Text Then
+                If strAcmWordNum = .Items(i).Cells(4).Text Then
                     CType(.Items(i).FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Visible = False
-                    ' intAddDateKey still points at the first row of the current run, so the
+                    ' intFirstRow still points at the first row of the current run, so the
                     ' disable is applied there, not to this row.
                     If .Items(i).Cells(15).Text > 0 Then blnOrignalDataCount = True
                     If blnOrignalDataCount = True Then
-                        CType(.Items(intAddDateKey).FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Enabled = False
+                        CType(.Items(intFirstRow).FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Enabled = False
                         blnOrignalDataCount = False
                     End If
                 Else
                     CType(.Items(i).FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Visible = True
-                    intAddDateKey = i
-                    strYear = .Items(i).Cells(4).Text
+                    intFirstRow = i
+                    strAcmWordNum = .Items(i).Cells(4).Text
                     If .Items(i).Cells(15).Text > 0 Then blnOrignalDataCount = True
                     If blnOrignalDataCount = True Then
-                        CType(.Items(intAddDateKey).FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Enabled = False
+                        CType(.Items(intFirstRow).FindControl("CBdgSelect2"), System.Web.UI.WebControls.CheckBox).Enabled = False
                         blnOrignalDataCount = False
                     End If
                 End If
