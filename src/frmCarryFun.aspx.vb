@@ -821,7 +821,7 @@ Public Class FrmCarryFun
         Dim ErrMsg As String
         Dim YYY, AcmNo, AcpPayYear, AcpPayNo, AcvSubNo, AcmNo1, AcmNo2, AcmNoPrv, AcvNo, AcvNo1, AcvNo2 As Integer
         Dim strPlanCode, strOutlayCode, strOutlayYear, strBgtSourceCode, strAccKind, strBizCode, strWorkUnitNo As String
-        Dim i3 As Integer
+        Dim intResPayNo As Integer
         Dim WebCon As SqlClient.SqlConnection
         Dim vCmd As SqlClient.SqlCommand
         Dim vTran As SqlClient.SqlTransaction
@@ -882,17 +882,17 @@ Public Class FrmCarryFun
                     lb = myDataGridItem.FindControl("LBdgAcvBizCode")
                     If lb IsNot Nothing Then strBizCode = Replace(lb.Text, "&nbsp;", "")
                     lb = myDataGridItem.FindControl("LBdgResPayNo")
-                    ' i3 is the row's ResPayNo. 0 means no kind-2 pay exists yet.
-                    If lb IsNot Nothing Then i3 = Val(lb.Text)
+                    ' intResPayNo is the row's ResPayNo. 0 means no kind-2 pay exists yet.
+                    If lb IsNot Nothing Then intResPayNo = Val(lb.Text)
                     lb = myDataGridItem.FindControl("LBdgBgtDepCode")
                     If lb IsNot Nothing Then strWorkUnitNo = Replace(lb.Text, "&nbsp;", "")
 
                     If myCBDel.Checked Then  'checkbox控制未保留結轉
                         ' Without an existing reserve pay there is nothing to delete, and the row
                         ' is left alone.
-                        If Val(i3 & "") > 0 Then
-                            DB.BaseSql.DAT.BasePayMDL.DeleteActPayData(YYY, AcmNo, intDefYear, i3, strLoginUserName, vCmd, vTran, WebCon)
-                            DB.BaseSql.DAT.BasePayMDL.DeleteActPayVisaData(YYY, AcmNo, intDefYear, i3, AcmNo1, 0, 0, vCmd, vTran, WebCon)
+                        If intResPayNo > 0 Then
+                            DB.BaseSql.DAT.BasePayMDL.DeleteActPayData(YYY, AcmNo, intDefYear, intResPayNo, strLoginUserName, vCmd, vTran, WebCon)
+                            DB.BaseSql.DAT.BasePayMDL.DeleteActPayVisaData(YYY, AcmNo, intDefYear, intResPayNo, AcmNo1, 0, 0, vCmd, vTran, WebCon)
                         End If
                     ElseIf myCBSelect.Checked And myCBSelect.Enabled Then '單筆明細控制未保留結轉
                         Dim NormalMoney As Double = 0
@@ -938,31 +938,31 @@ Public Class FrmCarryFun
                                         End If
                                     Next
                                     '產生與更新新的
-                                    Dim i4 As Integer = i3
+                                    Dim intPayNo As Integer = intResPayNo
                                     ' Reuses the existing kind-2 pay number so the delete below
                                     ' replaces that pay. Only a row without one takes a new
                                     ' number.
-                                    If i4 = 0 Then
-                                        i4 = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal(YYY, AcmNo, intDefYear, Nothing, Nothing, Nothing)
+                                    If intPayNo = 0 Then
+                                        intPayNo = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal(YYY, AcmNo, intDefYear, Nothing, Nothing, Nothing)
                                     End If
                                     '先刪除再新增。不能用update的原因是，acpKind可能會由2變成1，且新增的主檔資料是空白的，無法與原資料merge在一起
-                                    DB.BaseSql.DAT.BasePayMDL.DeleteActPayData(YYY, AcmNo, intDefYear, i4, strLoginUserName, vCmd, vTran, WebCon)
+                                    DB.BaseSql.DAT.BasePayMDL.DeleteActPayData(YYY, AcmNo, intDefYear, intPayNo, strLoginUserName, vCmd, vTran, WebCon)
                                     ' The pay is dated December 31 of YYY in Western years (YYY +
                                     ' 1911, so 100 gives 2011). It is written with kind "2", which
                                     ' is what GetReserveSql reads back as ResPayNo.
-                                    DB.BaseSql.DAT.BasePayMDL.InsertActPayData(YYY, AcmNo, intDefYear, i4, 12, 31, (YYY + 1911) & "/12/31", "2", strWorkUnitNo, (YYY + 1911) & "/12/31", strDefTeamNo, strLoginDepNo, Nothing, strLoginUserName, 0, "結轉保留", 0, 0, Nothing, Nothing, Now(), strLoginUserName, Nothing, Nothing, "1", Date.Today.Date, 0, 0, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, -1, vCmd, vTran, WebCon, Nothing, Nothing, Nothing, Nothing, 0, Nothing, Nothing)
+                                    DB.BaseSql.DAT.BasePayMDL.InsertActPayData(YYY, AcmNo, intDefYear, intPayNo, 12, 31, (YYY + 1911) & "/12/31", "2", strWorkUnitNo, (YYY + 1911) & "/12/31", strDefTeamNo, strLoginDepNo, Nothing, strLoginUserName, 0, "結轉保留", 0, 0, Nothing, Nothing, Now(), strLoginUserName, Nothing, Nothing, "1", Date.Today.Date, 0, 0, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, -1, vCmd, vTran, WebCon, Nothing, Nothing, Nothing, Nothing, 0, Nothing, Nothing)
                                     ' Clears the old visa lines of this pay before new ones go in,
                                     ' so a resave does not leave old and new lines side by side. A
                                     ' zero amount writes no line, so a pay may hold only the
                                     ' normal line or only the reserve line.
-                                    DB.BaseSql.DAT.BasePayMDL.DeleteActPayVisaData(YYY, AcmNo, intDefYear, i4, AcmNo1, 0, 0, vCmd, vTran, WebCon)
+                                    DB.BaseSql.DAT.BasePayMDL.DeleteActPayVisaData(YYY, AcmNo, intDefYear, intPayNo, AcmNo1, 0, 0, vCmd, vTran, WebCon)
                                     '一般金額的結轉
                                     If NormalMoney > 0 Then
-                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(YYY, AcmNo, intDefYear, i4, AcvNo, AcmNo1, AcvNo1, AcmNo2, AcvNo2, 1, AcmNoPrv, strPlanCode, strOutlayYear, strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, "保留調整數結轉", Nothing, Nothing, NormalMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, vCmd, vTran, WebCon, Nothing, Nothing, Nothing, Nothing, Nothing)
+                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(YYY, AcmNo, intDefYear, intPayNo, AcvNo, AcmNo1, AcvNo1, AcmNo2, AcvNo2, 1, AcmNoPrv, strPlanCode, strOutlayYear, strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, "保留調整數結轉", Nothing, Nothing, NormalMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, vCmd, vTran, WebCon, Nothing, Nothing, Nothing, Nothing, Nothing)
                                     End If
                                     '保留金額的結轉
                                     If ReserveMoney > 0 Then
-                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(YYY, AcmNo, intDefYear, i4, AcvNo, AcmNo1, AcvNo1, AcmNo2, AcvNo2, 2, AcmNoPrv, strPlanCode, strOutlayYear, strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, ReserveMoney * (-1), Nothing, "保留數準備結轉", Nothing, Nothing, ReserveMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, vCmd, vTran, WebCon, Nothing, Nothing, Nothing, Nothing, Nothing)
+                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(YYY, AcmNo, intDefYear, intPayNo, AcvNo, AcmNo1, AcvNo1, AcmNo2, AcvNo2, 2, AcmNoPrv, strPlanCode, strOutlayYear, strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, ReserveMoney * (-1), Nothing, "保留數準備結轉", Nothing, Nothing, ReserveMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, vCmd, vTran, WebCon, Nothing, Nothing, Nothing, Nothing, Nothing)
                                     End If
                                     '更新轉入原因
                                     UpdateCarryOverReason(myDataGridItem.Cells(6).Text, YYY, AcmNo, AcmNo1, Trim(CType(myDataGridItem.FindControl("TBReason"), TextBox).Text), vTran)
@@ -1092,12 +1092,12 @@ Public Class FrmCarryFun
 
             'e,item.cells即整列資料的集合，而item.cells(3)，就是dg.columns(3)，但是要注意的是，有些column是隱藏的，此時實際顯示畫面時，dg.columns(3)是看不出來的
             e.Item.Cells(4).Text = BaseBiz.WDateToCDate(Server.HtmlEncode(e.Item.Cells(4).Text))
-            Dim l As Label = CType(e.Item.FindControl("LBdgDoneFlag"), Label)
+            Dim myDoneFlag As Label = CType(e.Item.FindControl("LBdgDoneFlag"), Label)
             Dim myCBSelect As CheckBox = CType(e.Item.FindControl("CBdgSelect"), CheckBox)
             Dim myCBDel As CheckBox = CType(e.Item.FindControl("CBDel"), CheckBox)
             ' Rows already carried lock both boxes so they cannot be saved or cleared again.
-            If l IsNot Nothing Then
-                If Val(l.Text) > 0 Then
+            If myDoneFlag IsNot Nothing Then
+                If Val(myDoneFlag.Text) > 0 Then
                     myCBSelect.Enabled = False
                     myCBDel.Enabled = False
                 Else
@@ -1126,16 +1126,16 @@ Public Class FrmCarryFun
     ''' </summary>
     Private Sub HideCBdgSelect()
         Dim I As Integer
-        Dim tmpAcmNo As String = ""
+        Dim tmpAcmWordNum As String = ""
         With DataGrid1
             For I = 0 To .Items.Count - 1 Step 1
-                If tmpAcmNo = .Items(I).Cells(6).Text Then
+                If tmpAcmWordNum = .Items(I).Cells(6).Text Then
                     CType(.Items(I).FindControl("CBdgSelect"), CheckBox).Visible = False
                     CType(.Items(I).FindControl("TBReason"), TextBox).Visible = False
                 Else
                     CType(.Items(I).FindControl("CBdgSelect"), CheckBox).Visible = True
                     CType(.Items(I).FindControl("TBReason"), TextBox).Visible = True
-                    tmpAcmNo = .Items(I).Cells(6).Text
+                    tmpAcmWordNum = .Items(I).Cells(6).Text
                 End If
             Next
         End With
@@ -1147,7 +1147,7 @@ Public Class FrmCarryFun
     ''' </summary>
     Private Sub BtnDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnDelete.Click
         Dim I As Integer
-        Dim tmpStr As String
+        Dim ErrMsg As String
         For I = 0 To DataGrid2.Items.Count - 1 Step 1
             Dim myDataGridItem As DataGridItem = DataGrid2.Items(I)
             Dim myCBSelect2 As CheckBox = CType(myDataGridItem.FindControl("CBdgSelect2"), CheckBox)
@@ -1157,20 +1157,20 @@ Public Class FrmCarryFun
                 strAcmWordNum = CType(myDataGridItem.FindControl("LBdgAcmWordNum"), Label).Text
                 intAcmYear = CType(myDataGridItem.FindControl("LBdgAcmYear"), Label).Text
                 intAcmNo = CType(myDataGridItem.FindControl("LBdgAcmWordNum"), Label).ToolTip
-                Dim intResult As Integer = DB.DbSum.DAT.BudgetDT.DelActNoData(strAcmWordNum, Val(intAcmYear), -1, True, Nothing)
+                Dim intResult As Integer = DB.DbSum.DAT.BudgetDT.DelActNoData(strAcmWordNum, intAcmYear, -1, True, Nothing)
                 ' The reason sits under the year the row was carried from, so the year is lowered
                 ' by one (101 becomes 100). The number comes from the label's ToolTip. A row the
                 ' delete refused (negative result) keeps its reason and is named in the message.
                 If intResult < 0 Then
-                    tmpStr &= "動支編號：" & strAcmWordNum & "刪除失敗。(原因：" & intResult & ")" & vbCrLf
+                    ErrMsg &= "動支編號：" & strAcmWordNum & "刪除失敗。(原因：" & intResult & ")" & vbCrLf
                 Else
-                    DeleteCarryOverReason(strAcmWordNum, Val(intAcmYear) - 1, Val(intAcmNo), 0)
+                    DeleteCarryOverReason(strAcmWordNum, intAcmYear - 1, intAcmNo, 0)
                 End If
             End If
         Next
         Call LoadDataSet()
         Call LoadDataSetNextYear()
-        If tmpStr <> "" Then ToolsFun.WebMsgFun.Show(tmpStr)
+        If ErrMsg <> "" Then ToolsFun.WebMsgFun.Show(ErrMsg)
 
     End Sub
 
@@ -1193,15 +1193,15 @@ Public Class FrmCarryFun
     ''' </summary>
     Private Sub HideCBdgSelect2()
         Dim I As Integer
-        Dim tmpAcmNo As String = ""
+        Dim tmpAcmWordNum As String = ""
         Dim myCtrl As Boolean = False
         Dim _val As Integer = -1
 
         With DataGrid2
             For I = 0 To .Items.Count - 1 Step 1
-                Dim myAcmNo As Label = CType(.Items(I).FindControl("LBdgAcmWordNum"), Label)  '是看acmWordNum是否重複
+                Dim myAcmWordNum As Label = CType(.Items(I).FindControl("LBdgAcmWordNum"), Label)  '是看acmWordNum是否重複
                 Dim myPayCnt As Label = CType(.Items(I).FindControl("LBdgPayCnt"), Label)
-                If tmpAcmNo = myAcmNo.Text Then
+                If tmpAcmWordNum = myAcmWordNum.Text Then
                     CType(.Items(I).FindControl("CBdgSelect2"), CheckBox).Visible = False
                     If Val(myPayCnt.Text & "") > 0 Then '已產生暫付單，此筆結轉後不同，要先刪除
                         CType(.Items(I).FindControl("CBdgSelect2"), CheckBox).Enabled = False
@@ -1213,7 +1213,7 @@ Public Class FrmCarryFun
                     Else
                         CType(.Items(I).FindControl("CBdgSelect2"), CheckBox).Enabled = True
                     End If
-                    tmpAcmNo = myAcmNo.Text
+                    tmpAcmWordNum = myAcmWordNum.Text
                 End If
             Next
         End With
