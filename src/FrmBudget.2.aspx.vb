@@ -26,28 +26,28 @@ Partial Class FrmBudget
                 ToolsFun.WebMsgFun.Show("您沒有權限進入此單元。")
                 Response.End()
             Else
-                Dim Str As String = Row_Session.Item("mnuMode") & ""
-                Dim Arr_Str = Split(Str, "&")
+                Dim strMnuMode As String = Row_Session.Item("mnuMode") & ""
+                Dim Arr_Mode = Split(strMnuMode, "&")
                 Dim i As Integer
-                For i = 0 To UBound(Arr_Str)
-                    If (LCase(Split(Arr_Str(i), "=")(0)) = "mod") Then
-                        strModFlag = Split(Arr_Str(i), "=")(1)
-                    ElseIf (LCase(Split(Arr_Str(i), "=")(0)) = "unitdollar") Then
-                        intUnitDol = Split(Arr_Str(i), "=")(1)
-                    ElseIf (LCase(Split(Arr_Str(i), "=")(0)) = "showtype") Then
-                        strShowType = Split(Arr_Str(i), "=")(1)
-                    ElseIf (LCase(Split(Arr_Str(i), "=")(0)) = "funtype") Then
-                        strFunType = Split(Arr_Str(i), "=")(1)
-                    ElseIf (LCase(Split(Arr_Str(i), "=")(0)) = "datatype") Then
-                        strDataType = Split(Arr_Str(i), "=")(1)
+                For i = 0 To UBound(Arr_Mode)
+                    If (LCase(Split(Arr_Mode(i), "=")(0)) = "mod") Then
+                        strModFlag = Split(Arr_Mode(i), "=")(1)
+                    ElseIf (LCase(Split(Arr_Mode(i), "=")(0)) = "unitdollar") Then
+                        intUnitDol = Split(Arr_Mode(i), "=")(1)
+                    ElseIf (LCase(Split(Arr_Mode(i), "=")(0)) = "showtype") Then
+                        strShowType = Split(Arr_Mode(i), "=")(1)
+                    ElseIf (LCase(Split(Arr_Mode(i), "=")(0)) = "funtype") Then
+                        strFunType = Split(Arr_Mode(i), "=")(1)
+                    ElseIf (LCase(Split(Arr_Mode(i), "=")(0)) = "datatype") Then
+                        strDataType = Split(Arr_Mode(i), "=")(1)
                         '是否與錢有關是否為0
-                    ElseIf (LCase(Split(Arr_Str(i), "=")(0)) = LCase("MoneyFlag")) Then
-                        strMoneyFlag = Split(Arr_Str(i), "=")(1)
+                    ElseIf (LCase(Split(Arr_Mode(i), "=")(0)) = LCase("MoneyFlag")) Then
+                        strMoneyFlag = Split(Arr_Mode(i), "=")(1)
                         '是否顯示外層級
-                    ElseIf (LCase(Split(Arr_Str(i), "=")(0)) = LCase("ShowOulLevel")) Then
-                        strShowOulLevelFlag = Split(Arr_Str(i), "=")(1)
-                    ElseIf (LCase(Split(Arr_Str(i), "=")(0)) = LCase("PlanCateCode")) Then
-                        strPlanCateCode = Split(Arr_Str(i), "=")(1)
+                    ElseIf (LCase(Split(Arr_Mode(i), "=")(0)) = LCase("ShowOulLevel")) Then
+                        strShowOulLevelFlag = Split(Arr_Mode(i), "=")(1)
+                    ElseIf (LCase(Split(Arr_Mode(i), "=")(0)) = LCase("PlanCateCode")) Then
+                        strPlanCateCode = Split(Arr_Mode(i), "=")(1)
 
                     End If
                 Next
@@ -246,15 +246,15 @@ Partial Class FrmBudget
     Private Function LoadDataSet() As DataTable
         Dim DT As New DataTable
 
-        Dim strPlanCode As String
+        Dim strPlanCateWhere As String
 
         If strPlanCateCode <> "" Then
-            strPlanCode &= " And A.bgtPlanCateCode ='" & strPlanCateCode & "'"
+            strPlanCateWhere &= " And A.bgtPlanCateCode ='" & strPlanCateCode & "'"
         End If
 
         ' The order text comes back from the page, so only what DataGrid1_SortCommand writes is used.
         If Not Text.RegularExpressions.Regex.IsMatch(TBOrderTxt.Value, "^ Order By (bgtNo|bgtYear|DepName|PlanName|OulName|bgtMoney|bgtDate|bgtMemo) (ASC|DESC)$") Then TBOrderTxt.Value = ""
-        DT = DB.LSBAct.DAT.BudgetDAT.GetBudgetDT(1, , , , GetDataKind() & strPlanCode, Defense_XSS_Net20.XSSHtmlEncode_20(TBOrderTxt.Value, 99), FindParams)
+        DT = DB.LSBAct.DAT.BudgetDAT.GetBudgetDT(1, , , , GetDataKind() & strPlanCateWhere, Defense_XSS_Net20.XSSHtmlEncode_20(TBOrderTxt.Value, 99), FindParams)
         DataGrid1.DataSource = DT
         Me.ViewState("BindData") = True
         Return DT

@@ -343,7 +343,7 @@ Partial Public Class FrmBudget
         ViewState("strWorkStatus") = "search"
     End Sub
     Private Sub BtnPrint_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnPrint.Click
-        Dim RptNo As String
+        Dim strRptUrl As String
         Dim vrpt As String
         Dim vpassKind As String
         vrpt = DDLRpt.SelectedValue
@@ -351,18 +351,18 @@ Partial Public Class FrmBudget
         If vrpt = "1" Then
             ' Format "0#" pads the report number, so "1" opens Tab_01_P.aspx. Report 1 uses bkind
             ' 2, and the others use 3.
-            RptNo = "../Reports/OpenReport.aspx?_src=Tab_" & Format(CInt(vrpt), "0#") & "_P.aspx&bkind=2&bPass=" & vpassKind & "&byear=" & Session("default_Year") & "&bDep=" & DDLDep.SelectedValue
-            Response.Write("<SCRIPT Language='JavaScript'>window.open('" & RptNo & "','Print','resizable=yes, scrollbars=yes, menubar=yes, toolbar=no, status=no, location=no')</SCRIPT>")
+            strRptUrl = "../Reports/OpenReport.aspx?_src=Tab_" & Format(CInt(vrpt), "0#") & "_P.aspx&bkind=2&bPass=" & vpassKind & "&byear=" & Session("default_Year") & "&bDep=" & DDLDep.SelectedValue
+            Response.Write("<SCRIPT Language='JavaScript'>window.open('" & strRptUrl & "','Print','resizable=yes, scrollbars=yes, menubar=yes, toolbar=no, status=no, location=no')</SCRIPT>")
         ElseIf DDLRpt.SelectedValue = "2" Then
-            RptNo = "../Reports/OpenReport.aspx?_src=Tab_" & Format(CInt(vrpt), "0#") & "_P.aspx&bkind=3&bPass=" & vpassKind & "&byear=" & Session("default_Year") & "&bDep=" & DDLDep.SelectedValue
-            Response.Write("<SCRIPT Language='JavaScript'>window.open('" & RptNo & "','Print','resizable=yes, scrollbars=yes, menubar=yes, toolbar=no, status=no, location=no')</SCRIPT>")
+            strRptUrl = "../Reports/OpenReport.aspx?_src=Tab_" & Format(CInt(vrpt), "0#") & "_P.aspx&bkind=3&bPass=" & vpassKind & "&byear=" & Session("default_Year") & "&bDep=" & DDLDep.SelectedValue
+            Response.Write("<SCRIPT Language='JavaScript'>window.open('" & strRptUrl & "','Print','resizable=yes, scrollbars=yes, menubar=yes, toolbar=no, status=no, location=no')</SCRIPT>")
         ElseIf DDLRpt.SelectedValue = "3" Then
             ' Only report 3 adds strPrintKindFlag=1.
-            RptNo = "../Reports/OpenReport.aspx?_src=Tab_" & Format(CInt(vrpt), "0#") & "_P.aspx&bkind=3&bPass=" & vpassKind & "&byear=" & Session("default_Year") & "&bDep=" & DDLDep.SelectedValue & "&strPrintKindFlag=1"
-            Response.Write("<SCRIPT Language='JavaScript'>window.open('" & RptNo & "','Print','resizable=yes, scrollbars=yes, menubar=yes, toolbar=no, status=no, location=no')</SCRIPT>")
+            strRptUrl = "../Reports/OpenReport.aspx?_src=Tab_" & Format(CInt(vrpt), "0#") & "_P.aspx&bkind=3&bPass=" & vpassKind & "&byear=" & Session("default_Year") & "&bDep=" & DDLDep.SelectedValue & "&strPrintKindFlag=1"
+            Response.Write("<SCRIPT Language='JavaScript'>window.open('" & strRptUrl & "','Print','resizable=yes, scrollbars=yes, menubar=yes, toolbar=no, status=no, location=no')</SCRIPT>")
         ElseIf DDLRpt.SelectedValue = "9" Then
-            RptNo = "../Reports/OpenReport.aspx?_src=Tab_" & Format(CInt(vrpt), "0#") & "_P.aspx&bkind=3&bPass=" & vpassKind & "&byear=" & Session("default_Year") & "&bDep=" & DDLDep.SelectedValue
-            Response.Write("<SCRIPT Language='JavaScript'>window.open('" & RptNo & "','Print','resizable=yes, scrollbars=yes, menubar=yes, toolbar=no, status=no, location=no')</SCRIPT>")
+            strRptUrl = "../Reports/OpenReport.aspx?_src=Tab_" & Format(CInt(vrpt), "0#") & "_P.aspx&bkind=3&bPass=" & vpassKind & "&byear=" & Session("default_Year") & "&bDep=" & DDLDep.SelectedValue
+            Response.Write("<SCRIPT Language='JavaScript'>window.open('" & strRptUrl & "','Print','resizable=yes, scrollbars=yes, menubar=yes, toolbar=no, status=no, location=no')</SCRIPT>")
         End If
     End Sub
 

@@ -86,28 +86,28 @@ Partial Public Class FrmBudget
         If strShowType = "3" Then
             If DataList1.Items.Count > 0 Then
                 Dim i As Integer
-                Dim str As String
-                str = ""
+                Dim strMonths As String
+                strMonths = ""
                 ' Only the first three rows are checked, so at least three rows are expected here.
                 ' The reported month is the row's month number.
                 For i = 0 To 2
                     ' ToolTip holds the provisional amount for the row. For example, 500 allocated
                     ' against 800 provisional gives a negative difference, and the row is listed.
                     If FormatNumber(CType(DataList1.Items(i).FindControl("TBMonthMoney"), TextBox).Text, 0, , , TriState.False) - Val(CType(DataList1.Items(i).FindControl("TBMonthMoney"), TextBox).ToolTip) < 0 Then
-                        If str = "" Then
-                            str = str & (i + 1)
+                        If strMonths = "" Then
+                            strMonths = strMonths & (i + 1)
                         Else
-                            str = str & "、" & (i + 1)
+                            strMonths = strMonths & "、" & (i + 1)
                         End If
                     End If
                 Next
 
-                If str <> "" Then
-                    CheckAllInputData = str & " 月份的分配數比暫列數少，請重新分配。"
+                If strMonths <> "" Then
+                    CheckAllInputData = strMonths & " 月份的分配數比暫列數少，請重新分配。"
                     Exit Function
                 End If
-                If str <> "" Then
-                    If CheckAllInputData <> "" Then CheckAllInputData = CheckAllInputData & vbCrLf & str : Exit Function Else CheckAllInputData = str : Exit Function
+                If strMonths <> "" Then
+                    If CheckAllInputData <> "" Then CheckAllInputData = CheckAllInputData & vbCrLf & strMonths : Exit Function Else CheckAllInputData = strMonths : Exit Function
                 Else
                     If CheckAllInputData <> "" Then Exit Function
                 End If
@@ -115,7 +115,7 @@ Partial Public Class FrmBudget
 
         End If
 
-        Dim sum1, sum2 As Double
+        Dim dblAllocSum, dblTmpAllocSum As Double
         ' For show type 2 the monthly total may be less than or equal to the budget. Every other
         ' type requires an exact match. For example, 100 + 200 + 300 = 600 only passes against a
         ' budget of 600.
@@ -128,10 +128,10 @@ Partial Public Class FrmBudget
             Else
                 If DataList1.Items.Count > 0 Then
                     For j As Integer = 0 To DataList1.Items.Count - 1
-                        sum1 = sum1 + FormatNumber(CType(DataList1.Items(j).FindControl("TBMonthMoney"), TextBox).Text, 0, , , TriState.False)
+                        dblAllocSum = dblAllocSum + FormatNumber(CType(DataList1.Items(j).FindControl("TBMonthMoney"), TextBox).Text, 0, , , TriState.False)
                     Next
-                    If sum1 <> FormatNumber(TBBudget.Text, 0, , , TriState.False) Then
-                        CheckAllInputData = "分配數為 " & FormatNumber(sum1, 0, , , TriState.True) & " ，與預算數不符。"
+                    If dblAllocSum <> FormatNumber(TBBudget.Text, 0, , , TriState.False) Then
+                        CheckAllInputData = "分配數為 " & FormatNumber(dblAllocSum, 0, , , TriState.True) & " ，與預算數不符。"
                         Exit Function
                     End If
                 End If
@@ -139,10 +139,10 @@ Partial Public Class FrmBudget
         Else           'strShowType = "2"
             If DataList1.Items.Count > 0 Then
                 For k As Integer = 0 To DataList1.Items.Count - 1
-                    sum2 = sum2 + FormatNumber(CType(DataList1.Items(k).FindControl("TBMonthMoney"), TextBox).Text, 0, , , TriState.False)
+                    dblTmpAllocSum = dblTmpAllocSum + FormatNumber(CType(DataList1.Items(k).FindControl("TBMonthMoney"), TextBox).Text, 0, , , TriState.False)
                 Next
-                If sum2 > FormatNumber(TBBudget.Text, 0, , , TriState.False) Then
-                    CheckAllInputData = "暫列分配數合計 " & FormatNumber(sum2, 0, , , TriState.True) & " ，不得大於預算數。"
+                If dblTmpAllocSum > FormatNumber(TBBudget.Text, 0, , , TriState.False) Then
+                    CheckAllInputData = "暫列分配數合計 " & FormatNumber(dblTmpAllocSum, 0, , , TriState.True) & " ，不得大於預算數。"
                     Exit Function
                 End If
             End If
@@ -212,7 +212,7 @@ Partial Public Class FrmBudget
                   ", bgtBgtSourceCode, bgtAccKind, bgtBizCode"
         strSQL = strSQL & _
                   " , bgtIndepFlag,  bgtMoney,  bgtDate, bgtMemo"
-        ' The pass columns are added here, their values at 253 and @PassUser at 288 under the same
+        ' The pass columns are added here, and their values and @PassUser further down, under the same
         ' condition. All three must stay in step, or the column list, value list and parameters
         ' will not match.
         If strShowType = "0" Or CBAccount.Checked Then strSQL = strSQL & " , PassFlag, PassDTime, PassUser "

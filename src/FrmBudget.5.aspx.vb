@@ -8,7 +8,7 @@ Partial Public Class FrmBudget
 
         Private Function UpdateEditData_OLD() As String
             '更新
-            Dim strSql As String, seErr As String
+            Dim strSql As String, strReturnFlag As String
             Dim info_conn As SqlConnection = MsDbFun.NewConn(Nothing, Nothing)
             info_conn.Open()
             Dim info_comm As SqlCommand = info_conn.CreateCommand
@@ -88,20 +88,20 @@ Partial Public Class FrmBudget
                 UpdateDetail(info_comm)
 
                 objTrans.Commit()
-                seErr = "Y"
+                strReturnFlag = "Y"
             Catch ex As Exception
                 WebMsgFun.Show(ex.Message)
-                seErr = "N"
+                strReturnFlag = "N"
             Finally
                 info_conn.Close()
             End Try
 
-            Return seErr
+            Return strReturnFlag
         End Function
 
         Private Function UpdateAddData2() As String
             '新增
-            Dim seErr As String, strSql As String
+            Dim strReturnFlag As String, strSql As String
             Dim strOutlayCode As String = "", strOutlayYear As String = "", strPlanCode As String = "", strBizCode As String = ""
 
             '支出計畫
@@ -199,14 +199,14 @@ Partial Public Class FrmBudget
 
 
                 objTrans.Commit()
-                seErr = "Y"
+                strReturnFlag = "Y"
             Catch ex As Exception
                 WebMsgFun.Show(ex.Message)
-                seErr = "N"
+                strReturnFlag = "N"
             Finally
                 info_conn.Close()
             End Try
-            Return seErr
+            Return strReturnFlag
         End Function
 
 

@@ -14,31 +14,31 @@ Partial Public Class FrmBudget
         Dim sql_CmdStr As String
 
         'modify update data into budget form
-        Dim sqlconnection1 As SqlConnection = MsDbFun.NewConn(Nothing, Nothing)
-        sqlconnection1.Open()
-        Dim command As SqlCommand = sqlconnection1.CreateCommand
+        Dim SqlConn As SqlConnection = MsDbFun.NewConn(Nothing, Nothing)
+        SqlConn.Open()
+        Dim command As SqlCommand = SqlConn.CreateCommand
         command.CommandType = CommandType.Text
-        Dim tran As SqlTransaction = sqlconnection1.BeginTransaction
-        command.Connection = sqlconnection1
+        Dim tran As SqlTransaction = SqlConn.BeginTransaction
+        command.Connection = SqlConn
         command.Transaction = tran
         Try
 
-        Dim tmpSituation As String
+        Dim tmpOutlayYear As String
         Dim tmpOulCode_Real As String
         Dim tmp_bgtPlanCode As String
 
         If UBound(DDLOutlay.SelectedValue.Split(":")) <> 1 Then
-            tmpSituation = Nothing
+            tmpOutlayYear = Nothing
             tmpOulCode_Real = Nothing
         Else
-            tmpSituation = DDLOutlay.SelectedValue.Split(":")(0)
+            tmpOutlayYear = DDLOutlay.SelectedValue.Split(":")(0)
             tmpOulCode_Real = DDLOutlay.SelectedValue.Split(":")(1)
         End If
 
         If UBound(DDLPlan.SelectedValue.Split(":")) <> 1 Then
             tmp_bgtPlanCode = Nothing
         Else
-            tmpSituation = DDLPlan.SelectedValue.Split(":")(0)
+            tmpOutlayYear = DDLPlan.SelectedValue.Split(":")(0)
 
             tmp_bgtPlanCode = DDLPlan.SelectedValue.Split(":")(1)
         End If
@@ -48,7 +48,7 @@ Partial Public Class FrmBudget
         If UBound(DDLBiz.SelectedValue.Split(":")) <> 1 Then
             tmpBizCode = Nothing
         Else
-            tmpSituation = DDLBiz.SelectedValue.Split(":")(0)
+            tmpOutlayYear = DDLBiz.SelectedValue.Split(":")(0)
             tmpBizCode = DDLBiz.SelectedValue.Split(":")(1)
         End If
 
@@ -83,7 +83,7 @@ Partial Public Class FrmBudget
         With command.Parameters
             .AddWithValue("@bgtDepCode", IIf(DDLDep.SelectedValue <> "", Trim(DDLDep.SelectedValue), DBNull.Value))
             .AddWithValue("@bgtPlanCode", IIf(tmp_bgtPlanCode Is Nothing, DBNull.Value, tmp_bgtPlanCode))
-            .AddWithValue("@bgtOutlayYear", IIf(tmpSituation Is Nothing, DBNull.Value, tmpSituation))
+            .AddWithValue("@bgtOutlayYear", IIf(tmpOutlayYear Is Nothing, DBNull.Value, tmpOutlayYear))
             .AddWithValue("@tmpOulCode", IIf(tmpOulCode_Real Is Nothing, DBNull.Value, tmpOulCode_Real))
             .AddWithValue("@bgtKind", DDLKind.SelectedValue & "")
             .AddWithValue("@bgtTeaCode", IIf(Session("Default_TeamNo") & "" = "", DBNull.Value, Session("Default_TeamNo") & ""))
@@ -114,7 +114,7 @@ Partial Public Class FrmBudget
             WebMsgFun.Show(ex.Message)
             strReturnFlag = "N"
         Finally
-            sqlconnection1.Close()
+            SqlConn.Close()
         End Try
         Return strReturnFlag
     End Function
@@ -123,15 +123,15 @@ Partial Public Class FrmBudget
     Private Function UpdateAddData() As String
         Dim strReturnFlag As String
         Dim sql_CmdStr As String
-        Dim tmpSituation As String
+        Dim tmpOutlayYear As String
         Dim tmpPlanCode As String
         Dim tmpOulCode_Real As String
 
         If UBound(DDLOutlay.SelectedValue.Split(":")) <> 1 Then
-            tmpSituation = ""
+            tmpOutlayYear = ""
             tmpOulCode_Real = ""
         Else
-            tmpSituation = DDLOutlay.SelectedValue.Split(":")(0)
+            tmpOutlayYear = DDLOutlay.SelectedValue.Split(":")(0)
             tmpOulCode_Real = DDLOutlay.SelectedValue.Split(":")(1)
         End If
 
@@ -139,7 +139,7 @@ Partial Public Class FrmBudget
 
             tmpPlanCode = ""
         Else
-            tmpSituation = Defense_XSS_Net20.XSSHtmlEncode_20(DDLPlan.SelectedValue.Split(":")(0), 0)
+            tmpOutlayYear = Defense_XSS_Net20.XSSHtmlEncode_20(DDLPlan.SelectedValue.Split(":")(0), 0)
             tmpPlanCode = Defense_XSS_Net20.XSSHtmlEncode_20(DDLPlan.SelectedValue.Split(":")(1), 0)
         End If
 
@@ -148,7 +148,7 @@ Partial Public Class FrmBudget
         If UBound(DDLBiz.SelectedValue.Split(":")) <> 1 Then
             tmpBizCode = ""
         Else
-            tmpSituation = Defense_XSS_Net20.XSSHtmlEncode_20(DDLBiz.SelectedValue.Split(":")(0), 0)
+            tmpOutlayYear = Defense_XSS_Net20.XSSHtmlEncode_20(DDLBiz.SelectedValue.Split(":")(0), 0)
             tmpBizCode = Defense_XSS_Net20.XSSHtmlEncode_20(DDLBiz.SelectedValue.Split(":")(1), 0)
         End If
 
@@ -161,12 +161,12 @@ Partial Public Class FrmBudget
 
 
         'modify update data into budget form
-        Dim sqlconnection1 As SqlConnection = MsDbFun.NewConn(Nothing, Nothing)
-        sqlconnection1.Open()
-        Dim command As SqlCommand = sqlconnection1.CreateCommand
+        Dim SqlConn As SqlConnection = MsDbFun.NewConn(Nothing, Nothing)
+        SqlConn.Open()
+        Dim command As SqlCommand = SqlConn.CreateCommand
         command.CommandType = CommandType.Text
-        Dim tran As SqlTransaction = sqlconnection1.BeginTransaction
-        command.Connection = sqlconnection1
+        Dim tran As SqlTransaction = SqlConn.BeginTransaction
+        command.Connection = SqlConn
         command.Transaction = tran
 
         sql_CmdStr = "INSERT INTO bgtBudget (bgtYear, bgtNo, bgtTeaCode, bgtMarkUnitNo, bgtMarkUserNo, bgtDepCode,  bgtWorkUnitNo, bgtOutlayYear, bgtPlanCode, bgtOutlayCode, bgtBgtSourceCode,bgtAccKind, bgtBizCode, bgtKind, bgtIndepFlag,bgtMoney, bgtDate, bgtMemo, PassFlag, PassDTime, PassUser, CreateDTime, CreateUser, bgtKindSet,bgtPlanCateCode, bgtBgtSourCnt) VALUES (@bgtYear, @bgtNo, @bgtTeaCode, @bgtMarkUnitNo,@bgtMarkUserNo, @bgtDepCode,  @bgtWorkUnitNo,@bgtOutlayYear, @bgtPlanCode, @bgtOutlayCode, @bgtBgtSourceCode,@bgtAccKind, @bgtBizCode, @bgtKind, @bgtIndepFlag,@bgtMoney, @bgtDate, @bgtMemo, @PassFlag, @PassDTime, @PassUser, @CreateDTime, @CreateUser, @bgtKindSet,@bgtPlanCateCode, @bgtBgtSourCnt)"
@@ -185,7 +185,7 @@ Partial Public Class FrmBudget
                 .Parameters.AddWithValue("@bgtDepCode", IIf(Defense_XSS_Net20.XSSHtmlEncode_20(DDLDep.SelectedValue, 0) <> "", Trim(Defense_XSS_Net20.XSSHtmlEncode_20(DDLDep.SelectedValue, 0)), DBNull.Value))
                 .Parameters.AddWithValue("@bgtWorkUnitNo", IIf(Defense_XSS_Net20.XSSHtmlEncode_20(DDLWorkDep.SelectedValue, 0) = "", DBNull.Value, Defense_XSS_Net20.XSSHtmlEncode_20(DDLWorkDep.SelectedValue, 0)))
 
-                .Parameters.AddWithValue("@bgtOutlayYear", IIf(Trim(tmpSituation) = "", DBNull.Value, Trim(tmpSituation)))
+                .Parameters.AddWithValue("@bgtOutlayYear", IIf(Trim(tmpOutlayYear) = "", DBNull.Value, Trim(tmpOutlayYear)))
                 .Parameters.AddWithValue("@bgtPlanCode", IIf(Trim(tmpPlanCode) = "", DBNull.Value, Trim(tmpPlanCode)))
                 .Parameters.AddWithValue("@bgtOutlayCode", IIf(Trim(tmpOulCode_Real) = "", DBNull.Value, Trim(tmpOulCode_Real)))
                 .Parameters.AddWithValue("@bgtBgtSourceCode", IIf(Defense_XSS_Net20.XSSHtmlEncode_20(DDLBgtSource.SelectedValue, 0) = "", DBNull.Value, Defense_XSS_Net20.XSSHtmlEncode_20(DDLBgtSource.SelectedValue, 0)))
@@ -219,7 +219,7 @@ Partial Public Class FrmBudget
             WebMsgFun.Show(ex.Message)
             strReturnFlag = "N"
         Finally
-            sqlconnection1.Close()
+            SqlConn.Close()
         End Try
         Return strReturnFlag
     End Function

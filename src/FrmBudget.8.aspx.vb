@@ -202,22 +202,22 @@ Partial Public Class FrmBudget
         ' found after index 0. Clicking bgtMoney gives " Order By bgtMoney ASC" ▲, a second click
         ' gives DESC ▼, and a third gives ASC again.
         mySortStr = " Order By " & e.SortExpression
-        Dim isSort As String
+        Dim strSortArrow As String
         If TBOrderTxt.Value = "" Then
             mySortStr = " Order By " & e.SortExpression & " ASC"
-            isSort = "▲"
+            strSortArrow = "▲"
         Else
             If TBOrderTxt.Value.IndexOf(e.SortExpression) > 0 Then
                 If TBOrderTxt.Value.IndexOf("ASC") > 0 Then
                     mySortStr = " Order By " & e.SortExpression & " DESC"
-                    isSort = "▼"
+                    strSortArrow = "▼"
                 Else
                     mySortStr = " Order By " & e.SortExpression & " ASC"
-                    isSort = "▲"
+                    strSortArrow = "▲"
                 End If
             Else
                 mySortStr = " Order By " & e.SortExpression & " ASC"
-                isSort = "▲"
+                strSortArrow = "▲"
             End If
         End If
 
@@ -228,21 +228,21 @@ Partial Public Class FrmBudget
         Next
         ' These indices must follow the grid's column order.
         If e.SortExpression = "bgtNo" Then
-            DataGrid1.Columns(1).HeaderText += isSort
+            DataGrid1.Columns(1).HeaderText += strSortArrow
         ElseIf e.SortExpression = "bgtYear" Then
-            DataGrid1.Columns(2).HeaderText += isSort
+            DataGrid1.Columns(2).HeaderText += strSortArrow
         ElseIf e.SortExpression = "DepName" Then
-            DataGrid1.Columns(3).HeaderText += isSort
+            DataGrid1.Columns(3).HeaderText += strSortArrow
         ElseIf e.SortExpression = "PlanName" Then
-            DataGrid1.Columns(4).HeaderText += isSort
+            DataGrid1.Columns(4).HeaderText += strSortArrow
         ElseIf e.SortExpression = "OulName" Then
-            DataGrid1.Columns(5).HeaderText += isSort
+            DataGrid1.Columns(5).HeaderText += strSortArrow
         ElseIf e.SortExpression = "bgtMoney" Then
-            DataGrid1.Columns(6).HeaderText += isSort
+            DataGrid1.Columns(6).HeaderText += strSortArrow
         ElseIf e.SortExpression = "bgtDate" Then
-            DataGrid1.Columns(7).HeaderText += isSort
+            DataGrid1.Columns(7).HeaderText += strSortArrow
         ElseIf e.SortExpression = "bgtMemo" Then
-            DataGrid1.Columns(8).HeaderText += isSort
+            DataGrid1.Columns(8).HeaderText += strSortArrow
         End If
         TBOrderTxt.Value = mySortStr
         LoadDataSet()
@@ -307,7 +307,7 @@ Partial Public Class FrmBudget
             If DataGrid1.Items.Count > 0 And DataGrid1.SelectedIndex = -1 Then
                 DataGrid1.SelectedIndex = 0
                 CType(DataGrid1.Items(0).FindControl("CBdgSelect"), CheckBox).Checked = True
-                CBdgSelect_CheckedChanged(CType(DataGrid1.Items(0).FindControl("CBdgSelect"), CheckBox), e)
+                CBdgSelect_CheckedChanged(DataGrid1.Items(0).FindControl("CBdgSelect"), e)
             End If
         End If
 

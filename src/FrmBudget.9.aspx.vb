@@ -85,8 +85,8 @@ Partial Public Class FrmBudget
         LoadDDLPlanData()
         ' The year list holds offset years; adding 1911 makes a Gregorian-style date with today's
         ' month and day, e.g. "112" gives "2023/05/14" on 14 May.
-        Dim OulYear As String = DDLOulYear.SelectedValue + 1911 & "/" & Format(Date.Today.Date, "MM/dd")
-        ToolsFun.WebDDListFun.SetItems(DDLBiz, DB.LSBAct.DAT.BaseCodeDT.GetDepBizDT(Nothing, CInt(DDLOulYear.SelectedValue), Nothing, DDLDep.SelectedValue, OulYear), "......", Nothing, False, True)
+        Dim strOulDate As String = DDLOulYear.SelectedValue + 1911 & "/" & Format(Date.Today.Date, "MM/dd")
+        ToolsFun.WebDDListFun.SetItems(DDLBiz, DB.LSBAct.DAT.BaseCodeDT.GetDepBizDT(Nothing, CInt(DDLOulYear.SelectedValue), Nothing, DDLDep.SelectedValue, strOulDate), "......", Nothing, False, True)
         ' Outlays are reloaded after the plan list, because they follow the current plan
         ' selection.
         LoadDDLOulData()
