@@ -21,7 +21,7 @@ Partial Public Class FrmBgtAdj
 
     Private Sub SaveGrid2Data()
         Dim intJ As Integer
-        Dim Num1, Num2 As String
+        Dim strMonth, strDay As String
         Dim StrDate As String
 
         ' Grid item intJ must match table row intJ, and the grid must hold at least as many items
@@ -41,28 +41,28 @@ Partial Public Class FrmBgtAdj
                 ' value without ':' fails at index (1).
                 If DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgPlanName"), DropDownList).SelectedValue <> "" Then
                     '年度
-                    ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayYear") = CType(DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgPlanName"), DropDownList).SelectedValue, String).Split(CType(":", Char()))(0)
+                    ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayYear") = DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgPlanName"), DropDownList).SelectedValue.Split(CType(":", Char()))(0)
                     '計畫
-                    ViewState("BudgetDT").Rows(intJ).Item("bgtPlanCode") = CType(DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgPlanName"), DropDownList).SelectedValue, String).Split(CType(":", Char()))(1)
+                    ViewState("BudgetDT").Rows(intJ).Item("bgtPlanCode") = DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgPlanName"), DropDownList).SelectedValue.Split(CType(":", Char()))(1)
                 End If
 
                 ' This runs after the plan list, so its year overwrites the one set there.
                 If DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgOulName"), DropDownList).SelectedValue <> "" Then
                     '年度
-                    ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayYear") = CType(DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgOulName"), DropDownList).SelectedValue, String).Split(CType(":", Char()))(0)
+                    ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayYear") = DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgOulName"), DropDownList).SelectedValue.Split(CType(":", Char()))(0)
                     '單位代號
-                    ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayCode") = CType(DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgOulName"), DropDownList).SelectedValue, String).Split(CType(":", Char()))(1)
+                    ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayCode") = DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgOulName"), DropDownList).SelectedValue.Split(CType(":", Char()))(1)
                 End If
 
                 ' With no source chosen, the row keeps its earlier source code.
                 If DDLBgtSource.SelectedValue <> "" Then ViewState("BudgetDT").Rows(intJ).Item("bgtBgtSourceCode") = DDLBgtSource.SelectedValue 'bgtBgtSourceCode 
-                ViewState("BudgetDT").Rows(intJ).Item("bgtAccKind") = CType(DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgKind"), DropDownList).SelectedValue, String)
+                ViewState("BudgetDT").Rows(intJ).Item("bgtAccKind") = DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgKind"), DropDownList).SelectedValue
                 ' The year is taken from this list only when neither list above supplied one.
                 If DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgWorkUnitName"), DropDownList).SelectedValue <> "" Then
                     '年度
-                    If ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayYear") & "" = "" Then ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayYear") = CType(DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgWorkUnitName"), DropDownList).SelectedValue, String).Split(CType(":", Char()))(0)
+                    If ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayYear") & "" = "" Then ViewState("BudgetDT").Rows(intJ).Item("bgtOutlayYear") = DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgWorkUnitName"), DropDownList).SelectedValue.Split(CType(":", Char()))(0)
                     '局處間接服務單位
-                    ViewState("BudgetDT").Rows(intJ).Item("bgtBizCode") = CType(DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgWorkUnitName"), DropDownList).SelectedValue, String).Split(CType(":", Char()))(1)
+                    ViewState("BudgetDT").Rows(intJ).Item("bgtBizCode") = DirectCast(DataGrid2.Items(intJ).FindControl("DDLdgWorkUnitName"), DropDownList).SelectedValue.Split(CType(":", Char()))(1)
                 End If
                 ViewState("BudgetDT").Rows(intJ).Item("bgtKind") = DDLKind.SelectedValue
 
@@ -70,10 +70,10 @@ Partial Public Class FrmBgtAdj
                 ViewState("BudgetDT").Rows(intJ).Item("bgtMoney") = IIf(Replace(DirectCast(DataGrid2.Items(intJ).FindControl("TBdgMoney"), TextBox).Text, ",", "") = "", System.DBNull.Value, Val(Replace(DirectCast(DataGrid2.Items(intJ).FindControl("TBdgMoney"), TextBox).Text, ",", "")) * intUnitDol)
                 ViewState("BudgetDT").Rows(intJ).Item("bgtMemo") = DirectCast(DataGrid2.Items(intJ).FindControl("TBdgMemo"), TextBox).Text
 
-                Call GetAcmWorkDate(intDefYear, TBDate.Text, Num1, Num2, StrDate)
-                ' With intDefYear 110, Num1 "3" and Num2 "15", the date is "2021/3/15". The
+                Call GetAcmWorkDate(intDefYear, TBDate.Text, strMonth, strDay, StrDate)
+                ' With intDefYear 110, strMonth "3" and strDay "15", the date is "2021/3/15". The
                 ' StrDate filled by GetAcmWorkDate is always replaced here.
-                If Num1 <> Nothing AndAlso Num2 <> Nothing Then StrDate = CType(intDefYear + 1911, String) & "/" & Num1 & "/" & Num2 Else StrDate = ""
+                If strMonth <> Nothing AndAlso strDay <> Nothing Then StrDate = CType(intDefYear + 1911, String) & "/" & strMonth & "/" & strDay Else StrDate = ""
                 ' VB treats "" as equal to Nothing here, so an empty date is stored as DBNull.
                 If StrDate <> Nothing Then
                     ViewState("BudgetDT").Rows(intJ).Item("bgtDate") = StrDate

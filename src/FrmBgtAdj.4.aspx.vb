@@ -171,14 +171,14 @@ Partial Class FrmBgtAdj
                 ViewState("MonthDT").DefaultView.RowFilter = " bgtYear = " & .Items(intI).Cells(1).Text & "  And bgtNo =" & .Items(intI).Cells(2).Text & "  "
                 ViewState("MonthDT").DefaultView.Sort = " bgtmMonth "
                 If ViewState("MonthDT").DefaultView.Count > 0 Then '表示有分配資料
-                    Dim intNo As Integer
-                    Dim intNo2 As Integer
-                    For intNo = 0 To CType(.Items(intI).FindControl("DataList1"), DataList).Items.Count - 1
-                        For intNo2 = 0 To ViewState("MonthDT").DefaultView.Count - 1
+                    Dim intItemIdx As Integer
+                    Dim intRowIdx As Integer
+                    For intItemIdx = 0 To CType(.Items(intI).FindControl("DataList1"), DataList).Items.Count - 1
+                        For intRowIdx = 0 To ViewState("MonthDT").DefaultView.Count - 1
                             If CType(.Items(intI).FindControl("CBdgDel"), CheckBox).Checked = False Then
 
-                                If ViewState("MonthDT").DefaultView.Item(intNo2)("bgtmMonth") = intNo + 1 Then
-                                    ViewState("MonthDT").DefaultView.Item(intNo2)("bgtmMoney") = (FormatNumber(CType(CType(.Items(intI).FindControl("DataList1"), DataList).Items(intNo).FindControl("TBMonthMoney"), TextBox).Text, 0, , , TriState.False)) * intUnitDol
+                                If ViewState("MonthDT").DefaultView.Item(intRowIdx)("bgtmMonth") = intItemIdx + 1 Then
+                                    ViewState("MonthDT").DefaultView.Item(intRowIdx)("bgtmMoney") = (FormatNumber(CType(CType(.Items(intI).FindControl("DataList1"), DataList).Items(intItemIdx).FindControl("TBMonthMoney"), TextBox).Text, 0, , , TriState.False)) * intUnitDol
                                     Exit For
                                 End If
                             Else
@@ -204,7 +204,7 @@ Partial Class FrmBgtAdj
     '點資料時的事件
     Public Sub DataList1_ItemDataBound(ByVal sender As System.Object, ByVal e As System.Web.UI.WebControls.DataListItemEventArgs)
         If Not (CType(e.Item.FindControl("TBMonthMoney"), TextBox) Is Nothing) Then
-            CType(e.Item.FindControl("TBMonthMoney"), TextBox).Attributes.Add("MyParentIndex", CType(CType(sender, System.Object).NamingContainer, System.Web.UI.WebControls.DataGridItem).ItemIndex)
+            CType(e.Item.FindControl("TBMonthMoney"), TextBox).Attributes.Add("MyParentIndex", CType(sender.NamingContainer, System.Web.UI.WebControls.DataGridItem).ItemIndex)
         End If
     End Sub
 

@@ -119,7 +119,7 @@ Partial Public Class FrmBgtAdj
         Dim strOut As String = ""
         Dim CheckFlag As Boolean = False
         Dim i As Integer, j As Integer
-        Dim t1 As Double
+        Dim dblMonthTotal As Double
         Dim total As Double
         If DataGrid2.Items.Count > 0 Then
             For i = 0 To DataGrid2.Items.Count - 1
@@ -199,16 +199,16 @@ Partial Public Class FrmBgtAdj
                         Return "用途別選03設備及投資，則門別要選資本門。"
                     End If
                 End If
-                t1 = 0
+                dblMonthTotal = 0
                 ' Rows with no monthly entries skip this check. Otherwise the months must sum to
                 ' the row amount, each rounded to whole units by FormatNumber.
                 If CType(DataGrid2.Items(i).FindControl("DataList1"), DataList).Items.Count > 0 Then
                     For j = 0 To CType(DataGrid2.Items(i).FindControl("DataList1"), DataList).Items.Count - 1
-                        t1 = t1 + FormatNumber(CType(CType(DataGrid2.Items(i).FindControl("DataList1"), DataList).Items(j).FindControl("TBMonthMoney"), TextBox).Text, 0)
+                        dblMonthTotal = dblMonthTotal + FormatNumber(CType(CType(DataGrid2.Items(i).FindControl("DataList1"), DataList).Items(j).FindControl("TBMonthMoney"), TextBox).Text, 0)
                     Next
-                    If Not t1 = FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0) Then
+                    If Not dblMonthTotal = FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0) Then
                         MsDbFun.CloseConn(MyConn)
-                        Return " 序號第 " & i + 1 & " 號，月分配數總數為 " & t1 & vbCrLf & "與金額不符合。"
+                        Return " 序號第 " & i + 1 & " 號，月分配數總數為 " & dblMonthTotal & vbCrLf & "與金額不符合。"
                     End If
                 End If
                 If Not CType(DataGrid2.Items(i).FindControl("CBdgDel"), CheckBox).Checked Then total = total + FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0)
@@ -239,26 +239,26 @@ Partial Public Class FrmBgtAdj
         Dim strMsg As String
         Dim CheckFlag As Boolean = False
         Dim i As Integer, j As Integer
-        Dim t1 As Double
-        Dim t2 As Double
+        Dim dblMonthTotal As Double
+        Dim dblTotal As Double
 
         If DataGrid2.Items.Count > 0 Then
 
 
             For i = 0 To DataGrid2.Items.Count - 1
-                t1 = 0
+                dblMonthTotal = 0
 
                 If CType(DataGrid2.Items(i).FindControl("DataList1"), DataList).Items.Count > 0 Then
                     For j = 0 To CType(DataGrid2.Items(i).FindControl("DataList1"), DataList).Items.Count - 1
-                        t1 = t1 + FormatNumber(CType(CType(DataGrid2.Items(i).FindControl("DataList1"), DataList).Items(j).FindControl("TBMonthMoney"), TextBox).Text, 0)
+                        dblMonthTotal = dblMonthTotal + FormatNumber(CType(CType(DataGrid2.Items(i).FindControl("DataList1"), DataList).Items(j).FindControl("TBMonthMoney"), TextBox).Text, 0)
                     Next
 
-                    If Not t1 = FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0) Then
-                        Return " 序號第 " & i + 1 & " 號，月分配數總數為 " & t1 & vbCrLf & "與金額不符合。"
+                    If Not dblMonthTotal = FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0) Then
+                        Return " 序號第 " & i + 1 & " 號，月分配數總數為 " & dblMonthTotal & vbCrLf & "與金額不符合。"
                     End If
 
                 End If
-                t2 = t2 + FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0)
+                dblTotal = dblTotal + FormatNumber(CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox).Text, 0)
 
                 Dim MoneyControl As TextBox = CType(DataGrid2.Items(i).FindControl("TBdgMoney"), TextBox)
                 Dim strMoney As String
@@ -316,7 +316,7 @@ Partial Public Class FrmBgtAdj
         End If
         ' Unlike CheckAllInputData, this version has no sign rule: the detail total only has to
         ' equal the budget box.
-        If Not t2 = FormatNumber(TBBudget.Text, 0) Then
+        If Not dblTotal = FormatNumber(TBBudget.Text, 0) Then
             Return " 明細金額總數與總預算金額不符合。"
         End If
         If Trim(TBDate.Text) <> "" Then
@@ -424,10 +424,10 @@ Partial Public Class FrmBgtAdj
             With .Parameters
                 .Add(New SqlParameter("@parbgsYear", DataGrid1.Items(DataGrid1.SelectedIndex).Cells(1).Text))
                 .Add(New SqlParameter("@parbgsNo", DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text))
-                Dim intYear As Integer
                 Dim intMonth As Integer
+                Dim intDay As Integer
                 Dim strDate As String
-                DB.BaseSql.DAT.BaseFun.GetAcmWorkDate(intDefYear, TBDate.Text, intYear, intMonth, strDate)
+                DB.BaseSql.DAT.BaseFun.GetAcmWorkDate(intDefYear, TBDate.Text, intMonth, intDay, strDate)
 
                 ' Without a date strDate is "", which VB treats as equal to Nothing, so NULL is stored.
                 If strDate = Nothing Then

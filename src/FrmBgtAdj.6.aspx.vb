@@ -11,7 +11,7 @@ Partial Public Class FrmBgtAdj
     ''' <summary>更新新增資料(連資料庫)</summary>
     Private Function UpdateAddData()
         Dim vsDate As String
-        Dim vsYear As Integer
+        Dim vsDay As Integer
         Dim vsMonth As Integer
 
         '宣告Connection
@@ -48,7 +48,7 @@ Partial Public Class FrmBgtAdj
                 .Add(New SqlClient.SqlParameter("@parbgsYear", intDefYear))
                 .Add(New SqlClient.SqlParameter("@parbgsNo", LBBudgetNo.Text))
 
-                BaseFun.GetAcmWorkDate(intDefYear, TBDate.Text, vsMonth, vsYear, vsDate)
+                BaseFun.GetAcmWorkDate(intDefYear, TBDate.Text, vsMonth, vsDay, vsDate)
 
                 ' Without a date vsDate is "", which VB treats as equal to Nothing, so NULL is stored.
                 If vsDate = Nothing Then
