@@ -57,16 +57,16 @@ Public Class FrmSearchBudget
             ' The outlay value is split on ":"; number and name are set only when there are
             ' exactly two parts, otherwise both stay Nothing and are passed on as such.
             Dim strTmpSet As String() = DDLOul.SelectedValue.Split(":")
-            Dim strTmpStuNo As String
-            Dim strTmpStuname As String
+            Dim strTmpOulNo As String
+            Dim strTmpOulName As String
             If UBound(strTmpSet) = 1 Then
                 ' Val keeps only the leading number, so "012:Office" gives "12" as the number
                 ' text.
-                strTmpStuNo = Val(strTmpSet(0))
-                strTmpStuname = strTmpSet(1)
+                strTmpOulNo = Val(strTmpSet(0))
+                strTmpOulName = strTmpSet(1)
             End If
             WebDDListFun.SetItems(DDLOul _
-                                    , DB.LSBAct.DAT.BasicData.GetOutlayDT(Nothing, intDefYear, DateTime.Today, strTmpStuname, strTmpStuNo, Nothing, Nothing, 0, ":", True, Nothing, Nothing) _
+                                    , DB.LSBAct.DAT.BasicData.GetOutlayDT(Nothing, intDefYear, DateTime.Today, strTmpOulName, strTmpOulNo, Nothing, Nothing, 0, ":", True, Nothing, Nothing) _
                                     , Wording.PleaseSelect, Nothing, False, False)
         End If
     End Sub
@@ -77,14 +77,14 @@ Public Class FrmSearchBudget
     ''' </summary>
     Private Sub DDLPlan_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DDLPlan.SelectedIndexChanged
         Dim strTmpSet As String() = DDLOul.SelectedValue.Split(":")
-        Dim strTmpStuNo As String
-        Dim strTmpStuname As String
+        Dim strTmpOulNo As String
+        Dim strTmpOulName As String
         If UBound(strTmpSet) = 1 Then
-            strTmpStuNo = Val(strTmpSet(0))
-            strTmpStuname = strTmpSet(1)
+            strTmpOulNo = Val(strTmpSet(0))
+            strTmpOulName = strTmpSet(1)
         End If
         WebDDListFun.SetItems(DDLOul _
-                            , DB.LSBAct.DAT.BasicData.GetOutlayDT(Nothing, intDefYear, DateTime.Today, strTmpStuname, strTmpStuNo, Nothing, Nothing, 0, ":", True, Nothing, Nothing) _
+                            , DB.LSBAct.DAT.BasicData.GetOutlayDT(Nothing, intDefYear, DateTime.Today, strTmpOulName, strTmpOulNo, Nothing, Nothing, 0, ":", True, Nothing, Nothing) _
                             , Wording.PleaseSelect, Nothing, False, False)
     End Sub
 

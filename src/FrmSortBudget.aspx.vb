@@ -139,13 +139,13 @@ Partial Public Class FrmSortBudget
         End If
         Dim strWhere As String = ""
         If JoinCodeFlag <> "" Then
-            Dim ncto As Integer = 0
+            Dim intCodeVer As Integer = 0
             If Code <> Nothing AndAlso Code.IndexOf(JoinCodeFlag) >= 0 Then
-                ncto = StrFun.atoi(Code)
+                intCodeVer = StrFun.atoi(Code)
             ElseIf OutlayCode <> Nothing AndAlso OutlayCode.IndexOf(JoinCodeFlag) >= 0 Then
-                ncto = StrFun.atoi(OutlayCode)
+                intCodeVer = StrFun.atoi(OutlayCode)
             End If
-            If ncto <> 0 Then oulYear = ncto
+            If intCodeVer <> 0 Then oulYear = intCodeVer
         End If
         ' A WorkYear of 0 falls back to the working year from DateStr, so the year condition is
         ' always present.
