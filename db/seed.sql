@@ -1,4 +1,4 @@
--- Seed data: the plainest reference data the jobs need (code years 114 and 115, session year 115).
+-- Seed data: the reference data the pages and tests need (code years 114 and 115, session year 115).
 -- Dates are written 'yyyymmdd'. Years are ROC years (115 = 2026).
 
 -- ===== departments, users =====

@@ -47,8 +47,8 @@ Namespace DB.DbSum.DAT
         ' with word number parAcmWordNum (WordNumSql; parAcmNo -1 = the first such record of the year not
         ' yet in the next year), holding what
         ' is still open on each visa line, marked as carried (acmBgtKind = parBgtKind) from it.
-        ' parPlanCodes (the ticked "ver:plan" level-1 plans) and parPassFlag cannot be told from the callers; plainest
-        ' meaning taken: only lines under those plans are carried ("" = all), True marks the new record approved.
+        ' parPlanCodes (the ticked "ver:plan" level-1 plans): only lines under those plans are carried ("" = all);
+        ' parPassFlag True marks the new record approved.
         ' Returns the new acmNo, or
         ' -1 no such record, -2 every such record is already in the next year, -3 nothing open to carry.
         Public Shared Function ActNoToNextYearRestV1(ByVal parAcmWordNum As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parPassFlag As Boolean,

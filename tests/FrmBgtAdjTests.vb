@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-' FrmBgtAdj (budget adjustment sets, jobs ADJ-1 to ADJ-8) and its search dialog FrmSearchBudget (SRCH-1).
+' FrmBgtAdj (budget adjustment sets) and its search dialog FrmSearchBudget.
 ' Seed: sets 115/1 and 115/2 with two lines each, sets 115/3 to 115/6 without lines; the list shows 5 a page.
 Public Class FrmBgtAdjTests
 
@@ -58,9 +58,9 @@ Public Class FrmBgtAdjTests
         B.Click("BtnSearch")
     End Sub
 
-    ' ADJ-1: permission, unit label, kind-4 sets with the first marked V, its lines and months read-only.
+    ' Permission, unit label, kind-4 sets with the first marked V, its lines and months read-only.
     <Fact>
-    Public Sub Adj1_OpenShowsSetsLinesAndMonths()
+    Public Sub OpenShowsSetsLinesAndMonths()
         Dim B As Browser = Page("NONE")
         Assert.Equal({"您沒有權限進入此單元。"}, B.Alerts)
         Assert.DoesNotContain("<form", B.Html)
@@ -85,9 +85,9 @@ Public Class FrmBgtAdjTests
         Assert.False(B.Fields.ContainsKey("TBMemo"))
     End Sub
 
-    ' ADJ-2: the pager shows the next sets; selecting one shows its header and lines.
+    ' The pager shows the next sets; selecting one shows its header and lines.
     <Fact>
-    Public Sub Adj2_PagesAndSelects()
+    Public Sub PagesAndSelects()
         Dim B As Browser = Page()
         Dim Pager As String = Regex.Match(B.Html, "__doPostBack\(&#39;(DataGrid1\$[^&]*)&#39;,&#39;&#39;\)"">2<").Groups(1).Value
         B.PostBack(Pager)
@@ -100,10 +100,10 @@ Public Class FrmBgtAdjTests
         Assert.Equal({"-30,000", "30,000"}, Values(B, "TBdgMoney"))
     End Sub
 
-    ' ADJ-3: a new set with two lines, a third line added, the department list narrowing its line's plans,
+    ' A new set with two lines, a third line added, the department list narrowing its line's plans,
     ' months allocated on the first line; one save writes the set, its lines and the months.
     <Fact>
-    Public Sub Adj3_AddsSetWithLinesAndMonths()
+    Public Sub AddsSetWithLinesAndMonths()
         Dim B As Browser = Page()
         B.Click("BtnAdd")
         Dim No As String = SetNo(B), L As List(Of String) = Lines(B)
@@ -125,12 +125,12 @@ Public Class FrmBgtAdjTests
         Assert.Equal(12, Values(B, "TBMonthMoney").Count)
         B.Fields(L(0) & "DataList1$ctl00$TBMonthMoney") = "-2000"
         B.Fields(L(0) & "DataList1$ctl05$TBMonthMoney") = "-3000"
-        B.Fields("TBBudget") = "0" : B.Fields("TBMemo") = "ADJ-3"
+        B.Fields("TBBudget") = "0" : B.Fields("TBMemo") = "new set"
         B.Click("BtnSave")
         Assert.Empty(B.Alerts)
         Find(B, " And S.bgsNo=" & No)
         Assert.Equal(No, SetNo(B))
-        Assert.Equal("ADJ-3", Sets(B)(0)(5))
+        Assert.Equal("new set", Sets(B)(0)(5))
         Assert.Equal({"-5,000", "3,000", "2,000"}, Values(B, "TBdgMoney"))
         Dim Months As List(Of String) = Values(B, "TBMonthMoney")
         Assert.Equal(12, Months.Count)
@@ -139,10 +139,10 @@ Public Class FrmBgtAdjTests
         Assert.Equal(3, LineNumbers(B).Distinct().Count())
     End Sub
 
-    ' ADJ-3 in thousands (BGTADJ2): line and month amounts are typed in thousands and stored in yuan,
+    ' Adding in thousands (BGTADJ2): line and month amounts are typed in thousands and stored in yuan,
     ' and an edit of the memo alone then saves; the set is confirmed, and one added in BGTADJ1 is not.
     <Fact>
-    Public Sub Adj3_ThousandsAreStoredInYuan()
+    Public Sub ThousandsAreStoredInYuan()
         Dim B As Browser = Page("BGTADJ2")
         B.Click("BtnAdd")
         Dim No As String = SetNo(B), L As List(Of String) = Lines(B)
@@ -151,31 +151,31 @@ Public Class FrmBgtAdjTests
         B.Click(L(0) & "BtnMonthly")
         Assert.Equal({"-12", "12"}, Values(B, "TBdgMoney"))
         B.Fields(L(0) & "DataList1$ctl00$TBMonthMoney") = "-12"
-        B.Fields("TBBudget") = "0" : B.Fields("TBMemo") = "ADJ-3 thousands"
+        B.Fields("TBBudget") = "0" : B.Fields("TBMemo") = "thousands"
         B.Click("BtnSave")
         Assert.Empty(B.Alerts)
         Find(B, " And S.bgsNo=" & No)
         B.Click("BtnEdit")
-        B.Fields("TBMemo") = "ADJ-3 thousands edited"
+        B.Fields("TBMemo") = "thousands edited"
         B.Click("BtnSave")
         Assert.Empty(B.Alerts)
         B = Page()
         Find(B, " And S.bgsNo=" & No)
-        Assert.Equal("ADJ-3 thousands edited", Sets(B)(0)(5))
+        Assert.Equal("thousands edited", Sets(B)(0)(5))
         Assert.Equal({"-12,000", "12,000"}, Values(B, "TBdgMoney"))
         Assert.Equal("-12000", Values(B, "TBMonthMoney")(0))
         ' In BGTADJ1 a set added while that confirmed set is shown starts unconfirmed.
         Const Confirmed As String = " And Exists (Select * From bgtBudget B Where B.bgtYear=115 And B.bgsNo=S.bgsNo And B.PassFlag='1') And S.bgsNo="
         Find(B, Confirmed & No)
         Assert.Equal(No, Assert.Single(Sets(B))(2))
-        Dim Added As String = AddSet(B, "ADJ-3 unconfirmed", 100)
+        Dim Added As String = AddSet(B, "unconfirmed", 100)
         Find(B, Confirmed & Added)
         Assert.Empty(Sets(B))
     End Sub
 
-    ' ADJ-3: the first new line ticked 刪除 goes at the next postback, and the line after it keeps its amount.
+    ' The first new line ticked 刪除 goes at the next postback, and the line after it keeps its amount.
     <Fact>
-    Public Sub Adj3_TickedNewLineGoesAndTheNextKeepsItsData()
+    Public Sub TickedNewLineGoesAndTheNextKeepsItsData()
         Dim B As Browser = Page()
         B.Click("BtnAdd")
         Dim No As String = SetNo(B), L As List(Of String) = Lines(B)
@@ -195,11 +195,11 @@ Public Class FrmBgtAdjTests
     ' After a new set is saved, the header, the V row and the lines are those of the selected set,
     ' and 刪除 removes exactly that set.
     <Fact>
-    Public Sub Adj3Adj5_AfterAddTheSelectedSetIsShownAndDeleted()
+    Public Sub AfterAddTheSelectedSetIsShownAndDeleted()
         Dim B As Browser = Page()
-        Dim Kept As String = AddSet(B, "ADJ-3 kept", 300)
+        Dim Kept As String = AddSet(B, "kept", 300)
         Find(B, " And S.bgsNo=" & Kept)
-        Dim Added As String = AddSet(B, "ADJ-3 added", 400)
+        Dim Added As String = AddSet(B, "added", 400)
         Assert.Equal({"V", "115", Kept}, Sets(B)(0).Take(3))
         Assert.Equal(Kept, SetNo(B))
         Assert.Equal({"-300", "300"}, Values(B, "TBdgMoney"))
@@ -211,22 +211,22 @@ Public Class FrmBgtAdjTests
         Assert.Equal({"-400", "400"}, Values(B, "TBdgMoney"))
     End Sub
 
-    ' ADJ-4: edit a set's lines, months and memo and save; then add a line and remove one.
+    ' Edit a set's lines, months and memo and save; then add a line and remove one.
     <Fact>
-    Public Sub Adj4_EditsAndSaves()
+    Public Sub EditsAndSaves()
         Dim B As Browser = Page()
-        Dim No As String = AddSet(B, "ADJ-4", 1000)
+        Dim No As String = AddSet(B, "edit", 1000)
         Find(B, " And S.bgsNo=" & No)
         B.Click("BtnEdit")
         Dim L As List(Of String) = Lines(B)
         B.Fields(L(0) & "TBdgMoney") = "-1,500" : B.Fields(L(1) & "TBdgMoney") = "1,500"
         B.Click(L(1) & "BtnMonthly")
         B.Fields(L(1) & "DataList1$ctl11$TBMonthMoney") = "1500"
-        B.Fields("TBMemo") = "ADJ-4 edited"
+        B.Fields("TBMemo") = "edited"
         B.Click("BtnSave")
         Assert.Empty(B.Alerts)
         Find(B, " And S.bgsNo=" & No)
-        Assert.Equal("ADJ-4 edited", Sets(B)(0)(5))
+        Assert.Equal("edited", Sets(B)(0)(5))
         Assert.Equal({"-1,500", "1,500"}, Values(B, "TBdgMoney"))
         Assert.Equal("1500", Values(B, "TBMonthMoney").Last())
         ' A line added in 修改 is stored with its months; a line ticked 刪除 goes with its months.
@@ -251,11 +251,11 @@ Public Class FrmBgtAdjTests
         Assert.Equal("1500", Values(B, "TBMonthMoney").Last())
     End Sub
 
-    ' ADJ-4 and ADJ-3: an edit stores the date typed, or none when the box is cleared; a set is added without a date.
+    ' An edit stores the date typed, or none when the box is cleared; a set is added without a date.
     <Fact>
-    Public Sub Adj4Adj3_SaveTheDateOrNone()
+    Public Sub SaveTheDateOrNone()
         Dim B As Browser = Page()
-        Dim No As String = AddSet(B, "ADJ-4 date", 200)
+        Dim No As String = AddSet(B, "date", 200)
         For Each D As String In {"115/05/20", ""}
             Find(B, " And S.bgsNo=" & No)
             B.Click("BtnEdit")
@@ -265,15 +265,15 @@ Public Class FrmBgtAdjTests
             Find(B, " And S.bgsNo=" & No)
             Assert.Equal({D}, Values(B, "TBDate"))
         Next
-        Find(B, " And S.bgsNo=" & AddSet(B, "ADJ-3 no date", 200, ""))
+        Find(B, " And S.bgsNo=" & AddSet(B, "no date", 200, ""))
         Assert.Equal({""}, Values(B, "TBDate"))
     End Sub
 
-    ' ADJ-5: delete the selected set with its lines.
+    ' Delete the selected set with its lines.
     <Fact>
-    Public Sub Adj5_Deletes()
+    Public Sub DeletesASet()
         Dim B As Browser = Page()
-        Dim No As String = AddSet(B, "ADJ-5", 700)
+        Dim No As String = AddSet(B, "delete", 700)
         Find(B, " And S.bgsNo=" & No)
         Assert.Equal(No, SetNo(B))
         B.Click("BtnDelete")
@@ -284,14 +284,14 @@ Public Class FrmBgtAdjTests
         Assert.Empty(Sets(B))
     End Sub
 
-    ' ADJ-6: cancel leaves add mode without saving.
+    ' Cancel leaves add mode without saving.
     <Fact>
-    Public Sub Adj6_CancelsAdd()
+    Public Sub CancelsAdd()
         Dim B As Browser = Page()
         B.Click("BtnAdd")
         Dim No As String = SetNo(B)
         Assert.True(B.Fields.ContainsKey("TBMemo"))
-        B.Fields("TBMemo") = "ADJ-6"
+        B.Fields("TBMemo") = "cancel"
         B.Click("BtnCancel")
         Assert.Empty(B.Alerts)
         Assert.False(B.Fields.ContainsKey("TBMemo"))
@@ -301,11 +301,11 @@ Public Class FrmBgtAdjTests
         Assert.Empty(Sets(B))
     End Sub
 
-    ' ADJ-7 and SRCH-1: the dialog fills its lists, reloads the outlays when the plan changes (the chosen
+    ' The dialog fills its lists, reloads the outlays when the plan changes (the chosen
     ' one stays chosen), and its OK hands the opener a where fragment (the one fnOK builds), which lists
     ' only matching sets.
     <Fact>
-    Public Sub Adj7Srch1_SearchesThroughTheDialog()
+    Public Sub SearchesThroughTheDialog()
         Dim B As Browser = Page()
         Assert.Contains("window.open('FrmSearchBudget.aspx'", B.Html)
         Dim D As Browser = Browser.SignedIn("A001")
@@ -329,9 +329,9 @@ Public Class FrmBgtAdjTests
         Assert.Equal({"V", "115", "6"}, Assert.Single(Sets(B)).Take(3))
     End Sub
 
-    ' ADJ-8: print posts back and shows the list again; import says 匯入完成.
+    ' Print posts back and shows the list again; import says 匯入完成.
     <Fact>
-    Public Sub Adj8_PrintAndImport()
+    Public Sub PrintAndImport()
         Dim B As Browser = Page()
         Dim Before = Sets(B)
         B.Click("BtnPrint")

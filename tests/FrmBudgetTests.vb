@@ -63,7 +63,7 @@ Public Class FrmBudgetTests
         Return No
     End Function
 
-    ' BGT-1: each showtype lists its kinds and reports, only the own unit's lines (all units in mod 2),
+    ' Each showtype lists its kinds and reports, only the own unit's lines (all units in mod 2),
     ' and the first row selected with its details and months.
     <Fact>
     Public Sub OpensInEachShowType()
@@ -89,7 +89,7 @@ Public Class FrmBudgetTests
         Assert.True(DataRows(B).Select(Function(r) r(12)).Distinct().Count() > 1)
     End Sub
 
-    ' BGT-2: select by check box, page, sort by a header (▲ then ▼).
+    ' Select by check box, page, sort by a header (▲ then ▼).
     <Fact>
     Public Sub SelectsPagesAndSorts()
         Dim B As Browser = Browser.SignedIn("A001")
@@ -112,7 +112,7 @@ Public Class FrmBudgetTests
         Next
     End Sub
 
-    ' BGT-3: add a line with the cascading lists and 12 months, saved.
+    ' Add a line with the cascading lists and 12 months, saved.
     <Fact>
     Public Sub AddsALine()
         Dim B As Browser = Browser.SignedIn("U001")
@@ -128,7 +128,7 @@ Public Class FrmBudgetTests
         Assert.Equal(Enumerable.Repeat("5,000", 12), Months(B))
     End Sub
 
-    ' BGT-3 in the signed-in year: a line added while signed in for 114 is saved in 114, and the 115
+    ' Adding in the signed-in year: a line added while signed in for 114 is saved in 114, and the 115
     ' lines stay as they were.
     <Fact>
     Public Sub AddsInTheSignedInYear()
@@ -145,24 +145,24 @@ Public Class FrmBudgetTests
         Assert.Equal(Months115, Months(B))
     End Sub
 
-    ' BGT-4: edit a line's amount, months and memo and save it; the line keeps its other choices.
+    ' Edit a line's amount, months and memo and save it; the line keeps its other choices.
     <Fact>
     Public Sub EditsALine()
         Dim B As Browser = Browser.SignedIn("U001")
         B.Open("FrmBudget.aspx?MenuID=BUDGET0")
         Dim No As String = AddLine(B, "115:5103", "115:0202", 5000)
         B.Click("BtnEdit")
-        B.Fields("TBBudget") = "120000" : B.Fields("TBMemo") = "BGT-4 edited"
+        B.Fields("TBBudget") = "120000" : B.Fields("TBMemo") = "edited"
         SetMonths(B, 10000)
         B.Click("BtnSave")
         Assert.Equal({"存檔成功!"}, B.Alerts)
         Dim Row = GridRow(B, No)
-        Assert.Equal({"120,000", "BGT-4 edited", "5103", "115", "0202"}, {Row(6), Row(8), Row(9), Row(10), Row(11)})
+        Assert.Equal({"120,000", "edited", "5103", "115", "0202"}, {Row(6), Row(8), Row(9), Row(10), Row(11)})
         Assert.Equal({"1", "115:B2101"}, {B.Fields("DDLAccKind"), B.Fields("DDLBiz")})
         Assert.Equal(Enumerable.Repeat("10,000", 12), Months(B))
     End Sub
 
-    ' BGT-5: delete the selected line.
+    ' Delete the selected line.
     <Fact>
     Public Sub DeletesALine()
         Dim B As Browser = Browser.SignedIn("U001")
@@ -172,7 +172,7 @@ Public Class FrmBudgetTests
         Assert.Null(GridRow(B, No))
     End Sub
 
-    ' BGT-4, allocation mode (funtype 0, showtype 3): a unit line without months gets its months;
+    ' Allocation mode (funtype 0, showtype 3): a unit line without months gets its months;
     ' the line keeps its plan and outlay, and the first three months may not fall below the provisional amounts.
     <Fact>
     Public Sub AllocatesMonthsToAUnitLine()
@@ -195,7 +195,7 @@ Public Class FrmBudgetTests
         Assert.Equal(Enumerable.Repeat("100,000", 12), Months(B))
     End Sub
 
-    ' BGT-6: approve and unapprove with CBAccount in mod 2; the box is locked in mod 1.
+    ' Approve and unapprove with CBAccount in mod 2; the box is locked in mod 1.
     <Fact>
     Public Sub ApprovesAndUnapprovesInAccountingMode()
         Dim B As Browser = Browser.SignedIn("A001")
@@ -214,7 +214,7 @@ Public Class FrmBudgetTests
         Assert.True(IsDisabled(B, "CBAccount"))
     End Sub
 
-    ' SORT-1: the dialog's lists cascade and carry the plans of earlier code years, of the chosen unit only.
+    ' The dialog's lists cascade and carry the plans of earlier code years, of the chosen unit only.
     <Fact>
     Public Sub DialogCascadesAndCarriesPlans()
         Dim D As Browser = Browser.SignedIn("A001")
@@ -234,7 +234,7 @@ Public Class FrmBudgetTests
         Assert.Contains("<tr style=""display:none""><td>用途別", D.Html)
     End Sub
 
-    ' BGT-7: the dialog's choices (as Button1 hands them over) in TBFindSql list only the matching lines,
+    ' The dialog's choices (as Button1 hands them over) in TBFindSql list only the matching lines,
     ' and outside mod 2 only those of the own unit.
     <Fact>
     Public Sub SearchesThroughTheDialog()
@@ -251,7 +251,7 @@ Public Class FrmBudgetTests
         Assert.Empty(DataRows(B))
     End Sub
 
-    ' BGT-8: print and show-budget write their window.open script with the report's URL.
+    ' Print and show-budget write their window.open script with the report's URL.
     <Fact>
     Public Sub PrintAndShowBudgetOpenTheReports()
         Dim B As Browser = Browser.SignedIn("U001")

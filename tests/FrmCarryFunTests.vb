@@ -47,7 +47,7 @@ Public Class FrmCarryFunTests
         B.Fields(Name(B, "DataGrid1", wordNum, "TBdgMoney1")) = reserve
     End Sub
 
-    ' CF-1: every mode lists the open commitments; mode 1 hides the next-year grid and only saves,
+    ' Every mode lists the open commitments; mode 1 hides the next-year grid and only saves,
     ' mode 0 and 2 list the carried rows of the next year, mode 2 keeps amounts read-only.
     <Fact>
     Public Sub ListsInEachMode()
@@ -65,7 +65,7 @@ Public Class FrmCarryFunTests
         Next
     End Sub
 
-    ' CF-2: mode 1 saves a normal and a reserve amount as a kind-2 pay, read back in the grid; the
+    ' Mode 1 saves a normal and a reserve amount as a kind-2 pay, read back in the grid; the
     ' rest of the open amount is the 保留調整數; the pay carries the commitment's unit. Mode 0 then
     ' carries the row into the next year.
     <Fact>
@@ -90,7 +90,7 @@ Public Class FrmCarryFunTests
         Assert.True(IsDisabled(B, "DataGrid1", "114CF011", "CBdgSelect"))
     End Sub
 
-    ' CF-2: the reserve pay keeps a unit code with a leading zero as it is.
+    ' The reserve pay keeps a unit code with a leading zero as it is.
     <Fact>
     Public Sub SavesReserveWithUnitCodeAsGiven()
         Dim B As Browser = List("CARRY1", "114CF020", "U003")
@@ -113,7 +113,7 @@ Public Class FrmCarryFunTests
         Assert.Null(RowHtml(B, "DataGrid2", "CF-TOP"))
     End Sub
 
-    ' CF-3: CBDel removes a saved reserve; BtnDelete removes a carried row of the next year.
+    ' CBDel removes a saved reserve; BtnDelete removes a carried row of the next year.
     <Fact>
     Public Sub ClearsReserveAndDeletesCarriedRow()
         Dim B As Browser = List("CARRY1", "114CF012")

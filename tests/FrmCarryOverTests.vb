@@ -50,7 +50,7 @@ Public Class FrmCarryOverTests
         Return String.Join(",", rows.Select(Function(r) r.WordNum.Substring(5)))
     End Function
 
-    ' CO-1: the year's open commitments with each filter; totals leave out rows already carried.
+    ' The year's open commitments with each filter; totals leave out rows already carried.
     <Fact>
     Public Sub ListsOpenCommitmentsWithFilters()
         Dim B As Browser = Listed("CO-LIST")
@@ -84,7 +84,7 @@ Public Class FrmCarryOverTests
         Assert.Equal({"60,000", "40,000"}, {B.Text("LBVisaTotal"), B.Text("LBVisaLeftTotal")})
     End Sub
 
-    ' CO-2: two ticked rows are carried with their reasons, with what is still open on each line
+    ' Two ticked rows are carried with their reasons, with what is still open on each line
     ' (and the "More" line of 114CO031).
     <Fact>
     Public Sub CarriesTickedRowsWithReason()
@@ -106,7 +106,7 @@ Public Class FrmCarryOverTests
         Assert.All(G2.Take(2), Sub(r) Assert.Equal("延後驗收114CO031", r.Cells(1)))
     End Sub
 
-    ' CO-3: a carried row without payments is deleted and its source can be carried again.
+    ' A carried row without payments is deleted and its source can be carried again.
     <Fact>
     Public Sub DeletesCarriedRowAndCarriesAgain()
         Dim B As Browser = Listed("114CO041")

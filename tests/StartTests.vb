@@ -1,5 +1,5 @@
 Public Class StartTests
-    ' START-1: a page opened without a session goes to the sign-in stand-in, which sends the
+    ' A page opened without a session goes to the sign-in stand-in, which sends the
     ' visitor back after signing in; the menu then lists the pages.
     <Fact>
     Public Sub SignInSendsBackAndListsMenu()
