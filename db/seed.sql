@@ -29,7 +29,7 @@ INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode) VALUES
   ('CARRY2', N'保留數結轉', 'frmCarryFun.aspx', 'mod=1&FunFlag=2&CntTmpPayFlag=1'),
   ('CARRYOVER', N'預算結轉下年度', 'FrmCarryOver.aspx', NULL)
 GO
--- ===== budget sources (codes named by FrmBgtAdj.9), account kinds =====
+-- ===== budget sources (codes named by FrmBgtAdj.OverBudget), account kinds =====
 INSERT INTO codBgtSource (bgtSourceCode, orgName) VALUES
   ('0', N'教育部'),
   ('3', N'國家科學及技術委員會'),
